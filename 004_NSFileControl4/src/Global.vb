@@ -18,6 +18,13 @@ Module [Global]
         adSeekBeforeEQ = &H10 '= This flag instructs the Seek function to find the key before needle. If an exact match to needle is found, it is returned. 
         adSeekBefore = &H20   '= This flag instructs the Seek function to find the key before needle even if needle is found.
     End Enum
+    Public Enum DataType As Integer
+        Simple = 0
+    End Enum
+    Public Enum NSFileErroIdx As Integer
+        NO_ERRO = 0
+        KeyToDeleteNotFound = 12
+    End Enum
     Public Enum NSVars As Integer
         Ascii = 0
         NSShort = 1

@@ -353,6 +353,60 @@ Partial Public Class NSFile
         End If
     End Sub
 
+    ''' <summary>
+    ''' Compacts the table: records marked Anulado are dropped and the rest move down in order.
+    ''' Memo blocks carry their record number, so they are written anew under the new numbers.
+    ''' The index is rebuilt at the end. Returns 0, or 70 when the files cannot be written.
+    ''' </summary>
+    Public Function Rebuild() As Integer
+        Dim Records As New List(Of Byte())
+        Dim Memos As New List(Of Byte())
+        Dim MemoFields As New List(Of Integer)
+        For i As Integer = 1 To TP
+            If D(i) = 62 Then MemoFields.Add(i)
+        Next
+        Dim State As WriteTransactionState = Nothing
+        Try
+            State = BeginWriteTransaction(True, True, True, True)
+            For i As Integer = 1 To GetRecordCountInt()
+                If Not IsAnulado(i) Then
+                    DataBRead.BaseStream.Seek(CLng(i - 1) * REGLEN, SeekOrigin.Begin)
+                    Records.Add(DataBRead.ReadBytes(REGLEN))
+                    For Each F As Integer In MemoFields
+                        Memos.Add(If(GetMemoB(i, F), New Byte() {}))
+                    Next
+                End If
+            Next
+            DataFStream.SetLength(0)
+            DataBWrite.BaseStream.Seek(0, SeekOrigin.Begin)
+            For Each R As Byte() In Records
+                DataBWrite.Write(R)
+            Next
+            If MemoFields.Count > 0 Then
+                Memo.FStream.SetLength(0)
+                Dim Pos As Long = 0, M As Integer = 0
+                For i As Integer = 1 To Records.Count
+                    For Each F As Integer In MemoFields
+                        PutMemoRebuild(Memo.Writer, Pos, i, F, Memos(M))
+                        If Memos(M).Length > 0 Then Pos += 9 + Memos(M).Length
+                        M += 1
+                    Next
+                Next
+            End If
+            FlushWriteTransaction()
+        Catch ex As IOException
+            Return 70
+        Finally
+            EndWriteTransaction(State)
+        End Try
+        ReIndex()
+        Return 0
+    End Function
+
+    Private Sub AuditFile(ByVal text As String)
+        Trace.WriteLine(Now.ToLongTimeString & " ====>  " & m_TableName & ": " & text)
+    End Sub
+
     Private Sub MarkAnulado(BookMark As Integer)
         If BookMark = 0 Then Return
         ' Records are numbered from 1. CLng before the multiply keeps large offsets out of Integer

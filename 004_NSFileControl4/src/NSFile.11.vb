@@ -585,7 +585,7 @@ Partial Public Class NSFile
         End If
 
         NREG = search_EXACT_KEY(Index, k(Index), BookMark1)
-        M_EditMode = Global.MEditMode.adEditNone
+        M_EditMode = [Global].MEditMode.adEditNone
 
         ' A positive Registers value walks forward in index order, and a negative value walks
         ' backward. The result always stays in ascending index order. NextOrPrevious leaves out
@@ -651,7 +651,7 @@ Partial Public Class NSFile
                 BookMark1 -= 1
             End While
         End If
-        M_EditMode = Global.MEditMode.adEditNone
+        M_EditMode = [Global].MEditMode.adEditNone
 
         Nregs = RetRegsToNregs(L)
         m_FilterOn = True

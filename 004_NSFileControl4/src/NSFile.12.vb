@@ -239,7 +239,7 @@ Partial Public Class NSFile : Implements IDisposable
 
         Public Function SetFilter(StartPos As Integer, MaxRecords As Integer, RetRegs As ArrayList) As Integer()
             Dim Total As Integer
-            Using Writer As New BinaryWriter(File.Open(FName, FileMode.Create))
+            Using Writer As New BinaryWriter(IO.File.Open(FName, FileMode.Create))
                 Total = RetRegs.Count
                 ' StartPos 0 is treated as 1. When the page would run past the end, Position is
                 ' stored as Total + 1 so the page ends at the last record.
@@ -261,7 +261,7 @@ Partial Public Class NSFile : Implements IDisposable
         End Function
 
         Public Function SetFilterSort(StartPos As Integer, MaxRecords As Integer, Regs() As Integer) As Integer()
-            Using Writer As New BinaryWriter(File.Open(FName, FileMode.Create))
+            Using Writer As New BinaryWriter(IO.File.Open(FName, FileMode.Create))
                 ' Regs is 1-based, so Regs(0) is neither written nor counted.
                 Dim Total As Integer = Regs.Length - 1
                 If StartPos = 0 Then StartPos = 1
@@ -285,7 +285,7 @@ Partial Public Class NSFile : Implements IDisposable
             Dim Result As Integer()
             ' OpenOrCreate makes an empty file if none exists, and the header read then throws
             ' EndOfStreamException.
-            Using Reader As New BinaryReader(File.Open(FName, FileMode.OpenOrCreate))
+            Using Reader As New BinaryReader(IO.File.Open(FName, FileMode.OpenOrCreate))
                 Reader.BaseStream.Seek(0L, SeekOrigin.Begin)
                 Dim Position As Integer = Reader.ReadInt32()
                 Dim PageRecords As Integer = Reader.ReadInt32()
@@ -307,7 +307,7 @@ Partial Public Class NSFile : Implements IDisposable
         Public Function GetFilterPercentage(Percentage As Integer) As Integer()
             Dim Result As Integer()
             Dim Position As Integer = 0
-            Using Reader As New BinaryReader(File.Open(FName, FileMode.OpenOrCreate))
+            Using Reader As New BinaryReader(IO.File.Open(FName, FileMode.OpenOrCreate))
                 Reader.BaseStream.Seek(0L, SeekOrigin.Begin)
                 Position = Reader.ReadInt32()
                 Dim PageRecords As Integer = Reader.ReadInt32()
@@ -330,7 +330,7 @@ Partial Public Class NSFile : Implements IDisposable
             End Using
             ' Opening with FileMode.Open and writing four bytes at the start replaces only the
             ' Position field. The page size, total and record list stay as written.
-            Using Writer As New BinaryWriter(File.Open(FName, FileMode.Open))
+            Using Writer As New BinaryWriter(IO.File.Open(FName, FileMode.Open))
                 Writer.Write(Position)
             End Using
             Return Result
@@ -359,7 +359,7 @@ Partial Public Class NSFile : Implements IDisposable
         Public Function GetFilterPrevious(Optional Records As Integer = -1) As Integer()
             Dim Position As Integer
             Dim Result As Integer()
-            Using Reader As New BinaryReader(File.Open(FName, FileMode.OpenOrCreate))
+            Using Reader As New BinaryReader(IO.File.Open(FName, FileMode.OpenOrCreate))
                 Reader.BaseStream.Seek(0L, SeekOrigin.Begin)
                 Position = Reader.ReadInt32()
                 Dim PageRecords As Integer = Reader.ReadInt32()
@@ -387,7 +387,7 @@ Partial Public Class NSFile : Implements IDisposable
                 Position = Position - Records
                 CurrentPositionPercent = GetPositionPercent(Position, PageRecords, Total)
             End Using
-            Using Writer As New BinaryWriter(File.Open(FName, FileMode.Open))
+            Using Writer As New BinaryWriter(IO.File.Open(FName, FileMode.Open))
                 Writer.Write(Position)
             End Using
             Return Result
@@ -396,7 +396,7 @@ Partial Public Class NSFile : Implements IDisposable
         Public Function GetFilterNext(Optional Records As Integer = -1) As Integer()
             Dim Position As Integer
             Dim Result As Integer()
-            Using Reader As New BinaryReader(File.Open(FName, FileMode.OpenOrCreate))
+            Using Reader As New BinaryReader(IO.File.Open(FName, FileMode.OpenOrCreate))
                 Reader.BaseStream.Seek(0L, SeekOrigin.Begin)
                 Position = Reader.ReadInt32()
                 Dim PageRecords As Integer = Reader.ReadInt32()
@@ -427,7 +427,7 @@ Partial Public Class NSFile : Implements IDisposable
                 Position = Position + Records
                 CurrentPositionPercent = GetPositionPercent(Position, PageRecords, Total)
             End Using
-            Using Writer As New BinaryWriter(File.Open(FName, FileMode.Open))
+            Using Writer As New BinaryWriter(IO.File.Open(FName, FileMode.Open))
                 Writer.Write(Position)
             End Using
             Return Result
@@ -576,7 +576,7 @@ Partial Public Class NSFile : Implements IDisposable
                 FStream.Close()
                 FStream.Dispose()
                 Try
-                    If File.Exists(FStream.Name) Then File.Delete(FStream.Name)
+                    If IO.File.Exists(FStream.Name) Then IO.File.Delete(FStream.Name)
                 Catch ex As Exception
                     Dim Info As FileInfo = New FileInfo(FStream.Name)
                     If Info.Length > 0L Then Err.Raise(100, Nothing, "Error eliminado base de datos " & ex.Message)

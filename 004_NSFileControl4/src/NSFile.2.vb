@@ -137,7 +137,7 @@ Partial Public Class NSFile
             Dim output = New StringBuilder()
 
             Dim Normalized = sender.Normalize(NormalizationForm.FormKD)
-            For Each C In Normalized
+            For Each C As Char In Normalized
                 Dim uc = Globalization.CharUnicodeInfo.GetUnicodeCategory(C)
                 Select Case uc
                     Case Globalization.UnicodeCategory.NonSpacingMark, _

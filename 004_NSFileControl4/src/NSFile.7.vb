@@ -859,7 +859,7 @@ Partial Public Class NSFile
         End Get
     End Property
 
-    Public Sub CloseDB() Implements IDisposable.Dispose
+    Public Sub CloseDB()
 
         CloseDB(False)
     End Sub

@@ -229,7 +229,7 @@ Partial Public Class NSFile
             Return state
         Catch
             Dim cleanupError As Exception = Nothing
-            CleanupAttempt(AddressOf state.Rollback, cleanupError)
+            CleanupAttempt(Sub() EndWriteTransaction(state), cleanupError)
             If Not cleanupError Is Nothing Then Trace.TraceWarning("NSFile partial transaction cleanup failed: hresult=0x{0:X8}", cleanupError.HResult)
             Throw
         End Try
