@@ -678,7 +678,7 @@ Class Balances
 	End Sub
 	Sub GetPlan(ByVal NsPlan As NSFile, ByVal Cuenta As String)
 		NsPlan.Index = 1
-		NsPlan.SeekKey(Cuenta, NSFile.SeekEnum.SeekEq)
+		NsPlan.SeekKey(Cuenta, NSFile.SeekEnum.adseekfirsteq)
 		GetPlanDebeHaber(NsPlan)
 	End Sub
 	Sub GetPlanDebeHaber(ByVal NSF As NSFile)

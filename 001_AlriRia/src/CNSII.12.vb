@@ -54,7 +54,7 @@ Partial Public Class CNSII
             While Not (n3.Eof)
                 ' A row counts only when its field 10 occurs inside Libro. An empty field 10 makes
                 ' InStr return 1, so such rows count too.
-                If InStr(1, Libro, n3.get_KField(10, 0)) Then
+                If InStr(1, Libro, n3.KField(10, 0)) Then
                     arrayCuentas = Split(Cadena, ",")
                     For indice = 0 To UBound(arrayCuentas)
                         ' Each configured account is compared by numeric value against the same
@@ -169,23 +169,23 @@ Partial Public Class CNSII
                     If Not BaseGlobalNSD.RecordCount = 0 Then
                         ' Fields 2 and 27 are joined with a space unless they hold the same text,
                         ' which avoids printing the name twice.
-                        If Trim(BaseGlobalNSD.get_KField(2, 0)) = Trim(BaseGlobalNSD.get_KField(27, 0)) Then
-                            Nombrecliente = Trim(BaseGlobalNSD.get_KField(27, 0))
+                        If Trim(BaseGlobalNSD.KField(2, 0)) = Trim(BaseGlobalNSD.KField(27, 0)) Then
+                            Nombrecliente = Trim(BaseGlobalNSD.KField(27, 0))
                         Else
-                            Nombrecliente = Trim(BaseGlobalNSD.get_KField(2, 0)) & " " & Trim(BaseGlobalNSD.get_KField(27, 0))
+                            Nombrecliente = Trim(BaseGlobalNSD.KField(2, 0)) & " " & Trim(BaseGlobalNSD.KField(27, 0))
                         End If
 
                         ' From the global file only the first two characters of field 15 are kept.
                         ' From the company table below, the whole field is kept.
-                        Pais = UCase(Trim(Left(BaseGlobalNSD.get_KField(15, 0), 2)))
+                        Pais = UCase(Trim(Left(BaseGlobalNSD.KField(15, 0), 2)))
 
                         ' Cash basis applies only when field 26 reads as the number 1.
-                        If Val(BaseGlobalNSD.get_KField(26, 0)) = 1 Then
+                        If Val(BaseGlobalNSD.KField(26, 0)) = 1 Then
                             TieneCriterioCaja = True
                         Else
                             TieneCriterioCaja = False
                         End If
-                        TiopoID = BaseGlobalNSD.get_KField(77, 0)
+                        TiopoID = BaseGlobalNSD.KField(77, 0)
                     End If
                 Catch mierror
                 Finally
@@ -200,14 +200,14 @@ Partial Public Class CNSII
                     DatosEmpresaNSD.Filter("N.I.F. =" & Trim(Nif))
                     DatosEmpresaNSD.MoveFirst()
                     If Not DatosEmpresaNSD.RecordCount = 0 Then
-                        Nombrecliente = Trim(DatosEmpresaNSD.get_KField(2, 0))
-                        Pais = UCase(Trim(DatosEmpresaNSD.get_KField(15, 0)))
-                        If Val(DatosEmpresaNSD.get_KField(26, 0)) = 1 Then
+                        Nombrecliente = Trim(DatosEmpresaNSD.KField(2, 0))
+                        Pais = UCase(Trim(DatosEmpresaNSD.KField(15, 0)))
+                        If Val(DatosEmpresaNSD.KField(26, 0)) = 1 Then
                             TieneCriterioCaja = True
                         Else
                             TieneCriterioCaja = False
                         End If
-                        TiopoID = Trim(DatosEmpresaNSD.get_KField(27, 0))
+                        TiopoID = Trim(DatosEmpresaNSD.KField(27, 0))
                     End If
                 Catch ex As Exception
                 Finally
@@ -461,21 +461,21 @@ Partial Public Class CNSII
                         If n3Pasado.RecordCount > 1 Then
                             If BuscarBaseCuota Then
                                 Do While Not (n3Pasado.Eof)
-                                    If porcentaje = n3Pasado.get_KField(13, 0) Then
-                                        Saber_Fecha_Factura = n3Pasado.get_KField(11, 0) & "|" & n3Pasado.get_KField(6, 0) & "|" & n3Pasado.get_KField(17, 0) & "|" & n3Pasado.get_KField(18, 0)
+                                    If porcentaje = n3Pasado.KField(13, 0) Then
+                                        Saber_Fecha_Factura = n3Pasado.KField(11, 0) & "|" & n3Pasado.KField(6, 0) & "|" & n3Pasado.KField(17, 0) & "|" & n3Pasado.KField(18, 0)
                                     End If
                                     n3Pasado.MoveNext()
                                 Loop
                             Else
                                 'Si aqui entra estamos buscando la fecha y no esta el registro de este año
-                                Saber_Fecha_Factura = n3Pasado.get_KField(11, 0)  'lo ponemos asi para que salga bien en la cabecera
+                                Saber_Fecha_Factura = n3Pasado.KField(11, 0)  'lo ponemos asi para que salga bien en la cabecera
                             End If
                         Else
                             If n3Pasado.RecordCount = 1 Then
                                 If BuscarBaseCuota Then
-                                    Saber_Fecha_Factura = n3Pasado.get_KField(11, 0) & "|" & n3Pasado.get_KField(6, 0) & "|" & n3Pasado.get_KField(17, 0) & "|" & n3Pasado.get_KField(18, 0)
+                                    Saber_Fecha_Factura = n3Pasado.KField(11, 0) & "|" & n3Pasado.KField(6, 0) & "|" & n3Pasado.KField(17, 0) & "|" & n3Pasado.KField(18, 0)
                                 Else
-                                    Saber_Fecha_Factura = n3Pasado.get_KField(11, 0)  'lo ponemos asi para que salga bien en la cabecera
+                                    Saber_Fecha_Factura = n3Pasado.KField(11, 0)  'lo ponemos asi para que salga bien en la cabecera
                                 End If
                             Else
                                 Saber_Fecha_Factura = ""
@@ -491,22 +491,22 @@ Partial Public Class CNSII
                 If n3.RecordCount > 1 Then
                     If BuscarBaseCuota Then
                         Do While Not (n3.Eof)
-                            If porcentaje = n3.get_KField(13, 0) Then
+                            If porcentaje = n3.KField(13, 0) Then
                                 ' The packed result is "field11|field6|field17|field18" and
                                 ' callers split it on "|".
-                                Saber_Fecha_Factura = n3.get_KField(11, 0) & "|" & n3.get_KField(6, 0) & "|" & n3.get_KField(17, 0) & "|" & n3.get_KField(18, 0)
+                                Saber_Fecha_Factura = n3.KField(11, 0) & "|" & n3.KField(6, 0) & "|" & n3.KField(17, 0) & "|" & n3.KField(18, 0)
                             End If
                             n3.MoveNext()
                         Loop
                     Else
-                        Saber_Fecha_Factura = n3.get_KField(11, 0)
+                        Saber_Fecha_Factura = n3.KField(11, 0)
                     End If
                 Else
                     If n3.RecordCount = 1 Then
                         If BuscarBaseCuota Then
-                            Saber_Fecha_Factura = n3.get_KField(11, 0) & "|" & n3.get_KField(6, 0) & "|" & n3.get_KField(17, 0) & "|" & n3.get_KField(18, 0)
+                            Saber_Fecha_Factura = n3.KField(11, 0) & "|" & n3.KField(6, 0) & "|" & n3.KField(17, 0) & "|" & n3.KField(18, 0)
                         Else
-                            Saber_Fecha_Factura = n3.get_KField(11, 0)
+                            Saber_Fecha_Factura = n3.KField(11, 0)
                         End If
                     Else
                         Saber_Fecha_Factura = ""

@@ -160,16 +160,16 @@ Public Class GridCtrl
                     ' description, while existing ones keep their description.
                     If fDoc.BookMark = 0 Then
                         fDoc.AddNew()
-                        fDoc.set_KField(1, 0, Columna(0))
-                        fDoc.set_KField(2, 0, Columna(1))
+                        fDoc.KField(1, 0) = Columna(0)
+                        fDoc.KField(2, 0) = Columna(1)
                     Else
                         fDoc.Edit()
                     End If
                     For fj = 0 To 11
-                        fDoc.set_KField(3, fj, Columna(3 + fj))
+                        fDoc.KField(3, fj) = Columna(3 + fj)
                     Next
-                    fDoc.set_KField(4, 0, "0")
-                    fDoc.set_KField(5, 0, Analitica)
+                    fDoc.KField(4, 0) = "0"
+                    fDoc.KField(5, 0) = Analitica
                     fDoc.Update()
                 End If
             Next
@@ -245,19 +245,19 @@ Public Class GridCtrl
             Do While Not PreAux.Eof
                 ' Parent rows have their twelve months zeroed so the totals below start fresh.
                 ' Leaf rows (field 4 = "0") are cached from index 1 with their key and months.
-                If PreAux.get_KField(4, 0) <> "0" Then
+                If PreAux.KField(4, 0) <> "0" Then
                     ' Inicializar los valores 
                     PreAux.Edit()
                     For i = 0 To 11
-                        PreAux.set_KField(3, i, "0")
+                        PreAux.KField(3, i) = "0"
                     Next i
                     PreAux.Update()
                 Else
                     numelem += 1
-                    cAcu(numelem) = Trim(PreAux.get_KField(1, 0))
-                    cAcu2(numelem) = (PreAux.get_KField(4, 0))
+                    cAcu(numelem) = Trim(PreAux.KField(1, 0))
+                    cAcu2(numelem) = (PreAux.KField(4, 0))
                     For i = 0 To 11
-                        acum(numelem, i) = PreAux.get_KField(3, i)
+                        acum(numelem, i) = PreAux.KField(3, i)
                     Next
                 End If
                 PreAux.MoveNext(True)
@@ -272,10 +272,10 @@ Public Class GridCtrl
                     If PreAux.BookMark = 0 Then
                         Preanal.SeekKey(cAcu(i).Substring(0, Nivel(j)), 1)
                         PreAux.AddNew()
-                        PreAux.set_KField(1, 0, Preanal.get_KField(1, 0))
-                        PreAux.set_KField(2, 0, Preanal.get_KField(2, 0))
-                        PreAux.set_KField(4, 0, Preanal.get_KField(3, 0))
-                        PreAux.set_KField(5, 0, niv)
+                        PreAux.KField(1, 0) = Preanal.KField(1, 0)
+                        PreAux.KField(2, 0) = Preanal.KField(2, 0)
+                        PreAux.KField(4, 0) = Preanal.KField(3, 0)
+                        PreAux.KField(5, 0) = niv
                         PreAux.Update()
                     End If
                 Next
@@ -290,17 +290,17 @@ Public Class GridCtrl
                 For i = 0 To 11
                     totas(i) = 0
                 Next
-                cbus = Trim(PreAux.get_KField(1, 0))
+                cbus = Trim(PreAux.KField(1, 0))
                 For i = 1 To numelem
                     If Left(cAcu(i), Len(cbus)) = cbus Then
                         For j = 0 To 11
-                            totas(j) = totas(j) + PreAux.get_KField(3, j) + acum(i, j)
+                            totas(j) = totas(j) + PreAux.KField(3, j) + acum(i, j)
                         Next
                     End If
                 Next
                 PreAux.Edit()
                 For j = 0 To 11
-                    PreAux.set_KField(3, j, RoundD(totas(j), 2))
+                    PreAux.KField(3, j) = RoundD(totas(j), 2)
                 Next
                 PreAux.Update()
                 PreAux.MoveNext(True)

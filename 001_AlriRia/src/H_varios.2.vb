@@ -55,7 +55,7 @@ Friend Partial Class H_varios
             End If
             Nsf.MoveNext(True)
         Next
-        Nsf.SeekKey(cuenta, NSFile.SeekEnum.seEQ)
+        Nsf.SeekKey(cuenta, NSFile.SeekEnum.adseekfirsteq)
         If Nsf.BookMark > 0 Then
             Nsf.Edit()
             j = Array.IndexOf(CuentaCosto, cuenta)

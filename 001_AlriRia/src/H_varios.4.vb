@@ -480,7 +480,7 @@ Friend Partial Class H_varios
             Empresa = nsfextra.KField(2, 0)
             Asiento = nsfextra.KField(1, 0)
             nsanali.Filter("ANALITICA  = " & Ta, 0, 2000000000, "", "")
-            nsplc.SeekKey(Empresa, SeekEnum.EQ)
+            nsplc.SeekKey(Empresa, SeekEnum.adseekfirsteq)
             If nsplc.BookMark > 0 Then
                 If nsplc.KField(6, 0) <> "1" Then
                     Sb.Append("Hay apuntes de centros de costes y no es una cuenta de analitica" + vbTab)
@@ -603,7 +603,7 @@ Friend Partial Class H_varios
 #End Region
 
     Public Function TituloPlan(ByVal cuenta As String, ByVal m As Menu, ByVal nsf As NSFile) As String
-        nsf.SeekKey(cuenta, SeekEnum.EQ)
+        nsf.SeekKey(cuenta, SeekEnum.adseekfirsteq)
         If nsf.BookMark > 0 Then Return Trim(nsf.KField(2, 0)) Else Return "Sin Título"
 
     End Function

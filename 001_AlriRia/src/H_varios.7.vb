@@ -39,7 +39,7 @@ Partial Class H_varios
         i = 1
         Do While Not B.Eof
             ReDim Preserve Cuentas(i)
-            Cuentas(i) = Trim(B.KFld(1))
+            Cuentas(i) = Trim(B.KField(1))
             i = i + 1
             B.MoveNext()
         Loop
@@ -56,15 +56,15 @@ Partial Class H_varios
                 MainMenu.SharedSubs.OpenTable(presup, m.Empresa, "presu", DatosDir)
                 MainMenu.SharedSubs.OpenTable(PlanC, m.Empresa, "Planc", DatosDir)
                 Do While Not presup.Eof
-                    If Trim(presup.KFld(1)) <> "" Then
-                        PlanC.Filter("cuenta =" & Trim(presup.KFld(1)))
+                    If Trim(presup.KField(1)) <> "" Then
+                        PlanC.Filter("cuenta =" & Trim(presup.KField(1)))
                         PlanC.MoveNext()
                         If PlanC.RecordCount = 1 Then
-                            IngresoGasto = PlanC.KFld(3).Trim
-                            GrupoIngresoGasto = PlanC.KFld(2).Trim
+                            IngresoGasto = PlanC.KField(3).Trim
+                            GrupoIngresoGasto = PlanC.KField(2).Trim
                             presup.Edit()
-                            presup.KFld(4) = IngresoGasto
-                            presup.KFld(2) = GrupoIngresoGasto
+                            presup.KField(4) = IngresoGasto
+                            presup.KField(2) = GrupoIngresoGasto
                             presup.Update()
                         End If
                     End If
@@ -84,7 +84,7 @@ Partial Class H_varios
 
                 Do While Not c.Eof
                     ReDim Preserve CentrosCostos(i)
-                    CentrosCostos(i) = Trim(c.KFld(1))
+                    CentrosCostos(i) = Trim(c.KField(1))
                     i = i + 1
                     c.MoveNext()
                 Loop
@@ -93,17 +93,17 @@ Partial Class H_varios
                 i = 0
                 Do While Not Presu.Eof
 
-                    Codigo = Trim(Presu.KFld(1))
+                    Codigo = Trim(Presu.KField(1))
 
-                    If Presu.KFld(5) = "0" Then
+                    If Presu.KField(5) = "0" Then
                         ' CUENTA
                         If Array.BinarySearch(Cuentas, Codigo) <= 0 Then
                             i = i + 1
                             s.Append(Codigo & vbTab)
-                            If Trim(Presu.KFld(2)) = "" Then
+                            If Trim(Presu.KField(2)) = "" Then
                                 s.Append("Cuenta Sin Título" & vbTab)
                             Else
-                                s.Append(Trim(Presu.KFld(2)) & vbTab)
+                                s.Append(Trim(Presu.KField(2)) & vbTab)
                             End If
                             s.Append("Plan Contable" & vbTab)
                             If m.GetValue(1) = "1" Then
@@ -121,10 +121,10 @@ Partial Class H_varios
                         If Array.BinarySearch(CentrosCostos, Codigo) <= 0 Then
                             i = i + 1
                             s.Append(Codigo & vbTab)
-                            If Trim(c.KFld(2)) = "" Then
+                            If Trim(c.KField(2)) = "" Then
                                 s.Append("Cuenta Sin Título" & vbTab)
                             Else
-                                s.Append(Trim(c.KFld(2)) & vbTab)
+                                s.Append(Trim(c.KField(2)) & vbTab)
                             End If
                             s.Append("Centrode Costos" & vbTab)
                             If m.GetValue(2) = "1" Then
@@ -271,20 +271,20 @@ Partial Class H_varios
                 MorososEnPlan = 0
                 TotalMoroso = 0
                 For i = 0 To 12
-                    MorososEnPlan += CDbl(.KFld(12 + Importe, i))
-                    MorososEnPlan += CDbl(.KFld(13 + Importe, i))
+                    MorososEnPlan += CDbl(.KField(12 + Importe, i))
+                    MorososEnPlan += CDbl(.KField(13 + Importe, i))
 
                     If i <= nNum Then
-                        TotalMoroso += CDbl(.KFld(12 + Importe, i))
-                        TotalMoroso += CDbl(.KFld(13 + Importe, i))
+                        TotalMoroso += CDbl(.KField(12 + Importe, i))
+                        TotalMoroso += CDbl(.KField(13 + Importe, i))
                     End If
                 Next
                 If MorososEnPlan > 0 And TotalMoroso > 0 Then
                     ' CUENTA MOROSA
 
-                    UltAp = UltApte(.KFld(1), Empresa)
+                    UltAp = UltApte(.KField(1), Empresa)
                     If UltAp = "" Or CFECHA(UltAp) < CFECHA(valor) Then
-                        cSalida.Append(.KFld(1) & vbTab & .KFld(2) & vbTab & MorososEnPlan & vbTab & UltAp & vbCrLf)
+                        cSalida.Append(.KField(1) & vbTab & .KField(2) & vbTab & MorososEnPlan & vbTab & UltAp & vbCrLf)
                         TotalMor += MorososEnPlan
                     End If
                 End If
@@ -320,7 +320,7 @@ Partial Class H_varios
                 End If
             Else
                 .MoveLast()
-                Fecha = .KFld(1)
+                Fecha = .KField(1)
                 .CloseDB()
                 Return Fecha
             End If
@@ -355,22 +355,22 @@ Partial Class H_varios
             Do While Not .Eof
 
                 EsInactivo = New Inactivo
-                EsInactivo = UltApteSinActividad(.KFld(1), Empresa, CDate(valor), EsInactivo)
+                EsInactivo = UltApteSinActividad(.KField(1), Empresa, CDate(valor), EsInactivo)
                 If EsInactivo.SI Then
 
-                    DC.SeekKey(.KFld(1))
+                    DC.SeekKey(.KField(1))
                     If DC.BookMark > 0 Then
-                        P = DC.KFld(10)
-                        C = DC.KFld(7)
+                        P = DC.KField(10)
+                        C = DC.KField(7)
                     Else
                         P = ""
                         C = ""
                     End If
 
                     If EsInactivo.ConMovimientos Then
-                        s.Append(.KFld(1) & vbTab & .KFld(2) & vbTab & C & vbTab & P & vbTab & EsInactivo.PrimeraFecha.ToShortDateString & vbTab & EsInactivo.UltimaFecha.ToShortDateString & vbTab & EsInactivo.Debe & vbCrLf)
+                        s.Append(.KField(1) & vbTab & .KField(2) & vbTab & C & vbTab & P & vbTab & EsInactivo.PrimeraFecha.ToShortDateString & vbTab & EsInactivo.UltimaFecha.ToShortDateString & vbTab & EsInactivo.Debe & vbCrLf)
                     Else
-                        s.Append(.KFld(1) & vbTab & .KFld(2) & vbTab & C & vbTab & P & vbTab & vbTab & vbTab & "0" & vbCrLf)
+                        s.Append(.KField(1) & vbTab & .KField(2) & vbTab & C & vbTab & P & vbTab & vbTab & vbTab & "0" & vbCrLf)
                     End If
                 End If
 
@@ -417,7 +417,7 @@ Partial Class H_varios
             Else
                 EsInactivo.ConMovimientos = True
                 .MoveLast()
-                FechaAux = CDate(.KFld(1))
+                FechaAux = CDate(.KField(1))
                 If FechaAux > FechaLimite Then
                     EsInactivo.SI = False
                     .CloseDB()
@@ -426,14 +426,14 @@ Partial Class H_varios
 
                     .MoveFirst()
                     Do While Not .Eof
-                        FechaAux = CDate(.KFld(1))
+                        FechaAux = CDate(.KField(1))
                         If FechaAux > EsInactivo.UltimaFecha Then EsInactivo.UltimaFecha = FechaAux
                         If FechaAux < EsInactivo.PrimeraFecha Then EsInactivo.PrimeraFecha = FechaAux
-                        TOTAL = .KFld(5)
+                        TOTAL = .KField(5)
                         If TOTAL = "1" Then
-                            EsInactivo.Debe += CDbl(.KFld(6))
+                            EsInactivo.Debe += CDbl(.KField(6))
                         Else
-                            EsInactivo.Haber += CDbl(.KFld(6))
+                            EsInactivo.Haber += CDbl(.KField(6))
                         End If
 
                         .MoveNext()

@@ -315,15 +315,15 @@ Partial Class H_varios
                                                         If HayConexionEmp(NroEmp) Then
                                                             Select Case TipoTotal
                                                                 Case "Planc"
-                                                                    If ProxPer(NroEmp).SeekKey(CodCuenta, NSFileControl4.NSFile.SeekEnum.Equal) > 0 Then
+                                                                    If ProxPer(NroEmp).SeekKey(CodCuenta, NSFileControl4.NSFile.SeekEnum.adseekfirsteq) > 0 Then
                                                                         ValorEvaluado = Trim(ProxPer(NroEmp).KField(2, 0))
                                                                     End If
                                                                 Case "Costo"
-                                                                    If ConCodigosEmp(NroEmp).SeekKey(CodCuenta, NSFileControl4.NSFile.SeekEnum.Equal) > 0 Then
+                                                                    If ConCodigosEmp(NroEmp).SeekKey(CodCuenta, NSFileControl4.NSFile.SeekEnum.adseekfirsteq) > 0 Then
                                                                         ValorEvaluado = Trim(ConCodigosEmp(NroEmp).KField(2, 0))
                                                                     End If
                                                                 Case "Presu"
-                                                                    If ConCodigosPre(NroEmp).SeekKey(CodCuenta, NSFileControl4.NSFile.SeekEnum.Equal) > 0 Then
+                                                                    If ConCodigosPre(NroEmp).SeekKey(CodCuenta, NSFileControl4.NSFile.SeekEnum.adseekfirsteq) > 0 Then
                                                                         ValorEvaluado = Trim(ConCodigosPre(NroEmp).KField(2, 0))
                                                                     End If
                                                             End Select
@@ -351,15 +351,15 @@ Partial Class H_varios
                                                             If HayConexionEmp(NroEmp) Then
                                                                 Select Case TipoTotal
                                                                     Case "Planc"
-                                                                        If ProxPer(NroEmp).SeekKey(CodCuenta, NSFileControl4.NSFile.SeekEnum.Equal) > 0 Then
+                                                                        If ProxPer(NroEmp).SeekKey(CodCuenta, NSFileControl4.NSFile.SeekEnum.adseekfirsteq) > 0 Then
                                                                             ValorEvaluado = Trim(ProxPer(NroEmp).KField(2, 0))
                                                                         End If
                                                                     Case "Costo"
-                                                                        If ConCodigosEmp(NroEmp).SeekKey(CodCuenta, NSFileControl4.NSFile.SeekEnum.Equal) > 0 Then
+                                                                        If ConCodigosEmp(NroEmp).SeekKey(CodCuenta, NSFileControl4.NSFile.SeekEnum.adseekfirsteq) > 0 Then
                                                                             ValorEvaluado = Trim(ConCodigosEmp(NroEmp).KField(2, 0))
                                                                         End If
                                                                     Case "Presu"
-                                                                        If ConCodigosPre(NroEmp).SeekKey(CodCuenta, NSFileControl4.NSFile.SeekEnum.Equal) > 0 Then
+                                                                        If ConCodigosPre(NroEmp).SeekKey(CodCuenta, NSFileControl4.NSFile.SeekEnum.adseekfirsteq) > 0 Then
                                                                             ValorEvaluado = Trim(ConCodigosPre(NroEmp).KField(2, 0))
                                                                         End If
                                                                 End Select

@@ -21,25 +21,6 @@ Partial Friend Class H_varios
 	Public User As String
 	Public ERRData As String
 	
-	Structure Arreglo_Analitica
-		Dim cdg As String
-		Dim TipoDato As String
-		Dim codigo1 As String
-		Dim IdAdmin As String
-	End Structure
-	
-	Structure Arreglo_Planc
-		Dim cdg As String
-		Dim TipoDato As String
-		Dim Tipo As String
-	End Structure
-	
-	Structure Arreglo_Extra
-		Dim cdg As String
-		Dim TipoDato As String
-		Dim codigo1 As String
-		Dim IdAdmin As String
-	End Structure
     Private ArrayAnalitica() As Arreglo_Analitica
     Private ArrayPlanc() As Arreglo_Planc
     Private ArrayExtra() As Arreglo_Extra

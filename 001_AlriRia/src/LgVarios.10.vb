@@ -183,7 +183,7 @@ Partial Module LgVarios
             With NSF
                 While .Eof = False
                     CODIGO = .KField(1).Trim
-                    NSF_PLAN.SeekKey(CODIGO, NSFile.SeekEnum.Equal)
+                    NSF_PLAN.SeekKey(CODIGO, NSFile.SeekEnum.adseekfirsteq)
                     ' A BookMark of 0 after SeekKey means no account matched, so a new Planc
                     ' record is added.
                     If NSF_PLAN.BookMark = 0 Then

@@ -173,21 +173,21 @@ Partial Module LgVarios
             midbreader.Filter("cuenta =" & Trim(cuenta), , , , )
             midbreader.MoveFirst()
             If midbreader.RecordCount > 0 Then
-                elnif = Trim(midbreader.get_KField(14))
-                Elnombre = Trim(midbreader.get_KField(2))
+                elnif = Trim(midbreader.KField(14))
+                Elnombre = Trim(midbreader.KField(2))
                 ' A flag counts as set when the field holds anything besides spaces and NUL
                 ' padding.
-                If Trim(Replace(midbreader.get_KField(26), Chr(0), "")) = "" Then
+                If Trim(Replace(midbreader.KField(26), Chr(0), "")) = "" Then
                     CRITERIOCAJA = 0
                 Else
                     CRITERIOCAJA = 1
                 End If
-                If Trim(Replace(midbreader.get_KField(6), Chr(0), "")) = "" Then
+                If Trim(Replace(midbreader.KField(6), Chr(0), "")) = "" Then
                     marcadoanalitica = 0
                 Else
                     marcadoanalitica = 1
                 End If
-                If Trim(Replace(midbreader.get_KField(28), Chr(0), "")) = "" Then
+                If Trim(Replace(midbreader.KField(28), Chr(0), "")) = "" Then
                     Escontado = 0
                 Else
                     Escontado = 1
@@ -233,19 +233,19 @@ Partial Module LgVarios
                 Datgl2.Filter("NIF=" & Trim(NIF), , , , )
                 Datgl2.MoveFirst()
                 If Datgl2.RecordCount <> 0 Then
-                    NombreCliente = Trim(UCase(Trim(Datgl2.get_KField(27)) & " " & (Trim(Datgl2.get_KField(2)))))
+                    NombreCliente = Trim(UCase(Trim(Datgl2.KField(27)) & " " & (Trim(Datgl2.KField(2)))))
                     ' The alternative name field is only read when the table has enough fields to
                     ' hold it. When present and non-blank, it replaces the composed name.
                     If Datgl2.FieldCount >= 82 Then
-                        If Trim(Datgl2.get_KField(82)) <> "" Then
-                            NombreCliente = Trim(Datgl2.get_KField(82))
+                        If Trim(Datgl2.KField(82)) <> "" Then
+                            NombreCliente = Trim(Datgl2.KField(82))
                         End If
                     End If
                     'EN GLOBAL SE GRABAN LOS DATOS DE LA DIRECCION EN MAYUSCULAS
-                    Ladireccion = UCase(Trim(Datgl2.get_KField(28)) & " " & Trim(Datgl2.get_KField(4)) & " " & Trim(Datgl2.get_KField(29)))
-                    LaPoblacion = UCase(Trim(Datgl2.get_KField(6)))
-                    ElCp = Trim(Datgl2.get_KField(5))
-                    ElPais = UCase(Trim(Datgl2.get_KField(15)))
+                    Ladireccion = UCase(Trim(Datgl2.KField(28)) & " " & Trim(Datgl2.KField(4)) & " " & Trim(Datgl2.KField(29)))
+                    LaPoblacion = UCase(Trim(Datgl2.KField(6)))
+                    ElCp = Trim(Datgl2.KField(5))
+                    ElPais = UCase(Trim(Datgl2.KField(15)))
                     If Trim(ElPais) = "" Then ElPais = "Es-España"
                     ' Blank, numeric 34 or 1, and one-character country values are all normalised
                     ' to "Es-España".
@@ -255,9 +255,9 @@ Partial Module LgVarios
                     If Len(ElPais) = 1 Then
                         ElPais = "Es-España"
                     End If
-                    ElTelefono = Trim(Datgl2.get_KField(10))
-                    Tipoidentif = Trim(Datgl2.get_KField(77))
-                    If Val(Datgl2.get_KField(26)) = 1 Then
+                    ElTelefono = Trim(Datgl2.KField(10))
+                    Tipoidentif = Trim(Datgl2.KField(77))
+                    If Val(Datgl2.KField(26)) = 1 Then
                         TieneCriterioCaja = True
                     Else
                         TieneCriterioCaja = False
@@ -355,7 +355,7 @@ Partial Module LgVarios
                 .Filter("FECHA CONTABLE =" & Fechacontable & " and ASIENTO (DOC) CONTABLE =" & Asientocontable, , 2000000000, , )
                 .MoveFirst()
                 If .RecordCount <> 0 Then
-                    Return .get_KField(Campo)
+                    Return .KField(Campo)
                 End If
             End With
 

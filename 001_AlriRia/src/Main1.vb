@@ -246,8 +246,6 @@ Module Main1
                     Case NSVars.NSShort
                         BW.Write(CShort(Valor))
 
-                    Case NSVars.TextoSP, NSVars.ArrayString
-
                 End Select
                 FS.Close()
             End If
@@ -622,8 +620,6 @@ Module Main1
                         Resp = CStr(BR.ReadInt16)
 
                     Case NSVars.NSShort
-
-                    Case NSVars.TextoSP, NSVars.ArrayString
 
                 End Select
             End If
@@ -1107,7 +1103,7 @@ Module Main1
         OpenTable(Plan, Empresa, "PLANC", DatosDir)
         If Config.CodigoAutomatico = 1 Then
             Resp = (GrupoInmov & "9999999").Substring(0, DigitosAlmacenaje)
-            Inmo3.SeekKey(Resp, NSFiles.NSFile.SeekEnum.seekLE)
+            Inmo3.SeekKey(Resp, NSFiles.NSFile.SeekEnum.adSeekBeforeEQ)
             Inmo3.MovePrevious()
             If Inmo3.BookMark = 0 Then
                 Codigo = GrupoInmov & Right("0000001", DigitosAlmacenaje - Config.DigitosSubtotal)
@@ -1220,7 +1216,7 @@ Module Main1
         End If
 
         CtaActivo = (GrupoContable & "9999999999").Substring(0, MaxAux)
-        Plan.SeekKey(CtaActivo, NSFiles.NSFile.SeekEnum.seekGT)
+        Plan.SeekKey(CtaActivo, NSFiles.NSFile.SeekEnum.adSeekAfter)
         Dim Resp As String
         If Plan.BookMark = 0 Then
             Return GrupoContable & Right("0000001", MaxAux - Len(GrupoContable))

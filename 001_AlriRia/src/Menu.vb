@@ -148,7 +148,7 @@ Imports System.Web
 
         ' Recupera el número de opcion checked.
         For N = 0 To Items.Count - 1
-            If Items(N).Tipo = AlriRia.nsenums.NSVars.Option Then
+            If Items(N).Tipo = AlriRia.nsenums.NSVars.Opcion Then
                 recNumber = recNumber + 1
                 If Items(N).Value = "True" Or Items(N).Value = "1" Then Return recNumber
             End If

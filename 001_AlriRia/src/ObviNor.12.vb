@@ -521,31 +521,31 @@ Partial Class ObviNor
                                     End If
                                     If TTpagosCobros.RecordCount <> 0 Then
                                         While TTpagosCobros.Eof = False
-                                            If IsDate(TTpagosCobros.get_KField(26, 0)) And InStr("VWXY", TTpagosCobros.get_KField(10, 0).ToUpper) <> 0 Then
+                                            If IsDate(TTpagosCobros.KField(26, 0)) And InStr("VWXY", TTpagosCobros.KField(10, 0).ToUpper) <> 0 Then
                                                 If Trim(FechaContableVto) = "" Then
-                                                    FechaContableVto = TTpagosCobros.get_KField(11, 0)
+                                                    FechaContableVto = TTpagosCobros.KField(11, 0)
                                                 End If
-                                                If CDate(TTpagosCobros.get_KField(11, 0)) = CDate(FechaContableVto) Then
-                                                    BaseParcialAcumulado = BaseParcialAcumulado + TTpagosCobros.get_KField(31, 0)
-                                                    TotalAcumulado = TotalAcumulado + TTpagosCobros.get_KField(17, 0)
+                                                If CDate(TTpagosCobros.KField(11, 0)) = CDate(FechaContableVto) Then
+                                                    BaseParcialAcumulado = BaseParcialAcumulado + TTpagosCobros.KField(31, 0)
+                                                    TotalAcumulado = TotalAcumulado + TTpagosCobros.KField(17, 0)
                                                 End If
                                             Else
-                                                BaseTotal = BaseTotal + TTpagosCobros.get_KField(15, 0)
-                                                CuotaAcumulada = CuotaAcumulada + TTpagosCobros.get_KField(6, 0)
-                                                If TTpagosCobros.get_KField(31, 0) = 0 Then
-                                                    CS_Contable_RESTO = CS_Contable_RESTO + TTpagosCobros.get_KField(15, 0) - TTpagosCobros.get_KField(29, 0)
+                                                BaseTotal = BaseTotal + TTpagosCobros.KField(15, 0)
+                                                CuotaAcumulada = CuotaAcumulada + TTpagosCobros.KField(6, 0)
+                                                If TTpagosCobros.KField(31, 0) = 0 Then
+                                                    CS_Contable_RESTO = CS_Contable_RESTO + TTpagosCobros.KField(15, 0) - TTpagosCobros.KField(29, 0)
                                                 Else
-                                                    CS_Contable_RESTO = CS_Contable_RESTO + TTpagosCobros.get_KField(31, 0)
+                                                    CS_Contable_RESTO = CS_Contable_RESTO + TTpagosCobros.KField(31, 0)
                                                 End If
 
-                                                TotalParcial = TotalParcial + TTpagosCobros.get_KField(17, 0)
+                                                TotalParcial = TotalParcial + TTpagosCobros.KField(17, 0)
                                                 If Trim(FechaContableVto) = "" Then
-                                                    FechaContableVto = TTpagosCobros.get_KField(11, 0)
+                                                    FechaContableVto = TTpagosCobros.KField(11, 0)
                                                 End If
-                                                IVA_Contrapartida = TTpagosCobros.get_KField(10, 0)
-                                                If TTpagosCobros.get_KField(29, 0) <> 0 Then
-                                                    BaseLiquidacion = TTpagosCobros.get_KField(29, 0)
-                                                    CuotaLiquidacion = TTpagosCobros.get_KField(6, 0)
+                                                IVA_Contrapartida = TTpagosCobros.KField(10, 0)
+                                                If TTpagosCobros.KField(29, 0) <> 0 Then
+                                                    BaseLiquidacion = TTpagosCobros.KField(29, 0)
+                                                    CuotaLiquidacion = TTpagosCobros.KField(6, 0)
                                                 End If
                                             End If
                                             TTpagosCobros.MoveNext(True)
@@ -579,9 +579,9 @@ Partial Class ObviNor
                                         While TTpagosCobros.Eof = False
                                             NFPago.AddNew()
                                             For AtIndex = 1 To 32
-                                                NFPago.set_Fields(AtIndex, TTpagosCobros.get_Fields(AtIndex).Trim)
+                                                NFPago.Fields(AtIndex) = TTpagosCobros.Fields(AtIndex).Trim
                                             Next
-                                            NFPago.set_KField(11, 0, FechaCobro)
+                                            NFPago.KField(11, 0) = FechaCobro
 
                                             If CS_Contable_RESTO = 0 Then
                                                 CS_Contable_RESTO = BaseTotal
@@ -590,103 +590,103 @@ Partial Class ObviNor
                                             Dim Iva_comprobacion As Double
                                             If FacturaCobroPagoPAID Then
                                                 'para el ultimo cobro/pago
-                                                NFIvaCriterioCaja.Filter("CLIENTE/PROVEEDOR = " & CuentaCobroPago & " and factura No. =" & FacturaCobroPago & " and TIPO IVA/IGIC =" & TTpagosCobros.get_KField(7, 0), 0, 2000000000, "", "")
+                                                NFIvaCriterioCaja.Filter("CLIENTE/PROVEEDOR = " & CuentaCobroPago & " and factura No. =" & FacturaCobroPago & " and TIPO IVA/IGIC =" & TTpagosCobros.KField(7, 0), 0, 2000000000, "", "")
                                                 NFIvaCriterioCaja.MoveFirst()
                                                 Dim COLIQUIDACION As Double = 0
                                                 Dim CGLIQUIDACION As Double = 0
                                                 Dim CRLIQUIDACION As Double = 0
                                                 Dim CLIQUIDACION As Double = 0
                                                 While NFIvaCriterioCaja.Eof = False
-                                                    If IsDate(NFIvaCriterioCaja.get_KField(26, 0)) Then
-                                                        If CDate(NFIvaCriterioCaja.get_KField(11, 0)) = CDate(FechaCobro) Then
-                                                            COLIQUIDACION = COLIQUIDACION - Main1.RoundD(NFIvaCriterioCaja.get_KField(6, 0), 2)
-                                                            CGLIQUIDACION = CGLIQUIDACION - Main1.RoundD(NFIvaCriterioCaja.get_KField(17, 0), 2)
-                                                            CRLIQUIDACION = CRLIQUIDACION - Main1.RoundD(NFIvaCriterioCaja.get_KField(15, 0), 2)
-                                                            CLIQUIDACION = CLIQUIDACION - Main1.RoundD(NFIvaCriterioCaja.get_KField(31, 0), 2)
+                                                    If IsDate(NFIvaCriterioCaja.KField(26, 0)) Then
+                                                        If CDate(NFIvaCriterioCaja.KField(11, 0)) = CDate(FechaCobro) Then
+                                                            COLIQUIDACION = COLIQUIDACION - Main1.RoundD(NFIvaCriterioCaja.KField(6, 0), 2)
+                                                            CGLIQUIDACION = CGLIQUIDACION - Main1.RoundD(NFIvaCriterioCaja.KField(17, 0), 2)
+                                                            CRLIQUIDACION = CRLIQUIDACION - Main1.RoundD(NFIvaCriterioCaja.KField(15, 0), 2)
+                                                            CLIQUIDACION = CLIQUIDACION - Main1.RoundD(NFIvaCriterioCaja.KField(31, 0), 2)
                                                         End If
                                                     Else
-                                                        If CDate(NFIvaCriterioCaja.get_KField(11, 0)) = CDate(FechaCobro) Then
-                                                            COLIQUIDACION = COLIQUIDACION + Main1.RoundD(NFIvaCriterioCaja.get_KField(6, 0), 2)
-                                                            CGLIQUIDACION = CGLIQUIDACION + Main1.RoundD(NFIvaCriterioCaja.get_KField(17, 0), 2)
-                                                            CRLIQUIDACION = CRLIQUIDACION + Main1.RoundD(NFIvaCriterioCaja.get_KField(15, 0), 2)
-                                                            CLIQUIDACION = CLIQUIDACION + Main1.RoundD(NFIvaCriterioCaja.get_KField(31, 0), 2)
+                                                        If CDate(NFIvaCriterioCaja.KField(11, 0)) = CDate(FechaCobro) Then
+                                                            COLIQUIDACION = COLIQUIDACION + Main1.RoundD(NFIvaCriterioCaja.KField(6, 0), 2)
+                                                            CGLIQUIDACION = CGLIQUIDACION + Main1.RoundD(NFIvaCriterioCaja.KField(17, 0), 2)
+                                                            CRLIQUIDACION = CRLIQUIDACION + Main1.RoundD(NFIvaCriterioCaja.KField(15, 0), 2)
+                                                            CLIQUIDACION = CLIQUIDACION + Main1.RoundD(NFIvaCriterioCaja.KField(31, 0), 2)
                                                         End If
 
                                                     End If
 
                                                     NFIvaCriterioCaja.MoveNext(True)
                                                 End While
-                                                NFPago.set_KField(6, 0, Main1.RoundD(COLIQUIDACION, 2).ToString)
-                                                NFPago.set_KField(15, 0, Main1.RoundD(CRLIQUIDACION, 2).ToString)
-                                                NFPago.set_KField(17, 0, Main1.RoundD(CGLIQUIDACION, 2).ToString)
+                                                NFPago.KField(6, 0) = Main1.RoundD(COLIQUIDACION, 2).ToString
+                                                NFPago.KField(15, 0) = Main1.RoundD(CRLIQUIDACION, 2).ToString
+                                                NFPago.KField(17, 0) = Main1.RoundD(CGLIQUIDACION, 2).ToString
                                                 If CLIQUIDACION = 0 Then
                                                     CLIQUIDACION = CRLIQUIDACION
                                                 End If
-                                                NFPago.set_KField(31, 0, Main1.RoundD(CLIQUIDACION, 2).ToString)
+                                                NFPago.KField(31, 0) = Main1.RoundD(CLIQUIDACION, 2).ToString
 
 
                                             Else
                                                 'calcular los cobros/pagos por porcentajes
 
                                                 ImportePorcentajeLiquidacion = ImporteCobro / CS_Contable_RESTO
-                                                BaseParcial = TTpagosCobros.get_KField(6, 0) * ImportePorcentajeLiquidacion
-                                                NFPago.set_KField(6, 0, Main1.RoundD(BaseParcial, 2).ToString)
-                                                TotalParcial = NFPago.get_KField(6, 0) * ((CDbl(TTpagosCobros.get_KField(13, 0)) + CDbl(TTpagosCobros.get_KField(14, 0))) * 0.01 + 1)
-                                                NFPago.set_KField(15, 0, Main1.RoundD(TotalParcial, 2).ToString)
-                                                CuotaParcial = NFPago.get_KField(15, 0) - NFPago.get_KField(6, 0)
-                                                NFPago.set_KField(17, 0, Main1.RoundD(CuotaParcial, 2).ToString)
+                                                BaseParcial = TTpagosCobros.KField(6, 0) * ImportePorcentajeLiquidacion
+                                                NFPago.KField(6, 0) = Main1.RoundD(BaseParcial, 2).ToString
+                                                TotalParcial = NFPago.KField(6, 0) * ((CDbl(TTpagosCobros.KField(13, 0)) + CDbl(TTpagosCobros.KField(14, 0))) * 0.01 + 1)
+                                                NFPago.KField(15, 0) = Main1.RoundD(TotalParcial, 2).ToString
+                                                CuotaParcial = NFPago.KField(15, 0) - NFPago.KField(6, 0)
+                                                NFPago.KField(17, 0) = Main1.RoundD(CuotaParcial, 2).ToString
 
-                                                NFPago.set_KField(15, 0, Main1.RoundD(NFPago.get_KField(15, 0), 2).ToString)
+                                                NFPago.KField(15, 0) = Main1.RoundD(NFPago.KField(15, 0), 2).ToString
 
-                                                NFPago.set_KField(17, 0, Main1.RoundD(CuotaParcial, 2).ToString)
-                                                If TTpagosCobros.get_KField(31, 0) <> 0 Then
-                                                    NFPago.set_KField(31, 0, (TTpagosCobros.get_KField(31, 0) * ImportePorcentajeLiquidacion).ToString)
+                                                NFPago.KField(17, 0) = Main1.RoundD(CuotaParcial, 2).ToString
+                                                If TTpagosCobros.KField(31, 0) <> 0 Then
+                                                    NFPago.KField(31, 0) = (TTpagosCobros.KField(31, 0) * ImportePorcentajeLiquidacion).ToString
                                                 Else
-                                                    NFPago.set_KField(31, 0, (TTpagosCobros.get_KField(15, 0) * ImportePorcentajeLiquidacion).ToString)
+                                                    NFPago.KField(31, 0) = (TTpagosCobros.KField(15, 0) * ImportePorcentajeLiquidacion).ToString
 
                                                 End If
-                                                If CDbl(NFPago.get_KField(15, 0)) <> CDbl(NFPago.get_KField(31, 0)) Then
-                                                    Iva_comprobacion = NFPago.get_KField(31, 0) - NFPago.get_KField(15, 0)
+                                                If CDbl(NFPago.KField(15, 0)) <> CDbl(NFPago.KField(31, 0)) Then
+                                                    Iva_comprobacion = NFPago.KField(31, 0) - NFPago.KField(15, 0)
                                                     Iva_comprobacion = Main1.RoundD(Iva_comprobacion, 2)
-                                                    NFPago.set_KField(15, 0, NFPago.get_KField(31, 0))
-                                                    NFPago.set_KField(17, 0, (CDbl(NFPago.get_KField(17, 0)) + Iva_comprobacion).ToString)
+                                                    NFPago.KField(15, 0) = NFPago.KField(31, 0)
+                                                    NFPago.KField(17, 0) = (CDbl(NFPago.KField(17, 0)) + Iva_comprobacion).ToString
                                                 End If
 
                                             End If
 
-                                            NFPago.set_KField(21, 0, FechaPago)
-                                            NFPago.set_KField(8, 0, CadenaRetorno)
-                                            NFPago.set_KField(10, 0, Mid("VWXYWVYX", InStr("SRTCFGKL", TTpagosCobros.get_KField(10, 0), CompareMethod.Binary), 1))
-                                            NFPago.set_KField(12, 0, MainMenu.SharedSubs.GetOrden(EmpresaName, NFPago.get_KField(10, 0), DatosDir("")))
-                                            If Trim(TTpagosCobros.get_KField(22, 0)) = "" Then
-                                                NFPago.set_KField(22, 0, Trim(FacturaCobroPago))
+                                            NFPago.KField(21, 0) = FechaPago
+                                            NFPago.KField(8, 0) = CadenaRetorno
+                                            NFPago.KField(10, 0) = Mid("VWXYWVYX", InStr("SRTCFGKL", TTpagosCobros.KField(10, 0), CompareMethod.Binary), 1)
+                                            NFPago.KField(12, 0) = MainMenu.SharedSubs.GetOrden(EmpresaName, NFPago.KField(10, 0), DatosDir(""))
+                                            If Trim(TTpagosCobros.KField(22, 0)) = "" Then
+                                                NFPago.KField(22, 0) = Trim(FacturaCobroPago)
                                             Else
-                                                NFPago.set_KField(22, 0, Trim(TTpagosCobros.get_KField(22, 0)))
+                                                NFPago.KField(22, 0) = Trim(TTpagosCobros.KField(22, 0))
                                             End If
 
                                             If Val(Mid(ClaveOperacion, 1, 1)) = 0 Then
-                                                NFPago.set_KField(25, 0, "Z")
+                                                NFPago.KField(25, 0) = "Z"
                                             Else
-                                                NFPago.set_KField(25, 0, ClaveOperacion)
+                                                NFPago.KField(25, 0) = ClaveOperacion
                                             End If
-                                            NFPago.set_KField(26, 0, FechaPago)
+                                            NFPago.KField(26, 0) = FechaPago
 
                                             If Len(Trim(MedioPago)) > 1 Then
                                                 MedioPago = Mid(MedioPago, 1, 1)
                                             End If
                                             Select Case MedioPago
                                                 Case "0"
-                                                    NFPago.set_KField(27, 0, "C")
+                                                    NFPago.KField(27, 0) = "C"
                                                 Case "1"
-                                                    NFPago.set_KField(27, 0, "T")
+                                                    NFPago.KField(27, 0) = "T"
                                                 Case "2", "3"
-                                                    NFPago.set_KField(27, 0, "O")
+                                                    NFPago.KField(27, 0) = "O"
                                                 Case "4"
-                                                    NFPago.set_KField(27, 0, "N")
+                                                    NFPago.KField(27, 0) = "N"
                                                 Case "5"
-                                                    NFPago.set_KField(27, 0, "D")
+                                                    NFPago.KField(27, 0) = "D"
                                             End Select
-                                            NFPago.set_KField(28, 0, DescripcionMedioPago)
+                                            NFPago.KField(28, 0) = DescripcionMedioPago
                                             NFPago.Update()
                                             TTpagosCobros.MoveNext(True)
                                         End While

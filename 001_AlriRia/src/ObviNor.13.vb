@@ -206,7 +206,7 @@ Partial Class ObviNor
         Cta = Trim(Left$(m.Caption, InStr(m.Caption, " ")))
         Titulo = m.GetValue("Nuevo Titulo")
         C = ""
-        NSF.SeekKey(Cta, NSFile.SeekEnum.Equal)
+        NSF.SeekKey(Cta, NSFile.SeekEnum.adseekfirsteq)
         If NSF.BookMark = 0 Then
             C = "La cuenta " & Cta & " no existe"
         Else

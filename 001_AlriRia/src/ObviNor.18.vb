@@ -44,7 +44,7 @@ Partial Friend Class ObviNor
                 Loop Until DCTA = ""
             Else
                 .Index = 1
-                .SeekKey(Año, NSFile.SeekEnum.EQNext)
+                .SeekKey(Año, NSFile.SeekEnum.adSeekAfterEQ)
                 If .BookMark = 0 Then .MovePrevious()
                 Do
                     If DCTA <> .KField(3) Then
@@ -69,7 +69,7 @@ Partial Friend Class ObviNor
                 .CloseDB()
                 Return "MSGNo hay apuntes contables"
             Else
-                .SeekKey(New String() {DHasta, DXHasta}, NSFile.SeekEnum.EQNext)
+                .SeekKey(New String() {DHasta, DXHasta}, NSFile.SeekEnum.adSeekAfterEQ)
                 Dim Contar As Integer = 0
                 Do Until .Eof
                     If .BookMark > 0 Then BK.Add(.BookMark)
@@ -255,7 +255,7 @@ Partial Friend Class ObviNor
             End If
             O.Index = 1
         End If
-        O.SeekKey(seek, NSFile.SeekEnum.GENext)
+        O.SeekKey(seek, NSFile.SeekEnum.adSeekAfterEQ)
 
         Dim PreMas As String = ""
         Dim Barra As String = ""
@@ -338,7 +338,7 @@ Partial Friend Class ObviNor
                 TotFra = TotFra + 1
                 Apte = Apte + 1
                 Ctas = O.KField(2)
-                Plan.SeekKey(Ctas, NSFile.SeekEnum.EQNext)
+                Plan.SeekKey(Ctas, NSFile.SeekEnum.adSeekAfterEQ)
 
                 If Plan.BookMark <> 0 Then
                     If ordenalf And ConClase Then

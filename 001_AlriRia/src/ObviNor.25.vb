@@ -49,10 +49,10 @@ Partial Class ObviNor
                 .MoveFirst()
 
                 Do While Not .Eof
-                    Tipo = .get_KField(10, 0)
+                    Tipo = .KField(10, 0)
                     Select Case Tipo
                         Case "S", "R", "T", "C", "F", "G", "L", "K"
-                            Documento = .get_KField(5, 0).Trim.Replace("=", " ") & "|" & .get_KField(11, 0).Trim & vbTab
+                            Documento = .KField(5, 0).Trim.Replace("=", " ") & "|" & .KField(11, 0).Trim & vbTab
                             If InStr(Contenido.ToString, Documento) = 0 Then Contenido.Append(Documento)
                     End Select
                     .MoveNext(True)
@@ -65,10 +65,10 @@ Partial Class ObviNor
                 .MoveFirst()
 
                 Do While Not .Eof
-                    Var2 = .get_KField(10, 0)
+                    Var2 = .KField(10, 0)
                     Select Case Var2
                         Case "S", "R", "T", "C", "F", "G", "L", "K"
-                            Documento = .get_KField(5, 0).Trim.Replace("=", " ") & "|" & .get_KField(11, 0).Trim & vbTab
+                            Documento = .KField(5, 0).Trim.Replace("=", " ") & "|" & .KField(11, 0).Trim & vbTab
                             If InStr(Contenido.ToString, Documento) = 0 Then Contenido.Append(Documento)
                     End Select
                     .MoveNext(True)
@@ -88,10 +88,10 @@ Partial Class ObviNor
                     Saldo = 0
                     Importe = 0
                     Do While Not Tabla1.Bof
-                        Importe = Tabla1.get_KField(31, 0)
-                        If Importe = 0 Then Importe = CDbl(Tabla1.get_KField(15, 0)) - CDbl(Tabla1.get_KField(29, 0))
-                        If Importe = 0 Then Importe = CDbl(Tabla1.get_KField(15, 0))
-                        Tipo = Tabla1.get_KField(10, 0)
+                        Importe = Tabla1.KField(31, 0)
+                        If Importe = 0 Then Importe = CDbl(Tabla1.KField(15, 0)) - CDbl(Tabla1.KField(29, 0))
+                        If Importe = 0 Then Importe = CDbl(Tabla1.KField(15, 0))
+                        Tipo = Tabla1.KField(10, 0)
                         Select Case Tipo
                             Case "S", "R", "T", "C", "F", "G", "L", "K"
                                 Saldo += Importe
@@ -105,10 +105,10 @@ Partial Class ObviNor
                     TablaA.Sort("FECHA CONTABLE")
                     TablaA.MoveLast()
                     Do While Not TablaA.Bof
-                        Importe = TablaA.get_KField(31, 0)
-                        If Importe = 0 Then Importe = CDbl(TablaA.get_KField(15, 0)) - CDbl(TablaA.get_KField(29, 0))
-                        If Importe = 0 Then Importe = CDbl(TablaA.get_KField(15, 0))
-                        Var2 = TablaA.get_KField(10, 0)
+                        Importe = TablaA.KField(31, 0)
+                        If Importe = 0 Then Importe = CDbl(TablaA.KField(15, 0)) - CDbl(TablaA.KField(29, 0))
+                        If Importe = 0 Then Importe = CDbl(TablaA.KField(15, 0))
+                        Var2 = TablaA.KField(10, 0)
                         Select Case Var2
                             Case "S", "R", "T", "C", "F", "G", "L", "K"
                                 Saldo += Importe
@@ -154,9 +154,9 @@ Partial Class ObviNor
             .MoveFirst()
             Fecha = ""
             Do While Not .Eof
-                If Fecha <> .get_KField(1, 0) Then
-                    GetFechas &= .get_KField(1, 0) & vbTab
-                    Fecha = .get_KField(1, 0)
+                If Fecha <> .KField(1, 0) Then
+                    GetFechas &= .KField(1, 0) & vbTab
+                    Fecha = .KField(1, 0)
                 End If
                 .MoveNext(True)
             Loop
@@ -172,7 +172,7 @@ Partial Class ObviNor
             .Filter("GUID=" & Vars(1))
             .MoveFirst()
             Do While Not .Eof
-                GetAsientos &= .get_KField(1, 0) & vbTab
+                GetAsientos &= .KField(1, 0) & vbTab
                 .MoveNext(True)
             Loop
             .CloseDB()
@@ -213,7 +213,7 @@ Partial Class ObviNor
             .Index = 1
             .SeekKey(Vars(1))
             If .BookMark > 0 Then
-                GetGUID = .get_KField(2, 0)
+                GetGUID = .KField(2, 0)
             Else
                 GetGUID = ""
             End If
@@ -236,9 +236,9 @@ Partial Class ObviNor
                         .Edit()
                     Else
                         .AddNew()
-                        .set_KField(1, 0, Vars(1))
+                        .KField(1, 0) = Vars(1)
                     End If
-                    .set_KField(2, 0, Vars(2))
+                    .KField(2, 0) = Vars(2)
                     .Update()
                 End If
                 .CloseDB()

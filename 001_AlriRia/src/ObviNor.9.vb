@@ -428,7 +428,7 @@ Partial Class ObviNor
             Case "PROXIMO"
                 Extra.Index = 1
                 Kseek(0) = Fecha : Kseek(1) = Asiento
-                Extra.SeekKey(Kseek, NSFile.SeekEnum.Mayor)
+                Extra.SeekKey(Kseek, NSFile.SeekEnum.adSeekAfter)
                 Extra.MoveNext(True)
                 If Extra.BookMark > 0 Then
                     Fecha = Extra.KField(1, 0)

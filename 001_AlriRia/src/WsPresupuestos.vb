@@ -69,7 +69,7 @@ Public Class WsPresupuestos
             Try
                 .OpenFile(Presu1, System.Reflection.Assembly.GetExecutingAssembly())
                 .MoveFirst()
-                .SeekKey(ParDatos(0), NSFile.SeekEnum.SeekFirstEQ)
+                .SeekKey(ParDatos(0), NSFile.SeekEnum.adseekfirsteq)
                 If Not .BookMark > 0 Then
                     .AddNew()
                     .KField(1, 0) = ParDatos(0)
@@ -389,7 +389,7 @@ Public Class WsPresupuestos
                             End If
                         Next
                     End If
-                    Plan1.SeekKey(Cuenta, NSFile.SeekEnum.SeekFirstEQ)
+                    Plan1.SeekKey(Cuenta, NSFile.SeekEnum.adseekfirsteq)
                     If Plan1.BookMark > 0 Then
                         Varios1.GetDHS(Plan1, DesdeP, HastaP, Dif, Apertura)
                         CuerpoR = RoundD(Dif(0) + Dif(1), 2)
@@ -748,7 +748,7 @@ Public Class WsPresupuestos
                     TotalMeses = 0
                     StrBuilder.Append(Presu1.KField(1, 0) & vbTab & Presu1.KField(2, 0))
                     obras.Append(Presu1.KField(1, 0) & "~" & Presu1.KField(2, 0))
-                    Presu2.SeekKey(Presu1.KField(1, 0), NSFile.SeekEnum.SeekFirstEQ)
+                    Presu2.SeekKey(Presu1.KField(1, 0), NSFile.SeekEnum.adseekfirsteq)
                     If Presu2.BookMark > 0 Then
                         'Recorro las columnas
                         For mes = 0 To 11

@@ -39,7 +39,7 @@ Partial Friend Class ObviNor
         If UBound(p) > 1 Then Tabla = p(2)
         Dim fp As New NSFile("", "", False)
         OpenTable(fp, Empresa, Tabla)
-        fp.SeekKey(Cta, NSFile.SeekEnum.seekEQ)
+        fp.SeekKey(Cta, NSFile.SeekEnum.adseekfirsteq)
         If fp.BookMark > 0 Then
             fp.Edit()
             fp.KField(2) = NombreCuenta

@@ -191,7 +191,7 @@ Namespace MainMenu
             Dim NSF As New NSFileControl4.NSFile("", "", False)
             OpenTable(NSF, Empresa, "IVA01", Datosdir)
             NSF.Index = 3
-            NSF.SeekKey(TIPO & "9999999999", NSFileControl4.NSFile.SeekEnum.SmallerOrEqualKey)
+            NSF.SeekKey(TIPO & "9999999999", NSFileControl4.NSFile.SeekEnum.adSeekBeforeEQ)
             If NSF.BookMark > 0 Then
                 ' The record found may belong to a lower type, so only a match on field 10
                 ' continues its series. For example, field 12 "0000000041" gives "0000000042".
