@@ -76,7 +76,7 @@ Partial Public Class CNSII
 			If NFs.RecordCount <> 0 Then
 				Existe = False
 				lRegistros = NFs.RecordCount
-				NFs.Delete
+				NFs.Delete(-1)
 			Else
 				strFiltro = "NUMERO FACTURA =" & NumFact
 				If Trim(Nif) <> "" Then
@@ -90,7 +90,7 @@ Partial Public Class CNSII
 				If NFs.RecordCount <> 0 Then
 					lRegistros = NFs.RecordCount
 					Existe = False
-					NFs.Delete
+					NFs.Delete(-1)
 				Else
 					Existe = True
 				End If

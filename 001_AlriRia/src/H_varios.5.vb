@@ -53,7 +53,7 @@ Partial Class H_varios
                     ' Only plan rows (ANALITICA 0) are removed, so cost-centre budget rows survive
                     ' a plan import; the other branch removes only cost-centre rows.
                     PRESU.Filter("ANALITICA  = 0")
-                    PRESU.Delete()
+                    PRESU.Delete(-1)
                     PRESU.CloseDB()
                 End If
                 Dim detalle = ImportaPresupuestoPlanC(EmpresaAnterior, m.Empresa)
@@ -68,7 +68,7 @@ Partial Class H_varios
             End Try
         Else
             PRESU.Filter("ANALITICA  > 0")
-            PRESU.Delete()
+            PRESU.Delete(-1)
             PRESU.CloseDB()
             Dim detalle = ImportaPresupuestoCtroCosto(EmpresaAnterior, m.Empresa)
             Return "OK Presupuesto importado con éxito desde Centros de Costo"
@@ -221,7 +221,7 @@ Partial Class H_varios
                     If PRESU.RecordCount > 0 Then
                         Try
                             PRESU.Filter("ANALITICA  = 0")
-                            PRESU.Delete()
+                            PRESU.Delete(-1)
                             PRESU.CloseDB()
                         Catch ex As Exception
                             PRESU.CloseDB()
@@ -376,7 +376,7 @@ Partial Class H_varios
 
                     OpenTable(PRESU, EmpresaActual, "Presu", DatosDir)
                     PRESU.Filter("ANALITICA  > 0")
-                    PRESU.Delete()
+                    PRESU.Delete(-1)
 
                     OpenTable(CC, EmpresaAnterior, "Costo", DatosDir)
                     CC.MoveFirst()

@@ -454,7 +454,7 @@ Partial Module LgVarios
                 If NsfIva.RecordCount > 0 Then
                     ' This compares one ledger line with the VAT total of the same date and entry
                     ' exactly, without rounding. Only the fallbacks below round to cents.
-                    If Math.Abs(NsfIva.sum(15)) = Math.Abs(NsfExtra.KField(6)) Then
+                    If Math.Abs(NsfIva.sum(15)) = Math.Abs(CDbl(NsfExtra.KField(6))) Then
                         MarcarIva(NsfIva)
                         ImporteExtra = True
                     Else
@@ -474,7 +474,7 @@ Partial Module LgVarios
                                 MarcarIva(NsfIva)
                                 ImporteExtra = True
                             Else
-                                If Main1.RoundD(Math.Abs(NsfExtra2.sum(NsfExtra2.GetKeyField(6))), 2) = Main1.RoundD(Math.Abs(NsfIva.KField(31)), 2) Then
+                                If Main1.RoundD(Math.Abs(NsfExtra2.sum(NsfExtra2.GetKeyField(6))), 2) = Main1.RoundD(Math.Abs(CDbl(NsfIva.KField(31))), 2) Then
                                     LaCta = NsfExtra.KField(3)
                                     MarcarIva(NsfIva)
                                     ImporteExtra = True

@@ -16,7 +16,7 @@ Module NSMenus
                    ColType As String,
                    ConfigDir As String,
                    User As String,
-                   Salida As String,
+                   Optional Salida As String = "",
                    Optional TipoUser As String = "00") As String
 		Return Present(header,
                    Empresa,

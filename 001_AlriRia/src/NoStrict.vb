@@ -58,7 +58,7 @@ Module NoStrict
     ''' Reads the first ConfigAmortX record of the binary file. When the file is missing, the
     ''' built-in defaults are returned and nothing is written.
     ''' </summary>
-    Public Function GetConfigAmort1(conDir As String, ConfigDir As String, comun As String) As ConfigAmortX
+    Public Function GetConfigAmort1(conDir As String, ConfigDir As String, Optional comun As String = "") As ConfigAmortX
         Dim f As String = conDir & "amort" & comun & ".nsf"
         Dim Conf As ConfigAmortX = New ConfigAmortX
         If Not IO.File.Exists(f) Then

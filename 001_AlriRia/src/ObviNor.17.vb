@@ -43,6 +43,24 @@ Partial Class ObviNor
         Return Res
     End Function
 
+    ''' <summary>
+    ''' Reads back what GrabarConcepto writes: the 26-byte records of ConfigDir &amp; name &amp; ".nsg",
+    ''' each value trimmed, tab-separated and in file order.
+    ''' </summary>
+    Public Function LeerConcepto(ByVal RDR As System.Xml.XmlTextReader, ByVal ConfigDir As String) As String
+        RDR.Read()
+        Dim Caption As String = UCase(Trim(RDR.Value))
+        If Not NombreFicheroValido(Caption) Then Return "ERROR: nombre de fichero no válido"
+        Dim FileName As String = ConfigDir & Caption & ".nsg"
+        If Not IO.File.Exists(FileName) Then Return ""
+        Dim Data() As Byte = IO.File.ReadAllBytes(FileName)
+        Dim Regs As New List(Of String)
+        For Pos As Integer = 0 To Data.Length - 26 Step 26
+            Regs.Add(Encoding.GetEncoding(1252).GetString(Data, Pos, 26).Replace(Chr(0), "").Trim)
+        Next
+        Return String.Join(vbTab, Regs)
+    End Function
+
     Public Function GrabarConcepto2(ByVal Param As String) As String
         Dim aReg As String
         Dim PosReg, Length As Integer

@@ -115,7 +115,7 @@ Partial Friend Class ObviNor
             MTabla.Append(B1 & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "Acumulados anteriores" & Ref & Canal & ND & Chr(9) & TDebe & Chr(9) & THaber & Chr(13))
         End If
 
-        Dim Marcas As New Text.StringBuilder
+        Dim Marcas As New System.Text.StringBuilder
         Marcas.Append(Index & "|")
         For Each Reg As Integer In Regs
             DB.BookMark = Reg

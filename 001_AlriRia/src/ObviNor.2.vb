@@ -278,7 +278,7 @@ VuelveAEmpezar:
                             XR.Read()
                             Dim gctti As String = ""
                             Try
-                                gctti = New WSGrabarAsiento(ConfigDir, DatosDir, EmpName, False).GrabaContaSec(XR.Value)
+                                gctti = New WSGrabarAsiento(ConfigDir, DatosDir, EmpName, False).GrabaContaSec(XR.Value, False)
                             Catch ex2 As Exception
                                 gctti = "ERROR" + ex2.Message
                             End Try
@@ -399,7 +399,7 @@ VuelveAEmpezar:
                                     Return ""
                             End Select
                         Case "ULTIMOSAPUNTES"
-                            Return UltimosApuntes(GetEmpresa(XR)).Replace(vbNullChar, " ")
+                            Return UltimosApuntes(GetEmpresa(XR), True).Replace(vbNullChar, " ")
                         Case "ULTIMOSAPUNTES2"
                             Return UltimosApuntes(GetEmpresa(XR), False)
                         Case "BORRAREMPRESARELACIONADA"
@@ -650,7 +650,7 @@ VuelveAEmpezar:
                             XR.Read()
                         Case "UPLOAD"
                             XR.Read()
-                            Return UPLOAD(XR.Value, DatosDir)
+                            Return UPLOAD(XR.Value, DatosDir, True)
                         Case "COPIARPDF"
                             XR.Read()
                             Try
@@ -1095,7 +1095,7 @@ VuelveAEmpezar:
                         Case "UNDO"
                             XR.Read()
                             Dim algo As String = XR.Value()
-                            Dim ra As String = New WSGrabarAsiento(ConfigDir, DatosDir, GetEmpresa(XR), False).GrabaContaSec(algo)
+                            Dim ra As String = New WSGrabarAsiento(ConfigDir, DatosDir, GetEmpresa(XR), False).GrabaContaSec(algo, False)
                             Return ra
                         Case "ISSERIALGOOD"
                             XR.Read()

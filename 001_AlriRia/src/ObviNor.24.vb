@@ -117,7 +117,7 @@ Partial Friend Class ObviNor
                             Str.Append(CStr(Acreedor) & vbTab)
                         Next
 
-                        Pre.SeekKey(.KField(1, 0).Trim, Key)
+                        Pre.SeekKey(.KField(1, 0).Trim, NSFile.SeekEnum.adseekfirsteq)
                         If Pre.BookMark > 0 Then
                             Str.Append("0" & vbTab)
                             For t As Integer = 0 To 11
@@ -141,7 +141,7 @@ Partial Friend Class ObviNor
                         Next
 
                         Acreedor = 0
-                        Pre.SeekKey(.KField(1, 0).Trim, Key)
+                        Pre.SeekKey(.KField(1, 0).Trim, NSFile.SeekEnum.adseekfirsteq)
                         If Pre.BookMark > 0 Then
                             Str.Append("0" & vbTab)
                             For t As Integer = 0 To 11

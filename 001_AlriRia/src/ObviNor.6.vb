@@ -95,7 +95,7 @@ Partial Class ObviNor
                     ' A detail account whose length matches a ledger level is listed as
                     ' wrong-level, along with its postings flag.
                     If ndig = nivele(n) Then
-                        tieneapuntes2 = TieneApuntes(nsfa, nsfmn.KField(1))
+                        tieneapuntes2 = Me.TieneApuntes(nsfa, nsfmn.KField(1))
                         N_ctadenivelerroneo.Add(nsfmn.KField(1) & vbTab & nsfmn.KField(2) & vbTab & tieneapuntes2)
                         If tieneapuntes2 <> "" Then tieneapuntes = True
                         ok = True
@@ -103,7 +103,7 @@ Partial Class ObviNor
                     End If
                 Next
                 If ok = False Then
-                    tieneapuntes2 = TieneApuntes(nsfa, nsfmn.KField(1))
+                    tieneapuntes2 = Me.TieneApuntes(nsfa, nsfmn.KField(1))
                     N_ctasinestruc.Add(nsfmn.KField(1) & vbTab & nsfmn.KField(2) & vbTab & tieneapuntes2)
                     If tieneapuntes2 <> "" Then tieneapuntes = True
                     erroneo(0) = True
@@ -322,7 +322,7 @@ Partial Class ObviNor
                 'Tiene apuntes
                 For n = 1 To niveles
                     If ndig = nivele(n) Then
-                        tieneapuntes2 = TieneApuntes(nsfa, nsfmn.KField(1))
+                        tieneapuntes2 = Me.TieneApuntes(nsfa, nsfmn.KField(1))
                         N_ctadenivelerroneo.Add(nsfmn.KField(1) & vbTab & nsfmn.KField(2) & vbTab & tieneapuntes2)
                         If tieneapuntes2 <> "" Then tieneapuntes = True
                         ok = True
@@ -330,7 +330,7 @@ Partial Class ObviNor
                     End If
                 Next
                 If ok = False Then
-                    tieneapuntes2 = TieneApuntes(nsfa, nsfmn.KField(1))
+                    tieneapuntes2 = Me.TieneApuntes(nsfa, nsfmn.KField(1))
                     N_ctasinestruc.Add(nsfmn.KField(1) & vbTab & nsfmn.KField(2) & vbTab & tieneapuntes2)
                     If tieneapuntes2 <> "" Then tieneapuntes = True
                     erroneo(0) = True

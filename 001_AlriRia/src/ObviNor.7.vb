@@ -381,7 +381,7 @@ Partial Friend Class ObviNor
 			With planc
 				.MoveFirst()
 				Do While Not .Eof
-					DhsCuenta = GetDHS(planc, Desde, Hasta, GetTotal("APERTURA", Emp))
+					DhsCuenta = GetDHS(planc, CInt(Desde), CInt(Hasta), GetTotal("APERTURA", Emp))
 					For x = 0 To 3
 						DHS2(x) += DhsCuenta(x)
 					Next
@@ -393,7 +393,7 @@ Partial Friend Class ObviNor
 				planc.CloseDB()
 				Return "ERROR: La cuenta no existe"
 			End If
-			DHS2 = GetDHS(planc, Desde, Hasta, GetTotal("APERTURA", Emp))
+			DHS2 = GetDHS(planc, CInt(Desde), CInt(Hasta), GetTotal("APERTURA", Emp))
 		End If
 
 		planc.CloseDB()

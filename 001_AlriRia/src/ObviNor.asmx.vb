@@ -183,7 +183,7 @@ Partial Friend Class ObviNor
             NSF4.Filter(Filter)
             Dim cc As Integer = NSF4.RecordCount
             If cc > 0 Then
-                NSF4.Delete()
+                NSF4.Delete(-1)
             End If
             NSF4.CloseDB()
             Return cc

@@ -27,7 +27,7 @@ Partial Friend Class ObviNor
     ''' it uses Spanish rules, such as a decimal comma.
     ''' </summary>
     Public Sub New()
-        Dim ci As New Globalization.CultureInfo("es-ES")
+        Dim ci As New System.Globalization.CultureInfo("es-ES")
         System.Threading.Thread.CurrentThread.CurrentCulture = ci
         System.Threading.Thread.CurrentThread.CurrentUICulture = ci
 

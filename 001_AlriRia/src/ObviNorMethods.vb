@@ -182,6 +182,19 @@ Siguiente:
     End Function
 
 
+    ''' <summary>
+    ''' True when Fecha falls on or before the company's FechaLimite, the date up to which nothing may
+    ''' be posted any more (GrabarAsiento refuses such dates). With Avisar, that case raises the same
+    ''' message instead.
+    ''' </summary>
+    Private Function GetCierre(Fecha As String, Empresa As String, Avisar As Boolean) As Boolean
+        Dim FechaLimite As String = GetTotal("FechaLimite", Empresa)
+        If Len(Fecha) = 5 Then Fecha = Fecha & "/" & GetTotal("AÑO", Empresa)
+        If Not IsDate(FechaLimite) OrElse Not IsDate(Fecha) OrElse CDate(Fecha) > CDate(FechaLimite) Then Return False
+        If Avisar Then Err.Raise(50500, , "No se puede contabilizar antes de " & CDate(FechaLimite))
+        Return True
+    End Function
+
     Public Function FechaInicio(RDR As XmlTextReader) As String
 
         If Not LoadEmpresa(RDR) Then Return ""

@@ -90,7 +90,7 @@ Public Class ReemplazarWS
         EXTRA = Nothing
 
 
-        Return Recalculo2(Menu.Empresa, , , DatosDir)
+        Return Recalculo2(Menu.Empresa, "", "", DatosDir)
     End Function
 #End Region
 
@@ -125,7 +125,7 @@ Public Class ReemplazarWS
         If New_Value.Substring(3, 2) = Datos(1).Substring(3, 2) Then
             Return "OK"
         End If
-        Return Recalculo2(Menu.Empresa, , , DatosDir)
+        Return Recalculo2(Menu.Empresa, "", "", DatosDir)
     End Function
 #End Region
 

@@ -1094,7 +1094,7 @@ Partial Public Class WSContextual
                                     If Not Electricas Then ns.UpdatePlan(nc2, ni.KField(2), -ni.KField(6), ni.KField(5), ni.KField(8), ni.KField(1).Substring(3, 2))
                                     ni.MoveNext()
                                 Loop
-                                ni.Delete()
+                                ni.Delete(-1)
                             End If
                             If EsCuentaIva(ne.KField(2)) Then
                                 DeleteReg(ne.KField(1), ne.KField(3), nv, 19, 8)
@@ -1255,7 +1255,7 @@ Partial Public Class WSContextual
     End Sub
     Public Sub DeleteReg(Fecha As String, Asiento As String, Nsf As NSFile, FechaField As Integer, AsientoField As Integer)
         Nsf.Filter(Nsf.FieldName(FechaField) & " = " & Fecha & " AND " & Nsf.FieldName(AsientoField) & " = " & Asiento)
-        Nsf.Delete()
+        Nsf.Delete(-1)
     End Sub
     Public Function EsCuentaIva(Cuenta As String) As Boolean
         If Cuenta.StartsWith(IvaS) Or Cuenta.StartsWith(IvaR) Then

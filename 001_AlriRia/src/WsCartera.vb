@@ -1198,7 +1198,7 @@ Module WsCartera
 
                 .MoveFirst()
                 If .RecordCount <> 0 Then
-                    .Delete()
+                    .Delete(-1)
                 End If
 
             End With

@@ -236,7 +236,7 @@ Public Class WsEnlace
             File5.Filter(camposf(1), 0, 2000000000)
             If File5.RecordCount = 0 Then Return "ERROR NO ENCONTRADO"
             If File5.RecordCount > 1 Then Return "ERROR EL FILTRO SOLO DEBE SELECIONAR UN REGISTRO"
-            File5.Delete()
+            File5.Delete(-1)
             Return "OK"
         Catch ex As Exception
             Return "ERROR " & ex.Message
@@ -326,7 +326,7 @@ Public Class WsEnlace
             File4.Filter(Filtro, 0, 2000000000)
             File4.MoveFirst()
             If File4.RecordCount <> 0 Then
-                File4.Delete()
+                File4.Delete(-1)
             End If
             File3.Filter("", 0, 2000000000)
             File3.MoveFirst()
@@ -334,7 +334,7 @@ Public Class WsEnlace
             File3.Filter("ASIENTO (DOC) CONTABLE=" & Asiento, 0, 2000000000)
             File3.MoveFirst()
             If File3.RecordCount <> 0 Then
-                File3.Delete()
+                File3.Delete(-1)
             End If
 
             Filtro = "asiento =" & Campos(0)
@@ -342,19 +342,19 @@ Public Class WsEnlace
             File2.Filter(Filtro, 0, 2000000000)
             File2.MoveFirst()
             If File2.RecordCount <> 0 Then
-                File2.Delete()
+                File2.Delete(-1)
             End If
 
             Filtro = "ASIENTO CONTABLE =" & Campos(0) & " AND FECHA CONTABLE = " & Campos(1)
             File6.Filter(Filtro, 0, 2000000000)
             File6.MoveFirst()
-            If File6.RecordCount <> 0 Then File6.Delete()
+            If File6.RecordCount <> 0 Then File6.Delete(-1)
 
             Filtro = "ASIENTO (DOC) CONTABLE =" & Campos(0) & " AND FECHA CONTABLE =" & Campos(1)
             File5.Filter(Filtro, 0, 2000000000)
             File5.MoveFirst()
             If File5.RecordCount <> 0 Then
-                File5.Delete()
+                File5.Delete(-1)
             End If
 
 

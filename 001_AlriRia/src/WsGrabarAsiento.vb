@@ -137,7 +137,7 @@ Public Class WSGrabarAsiento
             Return "ERRORA" & Fecha & " " & Asiento
         End If
         NsfExtra.Filter("DIARIO=A")
-        NsfExtra.Delete()
+        NsfExtra.Delete(-1)
         NsfExtra.CloseDB()
         'Borrar contenido del plan 
         OpenTable(NsfPlan, Empresa, "PLANC")
@@ -2029,19 +2029,19 @@ Public Class WSGrabarAsiento
                 End If
                 NSFExtra.MoveNext(True)
             Loop
-            NSFExtra.Delete()
+            NSFExtra.Delete(-1)
             NSFExtra.CloseDB()
             NSFAnali.Filter("Fecha = " & Fecha & " AND Asiento = " & Asiento)
             If NSFAnali.RecordCount > 0 Then
                 Borrado = True
-                NSFAnali.Delete()
+                NSFAnali.Delete(-1)
             End If
             OpenTable(NSFIva, Empresa, "IVA01")
             With NSFIva
                 .Filter("FECHA CONTABLE = " & Fecha & " AND " & .FieldName(.GetKeyField(8)) & " = " & Asiento)
                 If .RecordCount > 0 Then
                     Borrado = True
-                    .Delete()
+                    .Delete(-1)
                 End If
             End With
 
@@ -2050,7 +2050,7 @@ Public Class WSGrabarAsiento
                 .Filter("FECHA CONTABLE = " & Fecha & " AND " & .FieldName(.GetKeyField(9)) & " = " & Asiento)
                 If .RecordCount > 0 Then
                     Borrado = True
-                    .Delete()
+                    .Delete(-1)
                 End If
             End With
 

@@ -453,7 +453,7 @@ Namespace MainMenu
         ''' Settings live in ConfigDir &amp; "GLOBAL" &amp; User &amp; ".NSF". User "00" or blank
         ''' maps to "00000".
         ''' </summary>
-        Public Property GlobalConfig(ByVal Setting As String, ByVal ConfigDir As String, ByVal User As String) As String
+        Public Property GlobalConfig(ByVal Setting As String, ByVal ConfigDir As String, Optional ByVal User As String = "") As String
             Get
                 If User = "00" Or User = "" Then
                     User = "00000"
