@@ -466,7 +466,7 @@ Partial Friend Class ObviNor
       Return "ERROR: " & ex.Message
     End Try
   End Function
-  Private Function ArchivosExcel(ByVal RDR As Xml.XmlTextReader) As String
+  Private Function ArchivosExcel(ByVal RDR As System.Xml.XmlTextReader) As String
     Dim [Shared] As Boolean = False
     Dim Contador As Integer
     Dim i As Integer
