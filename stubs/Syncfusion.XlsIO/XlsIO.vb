@@ -128,8 +128,8 @@ Friend Class Workbook
         End Using
     End Sub
 
-    ''' <summary>A new evaluator for each computation: NPOI 2.4.1 fails on a cache that one
-    ''' evaluator keeps across cells that use each other.</summary>
+    ''' <summary>A new evaluator for each computation, so that it keeps no results from before a
+    ''' cell was changed.</summary>
     Friend Function Evaluator() As IFormulaEvaluator
         Return Book.GetCreationHelper().CreateFormulaEvaluator()
     End Function
