@@ -9,7 +9,6 @@ Imports NPOI.SS.Util
 Public Enum ExcelDefaultableBoolean
     [Default]
     [True]
-    [False]
 End Enum
 
 Public Enum HorizontalCellAlignment
