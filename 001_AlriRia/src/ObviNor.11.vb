@@ -240,7 +240,7 @@ Partial Class ObviNor
         S = S & vbCrLf & Spc & "<ul>" & vbCrLf & S1 & Spc & "</ul>" & vbCrLf
         Return S
     End Function
-    Private Function GetFolders(ByVal ID As String, ByVal RootFolder As String, ByVal Position As Integer, ByVal FunctionName As String, ByVal FileType As String, ByVal ShowExtensions As Boolean, ByVal BackGroundColor As String, ByVal ASPXPage As String, ByVal Funct As String, ByVal ReturnFullPath As Boolean, ByVal MainPath As String, ByVal BackGroundImage As String, ByVal CloseOnOk As String, Optional ByVal Bottom As Boolean = False) As String
+    Private Function GetFolders(ByVal ID As String, ByVal RootFolder As String, ByVal Position As Integer, ByVal FunctionName As String, ByVal FileType As String, ByVal ShowExtensions As Boolean, ByVal BackGroundColor As String, ByVal ASPXPage As String, ByVal Funct As String, ByVal ReturnFullPath As Boolean, ByVal MainPath As String, ByVal BackGroundImage As String, ByVal CloseOnOk As String, ByVal Bottom As Boolean) As String
 
         Funct = Funct & "2"
 
