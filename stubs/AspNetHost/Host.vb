@@ -124,6 +124,10 @@ Friend Class Worker
         Return "127.0.0.1"
     End Function
 
+    Public Overrides Function GetLocalPort() As Integer
+        Return New Uri("http://" & GetKnownRequestHeader(HeaderHost)).Port
+    End Function
+
     Public Overrides Function GetKnownRequestHeader(ByVal index As Integer) As String
         Return GetUnknownRequestHeader(GetKnownRequestHeaderName(index))
     End Function
