@@ -602,12 +602,12 @@ Module NoStrict
         If ret = -1 AndAlso Not EmpresaModelo = "" Then
             Dim Fichero As Integer
             Fichero = FreeFile()
-            FileOpen(Fichero, DatosDir & EmpresaModelo & ".NSt", OpenMode.Binary, OpenAccess.Default, OpenShare.Shared)
+            FileOpen(Fichero, DatosDir & EmpresaModelo & ".nst", OpenMode.Binary, OpenAccess.Default, OpenShare.Shared)
             FileGet(Fichero, DatosComun, 1)
             Comun = DatosComun.Comun
             FileClose(Fichero)
             Datos = DatosComun
-            FileCopy(DatosDir & EmpresaModelo & ".NSt", DatosDir & FileName & ".nst")
+            FileCopy(DatosDir & EmpresaModelo & ".nst", DatosDir & FileName & ".nst")
         End If
         Datos.AcreedorPresu = 0
         Datos.ACTUALIZADO = ""
@@ -689,14 +689,14 @@ Module NoStrict
                 Try
                     Dim d As String
                     d = "PLANC"
-                    FileCopy(DatosDir & d & Comun & ".NSd", DatosDir & d & SS & ".NSd")
-                    FileCopy(DatosDir & d & Comun & ".NSC", DatosDir & d & SS & ".NSC")
+                    FileCopy(DatosDir & d & Comun & ".NSD", DatosDir & d & SS & ".NSD")
+                    FileCopy(DatosDir & d & Comun & ".nsc", DatosDir & d & SS & ".nsc")
                     d = "DATOS"
-                    FileCopy(DatosDir & d & Comun & ".NSd", DatosDir & d & SS & ".NSd")
-                    FileCopy(DatosDir & d & Comun & ".NSC", DatosDir & d & SS & ".NSC")
+                    FileCopy(DatosDir & d & Comun & ".NSD", DatosDir & d & SS & ".NSD")
+                    FileCopy(DatosDir & d & Comun & ".nsc", DatosDir & d & SS & ".nsc")
                     d = "COSTO"
-                    FileCopy(DatosDir & d & Comun & ".NSd", DatosDir & d & SS & ".NSd")
-                    FileCopy(DatosDir & d & Comun & ".NSC", DatosDir & d & SS & ".NSC")
+                    FileCopy(DatosDir & d & Comun & ".NSD", DatosDir & d & SS & ".NSD")
+                    FileCopy(DatosDir & d & Comun & ".nsc", DatosDir & d & SS & ".nsc")
                     If Err.Number <> 0 Then
                         Err.Raise(50000, , Err.Description)
                     End If
@@ -728,8 +728,8 @@ Module NoStrict
             ' planc02.NSd and .NSc. They are saved under the new company number.
             B1 = MainMenu.SharedSubs.LoadBinaryResource("planc" + Files + ".NSd")
             B2 = MainMenu.SharedSubs.LoadBinaryResource("planc" + Files + ".NSc")
-            System.IO.File.WriteAllBytes(DatosDir & "planc" & SS & ".NSd", B1)
-            System.IO.File.WriteAllBytes(DatosDir & "planc" & SS & ".NSc", B2)
+            System.IO.File.WriteAllBytes(DatosDir & "PLANC" & SS & ".NSD", B1)
+            System.IO.File.WriteAllBytes(DatosDir & "PLANC" & SS & ".nsc", B2)
             Dim Parametros() As String
             ' IvaIgic "0" stores the 472 and 477 accounts; any other value stores 4727 and
             ' 4777.

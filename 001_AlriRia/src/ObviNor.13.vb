@@ -46,9 +46,9 @@ Partial Class ObviNor
         EmpName = GetXML(StrXml, "EMPRESA")
         If EmpName.Trim <> "" Then
             Try
-                EmpName = DatosDir("") + WebUtility.UrlDecode(EmpName) + ".NST"
+                EmpName = DatosDir("") + WebUtility.UrlDecode(EmpName) + ".nst"
             Catch ex As Exception
-                EmpName = DatosDir("") + EmpName + ".NST"
+                EmpName = DatosDir("") + EmpName + ".nst"
             End Try
 
             If File.Exists(EmpName) = False Then Return True

@@ -1,4 +1,4 @@
-Imports System.Web, System.Xml, System.Web.Mail, System.IO
+﻿Imports System.Web, System.Xml, System.Web.Mail, System.IO
 Imports System.Collections, System.Text, System.Web.UI, System.Web.UI.WebControls
 Imports System.Threading, System.Timers, Timer = System.Timers.Timer, System.Web.Script.Serialization
 
@@ -673,10 +673,10 @@ Partial Class ObviNor
         If Active = "" Or Trim(UCase(Active)) = ".NST" Then Err.Raise(50500, , "La empresa no existe: " & Active)
 
         Datadir = DatosDir()
-        ' A bare name with no backslash is placed under DatosDir, and ".NST" is added when
-        ' missing. For example, "EMP1" becomes DatosDir & "EMP1.NST".
+        ' A bare name with no backslash is placed under DatosDir, and ".nst" is added when
+        ' missing. For example, "EMP1" becomes DatosDir & "EMP1.nst".
         If InStr(Active, "\") = 0 Then Active = Datadir & Active
-        If InStr(UCase(Active), ".NST") = 0 Then Active = Active & ".NST"
+        If InStr(UCase(Active), ".NST") = 0 Then Active = Active & ".nst"
 
 
         ' The company file must exist and must resolve inside the data directory, even when a full
@@ -731,7 +731,7 @@ Partial Class ObviNor
 
         Datadir = DatosDir()
         If InStr(Active, "\") = 0 Then Active = Datadir & Active
-        If InStr(UCase(Active), ".NST") = 0 Then Active = Active & ".NST"
+        If InStr(UCase(Active), ".NST") = 0 Then Active = Active & ".nst"
 
         If Not System.IO.File.Exists(Active) OrElse Not EnDirectorioDatos(Active, Datadir) Then Err.Raise(50500, , "La empresa no existe")
         EmpName = Active
@@ -754,12 +754,12 @@ Partial Class ObviNor
     End Function
 
     Public Function RootDir() As String
-        ' When LocalIp is set the root is the application path, otherwise it is a fixed drive
-        ' path.
+        ' When LocalIp is set the root is the application path, otherwise the folder that the
+        ' CN_DIR setting (an environment variable) names.
         If LocalIp Then
             Return AppPath & "\"
         Else
-            Return "d:\CN\"
+            Return Environment.GetEnvironmentVariable("CN_DIR") & "\"
         End If
     End Function
 

@@ -959,7 +959,7 @@ VuelveAEmpezar:
                             SetHV(hV)
                             Return hV.CrearDirectorioModelo(XR.Value, ModeloDir)
                         Case "VERSION"
-                            Return FileVersionInfo.GetVersionInfo(String.Concat(AppPath, "\bin\alriria.dll")).ProductVersion
+                            Return FileVersionInfo.GetVersionInfo(String.Concat(AppPath, "\bin\AlriRia.dll")).ProductVersion
 
                         Case "GETCONTRAPARTIDA"
                             XR.Read()

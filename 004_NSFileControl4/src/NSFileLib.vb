@@ -443,6 +443,10 @@ Partial Public Class NSFile
   Public Function OpenFile(ByVal FileName As String, Optional ByVal TableDirectory As String = "") As Integer
     ' Any name not ending in .NSD returns 52 without opening anything.
     If Not FileName.ToUpper().EndsWith(".NSD") Then Return 52
+    ' Callers spell a table's name in either case; on a case-sensitive disk one spelling finds
+    ' the same files: the name in capitals ("PLANC01.NSD", "PLANC01.nsc").
+    Dim NameStart As Integer = FileName.LastIndexOfAny({"\"c, "/"c}) + 1
+    FileName = FileName.Substring(0, NameStart) & FileName.Substring(NameStart).ToUpper()
     ' A leading "\\" is kept for UNC paths. Elsewhere, doubled backslashes are collapsed.
     If Not FileName.StartsWith("\\") Then FileName = FileName.Replace("\\", "\")
     If Not IsNothing(TableDirectory) Then

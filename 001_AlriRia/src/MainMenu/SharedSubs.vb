@@ -270,7 +270,7 @@ Namespace MainMenu
             Return R
         End Function
         ''' <summary>
-        ''' Active may be a company name or a path. A name is prefixed with DatosDir, and ".NST" is
+        ''' Active may be a company name or a path. A name is prefixed with DatosDir, and ".nst" is
         ''' added when absent; DatosDir must end in a separator.
         ''' </summary>
         Public Sub OpenTable(ByVal NSF As NSFileControl4.NSFile, ByVal Active As String, ByVal Table As String, ByVal DatosDir As String)
@@ -287,7 +287,7 @@ Namespace MainMenu
 
             'Controlamos que la empresa sea el nombre y no el patch
             If InStr(Active, "\") = 0 Then Active = DirDatos & Active
-            If InStr(UCase(Active), ".NST") = 0 Then Active = Active & ".NST"
+            If InStr(UCase(Active), ".NST") = 0 Then Active = Active & ".nst"
             If Not File.Exists(Active) Then
                 Err.Raise(50500, , "Empresa no existe ")
             End If
@@ -1297,7 +1297,7 @@ Namespace MainMenu
 
             'Controlamos que la empresa sea el nombre y no el patch
             If InStr(Active, "\") = 0 Then Active = Direc & Active
-            If InStr(UCase(Active), ".NST") = 0 Then Active = Active & ".NST"
+            If InStr(UCase(Active), ".NST") = 0 Then Active = Active & ".nst"
             If Not File.Exists(Active) Then
                 Err.Raise(50500, , "La empresa no existe")
             End If
