@@ -461,7 +461,7 @@ Partial Public Class NSFile
         Select Case Me.D(Field)
             Case 3, 7
                 Return RoundD(Value, 2)
-            Case Is > 80
+            Case Is >= 80
                 Return RoundD(Value, D(Field) - 80)
             Case Else
                 Return 0

@@ -753,7 +753,7 @@ Partial Public Class NSFile
         'False: are different OR are 'CONTINUING' equal and end of array is reached
         If start2 > Find.GetUpperBound(0) Then
             Return True
-        ElseIf Start1 >= Source.GetUpperBound(0) Then
+        ElseIf Start1 > Source.GetUpperBound(0) Then
             Return False 'continuing = endofarray
         ElseIf Find(start2) = 63 Then '?
             Return FindBAinBA2(Source, Find, Start1 + 1, start2 + 1, IsText)

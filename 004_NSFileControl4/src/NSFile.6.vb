@@ -568,6 +568,8 @@ Partial Public Class NSFile
         Dim NPos As Long = GetNPos(NNreg, Field)
         Dim LB As Integer
         If NPos = -1 Then Exit Sub
+        ' The cached copy of the record is dropped, so later reads see this write.
+        NRegA = 0
         LB = B.Length
         Dim bbLen As Integer = CC(Field)
         If LB <> bbLen Then

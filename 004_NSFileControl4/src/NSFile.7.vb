@@ -268,6 +268,7 @@ Partial Public Class NSFile
         Try
             ErroIdx = 0
             m_FilterOn = False
+            MustRestorePosition = False
             Dim LastNreg As Integer
             Dim xKeyValues As String = ""
             Select Case SeekOption
@@ -803,6 +804,7 @@ Partial Public Class NSFile
             Else
                 LockKeyFile()
                 NREG = get_LAST(m_index)
+                MustRestorePosition = False
                 If Not LockState Then UnlockKeyFile()
             End If
         Finally

@@ -7,7 +7,7 @@ Partial Public Class NSFile
     Implements IDisposable
 
     Private SBX As System.Text.StringBuilder
-    Public Version As mVersion
+    Public Version As New mVersion
 
     'Visual Basic Version for simple database Network handling
     'Version for .VB database: Release 4.0
@@ -51,12 +51,12 @@ Partial Public Class NSFile
 
     Dim M_EditMode As MEditMode
     Dim Enlaces As List(Of Enlace)
-    Dim M_EditedFields As List(Of Integer)
-    Dim M_EditedBFields As List(Of Integer)
+    Dim M_EditedFields As New List(Of Integer)
+    Dim M_EditedBFields As New List(Of Integer)
     Dim M_EditedIFields As Boolean
 
     Dim M_Fields() As String
-    Dim M_FieldsB As List(Of Byte())
+    Dim M_FieldsB As New List(Of Byte())
     Dim M_FieldEdited() As Boolean
     Dim M_IsIndex() As Boolean
 
@@ -83,7 +83,7 @@ Partial Public Class NSFile
     Dim m_CurrentPositionPercent As Integer
 
     'INDEX STRUCTURE
-    Dim m_index As Integer
+    Dim m_index As Integer = 1
     Dim KeyLen() As Integer
     Dim SavePosition As SpecialKeys
     Dim MustRestorePosition As Boolean
@@ -97,7 +97,7 @@ Partial Public Class NSFile
 
     Dim m_LockOn As Boolean ' true if NSFile locked
     Dim LockCount As Integer
-    Dim Anulado As Byte()
+    Dim Anulado As Byte() = System.Text.Encoding.ASCII.GetBytes("ANULADO")
 
     Public Event Progress As ProgressEventHandler
 
@@ -108,7 +108,7 @@ Partial Public Class NSFile
     Dim KeyFStream As System.IO.FileStream
     Dim KeyBRead As System.IO.BinaryReader
     Dim KeyBWrite As System.IO.BinaryWriter
-    Dim KeyBArray() As Byte
+    Dim KeyBArray(1023) As Byte
 
     Dim DataFileName As String
     Dim DataFStream As System.IO.FileStream
@@ -137,13 +137,13 @@ Partial Public Class NSFile
     Private index_size() As Integer
     Private index_offset() As Integer
     Private MAX_IDXS_PER_PAGE() As Integer
-    Private KeyOffsets() As Integer
-    Private node_pointer() As Integer
-    Private node_records() As Integer
+    Private KeyOffsets(10) As Integer
+    Private node_pointer(10) As Integer
+    Private node_records(10) As Integer
     Private bottom_node As Integer
     Private KEY_SIZE As Integer
     Private DelNregCounter As Integer
-    Private PageData As List(Of Byte())
+    Private PageData As New List(Of Byte())
     ' Declare an instance of the structures
     Private mh As main_header
     Private ih As index_header
@@ -249,6 +249,7 @@ Partial Public Class NSFile
         state.MemoLocked = False
         state.DataLocked = False
         state.KeyLocked = False
+        NRegA = 0
         ReportCleanupError(firstError)
     End Sub
 

@@ -195,6 +195,8 @@ Partial Public Class NSFile
       ReDim M_FieldEdited(NumFields)
       ReDim FieldNames(NumFields)
       ReDim UsedKeys(10)
+      ReDim C1(10, 5), C2(10, 5), C3(10, 5), m_IndexIsDate(10), index_size(10), index_offset(10), MAX_IDXS_PER_PAGE(10)
+      Enlaces = New List(Of Enlace)
       Offset = 0
       m_TableDescripcion = Encod.GetString(TabData, 8, 23).Trim()
       Pos = 0
@@ -405,6 +407,8 @@ Partial Public Class NSFile
         LockKeyFile()
         ErroIdx = 0
         NREG = get_first(m_index)
+        ' A new position ends the browse that a Delete or Update set to resume.
+        MustRestorePosition = False
         If Not LockOn Then UnlockKeyFile()
         Select Case ErroIdx
           Case 0
@@ -477,6 +481,7 @@ Partial Public Class NSFile
   End Function
 
   Public Function CheckKeys() As String
+    SBX = New System.Text.StringBuilder
     For KeyNo As Integer = 1 To NuCla
       MissingKeys(KeyNo, -1, True)
     Next
