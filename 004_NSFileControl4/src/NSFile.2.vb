@@ -295,7 +295,7 @@ Partial Public Class NSFile
                         ' This is the mirror of ">" walking backwards: records are skipped until
                         ' one is below the key, then all earlier ones are added.
                         If Not Found Then
-                            If GetField(NREG, KeyField, False) < KeyValue Then
+                            If QuitarAcentos(GetField(NREG, KeyField, False)) < KeyValue Then
                                 Found = True
                                 NNregs.Add(NREG)
                             End If
@@ -320,13 +320,13 @@ Partial Public Class NSFile
                             ErroIdx = 0
                             If NREG = 0 Then NREG = get_next(Nothing, Nothing)
                         End If
-                        If GetField(NREG, KeyField, False) Like KeyValue Then ErroIdx = 0
+                        If GetField(NREG, KeyField, True) Like KeyValue Then ErroIdx = 0
                     End If
-                    If Not (GetField(NREG, KeyField, False) Like KeyValue) Then NREG = get_next(Nothing, Nothing)
+                    If Not (GetField(NREG, KeyField, True) Like KeyValue) Then NREG = get_next(Nothing, Nothing)
                     Do While ErroIdx = 0
                         ' The walk stops at the first non-matching record. This relies on matching
                         ' keys lying next to each other in index order.
-                        If GetField(NREG, KeyField, False) Like KeyValue Then
+                        If GetField(NREG, KeyField, True) Like KeyValue Then
                             If Not AddRegs(NNregs, NREG) Then Exit Do
                             NREG = get_next(Nothing, Nothing)
                         Else
@@ -480,8 +480,8 @@ Partial Public Class NSFile
                         NNregs = Filtered
                     End If
                 Case 7
-                    ' The key is trimmed because GetField is read here with True. Records whose
-                    ' value equals the key are left out, and all others are added.
+                    ' The key and the field are compared trimmed. Records whose value equals the
+                    ' key are left out, and all others are added.
                     KeyValue = Trim(KeyValue)
                     Dim NrReg As Integer = CInt(DataFStream.Length \ REGLEN)
                     For R As Integer = 1 To NrReg
@@ -498,7 +498,7 @@ Partial Public Class NSFile
                             Case 65
                                 If GetDateTime(R, KeyField) = DateValue Then Include = False
                             Case Else
-                                If GetField(R, KeyField, True) = KeyValue Then Include = False
+                                If GetField(R, KeyField, True).Trim = KeyValue Then Include = False
                         End Select
                         If Include Then NNregs.Add(R)
                         If ShowProgress Then

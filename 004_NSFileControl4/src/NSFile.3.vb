@@ -63,7 +63,7 @@ Partial Public Class NSFile
                     If Pos = -1 Then Exit Do
                     ' Record numbers are 1-based: bytes 0 to REGLEN-1 belong to record 1.
                     NReg = CInt((TotalReadCount + Pos) \ REGLEN) + 1
-                    PosR = TotalReadCount + Pos - (TotalReadCount + Pos) \ REGLEN * REGLEN
+                    PosR = TotalReadCount + Pos - ((TotalReadCount + Pos) \ REGLEN) * REGLEN
 
                     ' Keeps a hit only when it lies inside a single field.
                     If InBounds(PosR + 2, SearchBTxt.Length) Then

@@ -682,7 +682,7 @@ Partial Public Class NSFile
 
         Select Case Condition
             Case 1
-                ' OR
+                ' AND
                 For j = 0 To tempLong
 
                     If AexL(j) = 2 Then
@@ -691,10 +691,10 @@ Partial Public Class NSFile
                 Next
 
             Case Else
-                'AND
+                'OR
                 For j = 0 To tempLong
 
-                    If AexL(j) = 1 Then
+                    If AexL(j) > 0 Then
                         NNREGS3.Add(j)
                     End If
                 Next

@@ -264,8 +264,8 @@ Partial Public Class NSFile
           C2(KeyNo, CMCLAVEN(KeyNo)) = CAS(TabData, Pos + 5)
           C3(KeyNo, CMCLAVEN(KeyNo)) = CAS(TabData, Pos + 7)
           If KeyNo > NuCla Then NuCla = KeyNo
-          ' Each part adds C3-C2+1 to the key length. For example, C2=3 and C3=10 add 8.
-          KeyLen(KeyNo) += C3(KeyNo, CMCLAVEN(KeyNo)) - C2(KeyNo, CMCLAVEN(KeyNo)) + 1
+          ' Each part adds its length C3 to the key length.
+          KeyLen(KeyNo) += C3(KeyNo, CMCLAVEN(KeyNo))
         ElseIf TabData(Pos) = 69 Then
           Dim Found As Boolean = False
           Dim LinkNo As Integer = TabData(Pos + 1) - 48

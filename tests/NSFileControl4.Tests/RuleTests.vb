@@ -1,0 +1,114 @@
+Imports NSFileControl4
+Imports Xunit
+
+''' <summary>The rules the jobs rest on: key order, duplicates, seeks, filters, deletes, locks.</summary>
+Public Class RuleTests
+    <Fact>
+    Public Sub KeysStayInOrderAcrossPageSplitsWithDuplicates()
+        Using X As New Tabla
+            Dim Rnd As New Random(1)
+            Dim Recs = Enumerable.Range(1, 400).OrderBy(Function(N) Rnd.Next).Select(Function(N) New String() {"K" & N.ToString("D3"), "N" & (N Mod 7)}).ToArray
+            X.Add(Recs)
+            Assert.Equal(String.Join(",", Recs.Select(Function(R) R(0)).OrderBy(Function(C) C)), X.Walk)
+            ' Equal keys follow the record order.
+            X.T.Index = 2
+            Dim ByName = Enumerable.Range(1, 400).OrderBy(Function(N) Recs(N - 1)(1)).ThenBy(Function(N) N).ToList
+            Assert.Equal(String.Join(",", ByName.Select(Function(N) Recs(N - 1)(0))), X.Walk)
+            Assert.Equal(ByName.First(Function(N) Recs(N - 1)(1) = "N3"), X.T.SeekKey("N3"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub KeysMayTakePartOfAFieldOrSeveralFields()
+        ' Key 3: characters 3 to 5 of Codigo. Key 4: Nombre (3) followed by Codigo (6).
+        Using X As New Tabla("I30103 3".PadRight(33) & "I40201 3".PadRight(33) & "I40101 6".PadRight(33))
+            X.Add({"AB123", "Eva"}, {"AA999", "Ana"}, {"ZZ001", "Eva"})
+            X.T.Index = 3
+            Assert.Equal("ZZ001,AB123,AA999", X.Walk)
+            Assert.Equal(2, X.T.SeekKey("999"))
+            X.T.Index = 4
+            Assert.Equal(1, X.T.SeekKey(New List(Of String) From {"EVA", "AB123 "}))
+            Assert.Equal("AA999,AB123,ZZ001", X.Walk)
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData("CODIGO = C002", "C002")>
+    <InlineData("CODIGO <> C003", "C001,C002,C004,C005")>
+    <InlineData("CODIGO > C003", "C004,C005")>
+    <InlineData("CODIGO <= C002", "C002,C001")>
+    <InlineData("NOMBRE = EV*", "C002,C004")>
+    <InlineData("NOMBRE < EVB", "C004,C002,C001")>
+    <InlineData("SALDO >= 10", "C001,C002,C004,C005")>
+    <InlineData("SALDO < 10", "C003")>
+    <InlineData("SALDO <> 10", "C002,C003,C005")>
+    <InlineData("SALDO >= 10 AND UNIDADES < 5", "C002,C004,C005")>
+    <InlineData("SALDO > 100 OR CODIGO = C001", "C005,C001")>
+    <InlineData("(SALDO = 10) OR (UNIDADES = 5)", "C001,C004")>
+    <InlineData("CODIGO = C001 OR (SALDO > 20 AND UNIDADES < 3)", "C001,C002,C005")>
+    <InlineData("NOTAS LIKE *DIAS*", "C005")>
+    <InlineData("* LIKE MARTA", "C005")>
+    <InlineData("ABS(SALDO = 3)", "C003")>
+    <InlineData("FROM (CODIGO = C002) TO (CODIGO = C004)", "C002,C003,C004")>
+    <InlineData("CODIGO > C001 AND SUM{3,7} > 20", "C002,C005")>
+    Public Sub FilterOperators(Expression As String, Expected As String)
+        Using X As New Tabla
+            X.Add({"C001", "Ana", "10", "Llamar lunes", "5"}, {"C002", "Eva", "25.5", "", "1"}, {"C003", "Luis", "-3", "Nota", "9"},
+                  {"C004", "Evaristo", "10", "", "0"}, {"C005", "Marta", "300", "Paga a 30 dias", "2"})
+            X.T.Filter(Expression)
+            Assert.Equal(Expected, X.Walk)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DeleteAndReAddKeepTheOtherDuplicates()
+        Using X As New Tabla
+            X.Add({"C001", "Eva"}, {"C002", "Eva"}, {"C003", "Eva"})
+            X.T.Index = 2
+            X.T.Delete(2)
+            Assert.Equal(3, X.T.MaxRecords)
+            Assert.Equal("C001,C003", X.Walk)
+            X.T.Index = 1
+            X.Add({"C002", "Eva"})
+            Assert.Equal(4, X.T.SeekKey("C002"))
+            Assert.Equal(3, X.T.RecordCount)
+            ' A delete during a walk resumes after the deleted key.
+            X.T.MoveFirst()
+            X.T.Delete(X.T.BookMark)
+            X.T.MoveNext()
+            Assert.Equal("C002", X.T.Fields(1).Trim)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WritesWithoutEditAndUnknownNamesRaise()
+        Using X As New Tabla
+            X.Add({"C001"})
+            X.T.MoveFirst()
+            Assert.Throws(Of Exception)(Sub() X.T.Fields(1) = "C002")
+            Assert.Throws(Of Exception)(Sub() X.T.Fields("NOEXISTE") = "")
+            X.T.Delete(1)
+            X.T.Position = 1
+            Assert.Throws(Of Exception)(Sub() X.T.Edit())
+            Assert.Equal(52, X.T.OpenFile(X.Dir & "\CLIEN01.TXT"))
+            Assert.Throws(Of Exception)(Sub() X.T.OpenFile(X.Dir & "\OTRAS01.NSD", X.Dir))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReIndexWhileAnotherUserHasTheTableOpenTimesOut()
+        Using X As New Tabla
+            X.Add({"C001"})
+            Dim Other As New NSFile(X.Path)
+            NSFile.LockTimeoutMilliseconds = 200
+            Try
+                Assert.Throws(Of NSFile.LockTimeoutException)(Function() X.T.ReIndex())
+            Finally
+                NSFile.LockTimeoutMilliseconds = 10000
+                Other.CloseDB()
+            End Try
+            X.T.OpenFile(X.Path, X.Dir)
+            Assert.Equal(1, X.T.SeekKey("C001"))
+        End Using
+    End Sub
+End Class
