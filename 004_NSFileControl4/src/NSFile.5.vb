@@ -198,10 +198,12 @@ Partial Public Class NSFile
                                 z += 1
                                 If ErroIdx = 15 Then
                                     'The key data isn't intresting: WE WANT THE EXACT_KEY
-                                    If node_pointer(X1) < 0 Then
-                                        node_pointer(X1) = 0 'This should never happen
-                                    End If
-                                    Return X2
+                                    ' No page follows, so the last page is searched back from its end.
+                                    node_pointer(X1) = GetNumRecs(X1)
+                                    Do
+                                        X2 = GET_previous()
+                                        If X2 <= RecNo OrElse ErroIdx = 13 OrElse Not BCompareEqual(dato, PageData(X1), 3 + node_pointer(X1) * (KEY_SIZE + 4)) Then Return X2
+                                    Loop
                                 Else
                                     node_pointer(X1) = 0
                                     X2 = get_next(Nothing, Nothing)

@@ -81,6 +81,17 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub DeletesReachTheEndOfALongRunOfDuplicates()
+        Using X As New Tabla
+            X.Add(Enumerable.Range(1, 150).Select(Function(N) New String() {"K" & N.ToString("D3"), "Eva"}).ToArray)
+            X.T.Delete(150)
+            X.T.Index = 2
+            Assert.Equal(149, X.Walk.Split(","c).Length)
+            Assert.Equal("", X.T.CheckKeys)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WritesWithoutEditAndUnknownNamesRaise()
         Using X As New Tabla
             X.Add({"C001"})
