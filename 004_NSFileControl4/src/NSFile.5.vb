@@ -198,10 +198,12 @@ Partial Public Class NSFile
                                 z += 1
                                 If ErroIdx = 15 Then
                                     'The key data isn't intresting: WE WANT THE EXACT_KEY
-                                    If node_pointer(X1) < 0 Then
-                                        node_pointer(X1) = 0 'This should never happen
-                                    End If
-                                    Return X2
+                                    ' No page follows, so the last page is searched back from its end.
+                                    node_pointer(X1) = GetNumRecs(X1)
+                                    Do
+                                        X2 = GET_previous()
+                                        If X2 <= RecNo OrElse ErroIdx = 13 OrElse Not BCompareEqual(dato, PageData(X1), 3 + node_pointer(X1) * (KEY_SIZE + 4)) Then Return X2
+                                    Loop
                                 Else
                                     node_pointer(X1) = 0
                                     X2 = get_next(Nothing, Nothing)
@@ -753,7 +755,7 @@ Partial Public Class NSFile
         'False: are different OR are 'CONTINUING' equal and end of array is reached
         If start2 > Find.GetUpperBound(0) Then
             Return True
-        ElseIf Start1 >= Source.GetUpperBound(0) Then
+        ElseIf Start1 > Source.GetUpperBound(0) Then
             Return False 'continuing = endofarray
         ElseIf Find(start2) = 63 Then '?
             Return FindBAinBA2(Source, Find, Start1 + 1, start2 + 1, IsText)
