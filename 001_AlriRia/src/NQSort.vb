@@ -5,7 +5,7 @@ Option Explicit On
 ''' The string and double sorts leave their value arrays untouched and reorder XRegs, so sorted
 ''' order reads as varWords(XRegs(k)).
 ''' </summary>
-Friend Class NQSort
+Public Class NQSort
 	'Quicksort
 	'Sort String Array
 	Public varWords() As String
