@@ -863,7 +863,7 @@ Public Class Configuracion
             If Trim(losdato(1)) = "" Then
             Else
                 If losdato(1).ToUpper.EndsWith(".NST") = False Then
-                    losdato(1) = DatosDir & losdato(1) & ".NST"
+                    losdato(1) = DatosDir & losdato(1) & ".nst"
                 End If
             End If
             DatEnlace.KField(1, 0) = Trim(losdato(1))

@@ -179,7 +179,7 @@ Partial Module LgVarios
         Dim Nsttemp As String
         Dim TotalNs As String
 
-        Nsttemp = Datosdir & Empresa & ".NST"
+        Nsttemp = Datosdir & Empresa & ".nst"
 
         TotalNs = ""
 

@@ -336,7 +336,7 @@ Partial Module LgVarios
 
 
     Public Function ConsultarLibroRetenciones(m As Menu, Datosdir As String) As String
-        Dim LafraString As String = Datosdir & m.Empresa & ".NST"
+        Dim LafraString As String = Datosdir & m.Empresa & ".nst"
         Dim R As New NSFile("", "", False)
         Dim LafraCel() As String
         Try
@@ -400,7 +400,7 @@ Partial Module LgVarios
         Return ""
     End Function
     Public Function AcumuladosRetenciones(m As Menu, Datosdir As String) As String
-        Dim LafraString As String = Datosdir & m.Empresa & ".NST"
+        Dim LafraString As String = Datosdir & m.Empresa & ".nst"
         Dim R As New NSFile("", "", False)
         Dim ConceptoAnterior As String = ""
         ' Input 0 is the key, empty for all keys. Inputs 1 and 2 are the first and last month,
@@ -512,7 +512,7 @@ Partial Module LgVarios
 
 #Region "Retenciones"
     Public Function GetClaveRetenciones(Parametros As String, Empresa As String, Datosdir As String) As String
-        Dim Fichero As String = Datosdir + Empresa + ".NST"
+        Dim Fichero As String = Datosdir + Empresa + ".nst"
         Dim Resultado As String = "" : Dim Letra As Integer
         ' Parameters 1 to 12 map to letters A to L. For example, "3" gives 64 + 3 = 67, which is
         ' "C", so the total read is "ClaveC". CInt runs before the Try, so a non-numeric value

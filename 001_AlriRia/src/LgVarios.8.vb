@@ -9,7 +9,7 @@ Partial Module LgVarios
         Dim rFic As New System.Text.StringBuilder
         ' Datosdir is joined directly to the company name, so it must already end with a path
         ' separator. For example, "C:\datos\" and "EMP1" give "C:\datos\EMP1.NST".
-        Dim FICHERO = Datosdir & Empresa & ".NST"
+        Dim FICHERO = Datosdir & Empresa & ".nst"
         ' The same icon path is the fourth field of every row in both lists.
         Dim image = "images/borrar.png"
         rFic.Append("1")
@@ -190,7 +190,7 @@ Partial Module LgVarios
     ''' </summary>
     Public Function LEERCONFIGURACIONNATURALEZA(ByVal Empresa As String, ByVal Datosdir As String, ByVal CtaDIva(,) As String) As String
         Dim rFic As New System.Text.StringBuilder
-        Dim FichNomcta = Datosdir & Empresa & ".NST"
+        Dim FichNomcta = Datosdir & Empresa & ".nst"
         Dim image = "images/borrar.png"
         Dim i As Integer = 0
         Dim cuentas As String = ""

@@ -197,7 +197,7 @@ Module Main1
             Err.Raise(50500, , "El nombre de la empresa no está asignada")
         End If
         If Not Empresa.ToUpper.EndsWith("NST") Then
-            Empresa += ".NST"
+            Empresa += ".nst"
         End If
         If Not File.Exists(Empresa) Then
             Err.Raise(50500, , "La empresa no existe")
@@ -581,7 +581,7 @@ Module Main1
             Else
                 Desc = DatosDir & NombreEmpresa
             End If
-            If UCase(Right(Desc, 4)) <> ".NST" Then Desc = Desc & ".NST"
+            If UCase(Right(Desc, 4)) <> ".NST" Then Desc = Desc & ".nst"
         Else
             Err.Raise(50500, , "El nombre de la empresa no está asignada")
         End If
@@ -859,7 +859,7 @@ Module Main1
     Public Function GET_TOTAL(ByVal CLAVE1 As String, ByVal Empresa As String) As String
         Dim nFile As Integer
         nFile = FreeFile()
-        If Not Empresa.ToUpper.EndsWith(".NST") Then Empresa = Empresa + ".NST"
+        If Not Empresa.ToUpper.EndsWith(".NST") Then Empresa = Empresa + ".nst"
         FileOpen(nFile, Empresa, OpenMode.Binary, , OpenShare.Shared)
         Dim Tamanyo As Long
         Dim i As Integer

@@ -224,7 +224,7 @@ Partial Class ObviNor
             S2 = GetFolders2(S, Dir, Funct, AspxPage, CloseOnOk)
             Dim di As New DirectoryInfo(Dir)
             Dim NST() As FileInfo
-            NST = di.GetFiles("*.NST")
+            NST = di.GetFiles("*.nst")
             Dim FolName As String
             FolName = Dir.Substring(Dir.LastIndexOf("\") + 1)
             If NST.Length > 0 Then
@@ -454,7 +454,7 @@ Partial Class ObviNor
         Dim ValorDefecto As String
         oNode = xmlDoc.SelectSingleNode("/LEERMODELOVARS")
         Dim Empresa As String = UrlDecode(oNode.Item("EMPRESA").InnerText)
-        EmpName = DatosDir("") & Empresa & ".NST"
+        EmpName = DatosDir("") & Empresa & ".nst"
 
         OpenTable(DB, Empresa, "Datos")
         OpenTable(DBPLANC, Empresa, "PLANC")

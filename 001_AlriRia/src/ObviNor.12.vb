@@ -42,11 +42,11 @@ Partial Class ObviNor
                         Case "EMPRESA"
                             RDR.Read()
                             EmpresaName = Me.getEmp(RDR)
-                            If Not RutaDentroDeDatos(DatosDir(""), DatosDir("") & EmpresaName & ".NST") Then
+                            If Not RutaDentroDeDatos(DatosDir(""), DatosDir("") & EmpresaName & ".nst") Then
                                 GrabarAsiento = "ERROR Empresa no válida: " & EmpresaName
                                 Exit Function
                             End If
-                            Me.EmpName = DatosDir("") & EmpresaName & ".NST"
+                            Me.EmpName = DatosDir("") & EmpresaName & ".nst"
 
                         Case "ASIENTO"
 

@@ -667,7 +667,7 @@ Partial Friend Class ObviNor
         If NombreEmpresa <> "" Then
             nombre_empresa = DatosDir() & NombreEmpresa
 
-            If UCase(Right(nombre_empresa, 4)) <> ".NST" Then nombre_empresa = nombre_empresa & ".NST"
+            If UCase(Right(nombre_empresa, 4)) <> ".NST" Then nombre_empresa = nombre_empresa & ".nst"
 
         Else
             If EmpName = "" Then

@@ -144,7 +144,7 @@ Partial Friend Class ObviNor
         End If
         empresa = DatosDir("")
         If InStr(UCase(IDS), ".NST") = 0 Then
-            IDS = empresa & IDS & ".NST"
+            IDS = empresa & IDS & ".nst"
         End If
         If Not IsInsideFolder(IDS, empresa) Then
             Err.Raise(50500, , "Empresa no existe ")

@@ -241,7 +241,7 @@ Siguiente:
                         RDR.Read()
                         NomEmp = getEmp(RDR).Trim
                         If Trim(NomEmp) = "" Then Return False
-                        EmpName = DatosDir("") & NomEmp & ".NST"
+                        EmpName = DatosDir("") & NomEmp & ".nst"
                         If Not DentroDeDatos(EmpName) Then Return False
                         Try
                             If FileLen(EmpName) > 0 Then
@@ -269,7 +269,7 @@ Siguiente:
                 Select Case UCase(RDR.Name)
                     Case "EMPRESA"
                         RDR.Read()
-                        EmpName = DatosDir("") & getEmp(RDR) & ".NST"
+                        EmpName = DatosDir("") & getEmp(RDR) & ".nst"
                         If Not DentroDeDatos(EmpName) Then Return ""
 
 
@@ -329,7 +329,7 @@ Siguiente:
                 Select Case UCase(RDR.Name)
                     Case "EMPRESA"
                         RDR.Read()
-                        EmpName = DatosDir("") & getEmp(RDR) & ".NST"
+                        EmpName = DatosDir("") & getEmp(RDR) & ".nst"
                         If Not DentroDeDatos(EmpName) Then Return ""
 
                     Case "CUENTA"

@@ -189,7 +189,7 @@ Public Class ReemplazarWS
             Dim iFileNo = FreeFile()
             If Empresa = "" Or Trim(UCase(Empresa)) = ".NST" Then Err.Raise(50500, , "Me.Empresa no existe ")
             If InStr(Empresa, "\") = 0 Then Empresa = DatosDir & Empresa
-            If InStr(UCase(Empresa), ".NST") = 0 Then Empresa = Empresa & ".NST"
+            If InStr(UCase(Empresa), ".NST") = 0 Then Empresa = Empresa & ".nst"
             If Not File.Exists(Empresa) Then Err.Raise(50500, , "Me.Empresa no existe ")
             FileOpen(iFileNo, Empresa, OpenMode.Binary, OpenAccess.ReadWrite, OpenShare.Shared) : FileGet(iFileNo, comun, 1) : FileClose(iFileNo)
         End If

@@ -2350,7 +2350,7 @@ Public Class WSGrabarAsiento
 
         Dim LocalData As String = DatosDir
         If InStr(Active, "\") = 0 Then Active = LocalData & Active
-        If InStr(UCase(Active), ".NST") = 0 Then Active = Active & ".NST"
+        If InStr(UCase(Active), ".NST") = 0 Then Active = Active & ".nst"
         If Not File.Exists(Active) Then Err.Raise(50500, , "La empresa no existe")
         FileOpen(Pos, Active, OpenMode.Binary, OpenAccess.ReadWrite, OpenShare.Shared)
         FileGet(Pos, comun, 1, False)

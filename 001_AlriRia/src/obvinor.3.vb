@@ -387,7 +387,7 @@ Partial Friend Class ObviNor
                 Select Case UCase(rdr.Name)
                     Case "EMPRESA"
                         rdr.Read()
-                        EmpName = DatosDir("") & getEmp(rdr) & ".NST"
+                        EmpName = DatosDir("") & getEmp(rdr) & ".nst"
                     Case "CLAVE"
                         rdr.Read()
                         Clave = Trim(rdr.Value)
@@ -410,7 +410,7 @@ Partial Friend Class ObviNor
                 Select Case UCase(rdr.Name)
                     Case "EMPRESA"
                         rdr.Read()
-                        EmpName = DatosDir("") & getEmp(rdr) & ".NST"
+                        EmpName = DatosDir("") & getEmp(rdr) & ".nst"
                     Case "CLAVE"
                         rdr.Read()
                         Clave = Trim(rdr.Value)
