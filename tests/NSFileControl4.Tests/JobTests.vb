@@ -9,7 +9,7 @@ Public Class JobTests
             For Each Ext In {".NSD", ".nsc", ".lock", ".nsw", ".nsy"}
                 Assert.True(IO.File.Exists(X.Dir & "/CLIEN01" & Ext), Ext)
             Next
-            Assert.Equal(7, X.T.FieldCount)
+            Assert.Equal(8, X.T.FieldCount)
             Assert.Equal("Clientes", X.T.TableDescripcion)
             Assert.Equal("NOMBRE", X.T.FieldName(2))
             X.Add({"C001", "Lopez"})
@@ -27,15 +27,18 @@ Public Class JobTests
         Using X As New Tabla
             X.T.AddNew()
             X.T.Fields("Codigo") = "C007" : X.T.Fields(2) = "Ruiz" : X.T.Fields(3) = "12.345"
-            X.T.Fields(4) = "Una nota" : X.T.Fields(5) = "42" : X.T.Fields(7) = "7.6"
+            X.T.Fields(4) = "Una nota" : X.T.Fields(5) = "42" : X.T.Fields(7) = "7.6" : X.T.Fields(8) = "15/03/2024"
             Dim Mark As Integer = X.T.Update()
             Assert.Equal(1, Mark)
             X.T.BookMark = Mark
             Assert.Equal("C007  ", X.T.Fields(1))
-            Assert.Equal("12.35", X.T.Fields(3))
+            Assert.Equal("12,35", X.T.Fields(3))
             Assert.Equal("Una nota", X.T.Fields(4))
             Assert.Equal("42", X.T.Fields(5))
             Assert.Equal("8", X.T.Fields(7))
+            Assert.Equal("15/03/24", X.T.Fields(8))
+            X.T.Index = 3
+            Assert.Equal(Mark, X.T.SeekKey({"15/03/2024", "C007  "}))
             Assert.Equal(1, X.T.RecordCount)
         End Using
     End Sub
@@ -104,7 +107,7 @@ Public Class JobTests
             Assert.Equal("Zoe", X.T.Fields("Nombre").Trim)
             X.T.AddToField("Saldo", 2.5)
             X.T.AddToKField(15, 3, 0)
-            Assert.Equal("12.5", X.T.Fields(3))
+            Assert.Equal("12,5", X.T.Fields(3))
             Assert.Equal("3", X.T.Fields(5))
             X.T.Index = 2
             Assert.Equal("C002,C009", X.Walk)
@@ -166,11 +169,11 @@ Public Class JobTests
         Using X As New Tabla
             X.Add({"C001", "Ana", "1.5"}, {"C002", "Eva", "2"})
             X.T.Filter("ALL")
-            Assert.Equal("C001  " & vbTab & "1.5" & vbCrLf & "C002  " & vbTab & "2" & vbCrLf, X.T.GetDataString(1, 3))
+            Assert.Equal("C001  " & vbTab & "1,5" & vbCrLf & "C002  " & vbTab & "2" & vbCrLf, X.T.GetDataString(1, 3))
             Dim Table As DataTable = X.T.GetDataTable
             Assert.Equal(2, Table.Rows.Count)
             Assert.Equal(1.5, Table.Rows(0)("Saldo"))
-            Assert.Contains("""Values"":[""1"",""C001  "",""1.5""]", X.T.GetNSFJson(1, 3))
+            Assert.Contains("""Values"":[""1"",""C001  "",""1,5""]", X.T.GetNSFJson(1, 3))
             Assert.Equal("[{""Bookmark"":""1"",""CODIGO"":""C001""},{""Bookmark"":""2"",""CODIGO"":""C002""}]", X.T.GetJson(1))
             Assert.Equal("Eva", X.T.GetDataSetOf(2).Tables(0).Rows(1)("Nombre").ToString.Trim)
         End Using

@@ -20,13 +20,13 @@ Public Class RuleTests
 
     <Fact>
     Public Sub KeysMayTakePartOfAFieldOrSeveralFields()
-        ' Key 3: characters 3 to 5 of Codigo. Key 4: Nombre (3) followed by Codigo (6).
-        Using X As New Tabla("I30103 3".PadRight(33) & "I40201 3".PadRight(33) & "I40101 6".PadRight(33))
+        ' Key 4: characters 3 to 5 of Codigo. Key 5: Nombre (3) followed by Codigo (6).
+        Using X As New Tabla("I40103 3".PadRight(33) & "I50201 3".PadRight(33) & "I50101 6".PadRight(33))
             X.Add({"AB123", "Eva"}, {"AA999", "Ana"}, {"ZZ001", "Eva"})
-            X.T.Index = 3
+            X.T.Index = 4
             Assert.Equal("ZZ001,AB123,AA999", X.Walk)
             Assert.Equal(2, X.T.SeekKey("999"))
-            X.T.Index = 4
+            X.T.Index = 5
             Assert.Equal(1, X.T.SeekKey(New List(Of String) From {"EVA", "AB123 "}))
             Assert.Equal("AA999,AB123,ZZ001", X.Walk)
         End Using
@@ -51,10 +51,12 @@ Public Class RuleTests
     <InlineData("ABS(SALDO = 3)", "C003")>
     <InlineData("FROM (CODIGO = C002) TO (CODIGO = C004)", "C002,C003,C004")>
     <InlineData("CODIGO > C001 AND SUM{3,7} > 20", "C002,C005")>
+    <InlineData("ALTA >= 01/03/2024", "C005,C003")>
     Public Sub FilterOperators(Expression As String, Expected As String)
         Using X As New Tabla
-            X.Add({"C001", "Ana", "10", "Llamar lunes", "5"}, {"C002", "Eva", "25.5", "", "1"}, {"C003", "Luis", "-3", "Nota", "9"},
-                  {"C004", "Evaristo", "10", "", "0"}, {"C005", "Marta", "300", "Paga a 30 dias", "2"})
+            X.Add({"C001", "Ana", "10", "Llamar lunes", "5"}, {"C002", "Eva", "25.5", "", "1", "", "", "01/02/2024"},
+                  {"C003", "Luis", "-3", "Nota", "9", "", "", "15/03/2024"}, {"C004", "Evaristo", "10", "", "0"},
+                  {"C005", "Marta", "300", "Paga a 30 dias", "2", "", "", "01/03/2024"})
             X.T.Filter(Expression)
             Assert.Equal(Expected, X.Walk)
         End Using

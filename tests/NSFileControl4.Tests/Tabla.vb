@@ -3,7 +3,8 @@ Imports NSFileControl4
 ''' <summary>
 ''' A CLIEN table in its own temp folder, defined by the embedded CLIEN.NSA: 1 Codigo (text 6),
 ''' 2 Nombre (text 20), 3 Saldo (82), 4 Notas (memo), 5 Unidades (Int32), 6 Doc (PDF), 7 Puntos
-''' (80); tags 11 to 17; key 1 Codigo, key 2 Nombre. ExtraRows adds key rows to the definition.
+''' (80), 8 Alta (date); tags 11 to 18; key 1 Codigo, key 2 Nombre, key 3 Alta + Codigo.
+''' ExtraRows adds key rows to the definition. The program runs in a Spanish locale.
 ''' </summary>
 Public Class Tabla
     Implements IDisposable
@@ -12,6 +13,7 @@ Public Class Tabla
     Public ReadOnly T As NSFile
 
     Public Sub New(Optional ExtraRows As String = "")
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
         IO.Directory.CreateDirectory(Dir)
         Using R As New IO.StreamReader(GetType(Tabla).Assembly.GetManifestResourceStream("NSFileControl4.Tests.CLIEN.NSA"))
             IO.File.WriteAllText(Dir & "/CLIEN.nsa", R.ReadToEnd & ExtraRows)
