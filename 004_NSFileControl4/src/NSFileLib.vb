@@ -195,6 +195,8 @@ Partial Public Class NSFile
       ReDim M_FieldEdited(NumFields)
       ReDim FieldNames(NumFields)
       ReDim UsedKeys(10)
+      ReDim C1(10, 5), C2(10, 5), C3(10, 5), m_IndexIsDate(10), index_size(10), index_offset(10), MAX_IDXS_PER_PAGE(10)
+      Enlaces = New List(Of Enlace)
       Offset = 0
       m_TableDescripcion = Encod.GetString(TabData, 8, 23).Trim()
       Pos = 0
@@ -262,8 +264,8 @@ Partial Public Class NSFile
           C2(KeyNo, CMCLAVEN(KeyNo)) = CAS(TabData, Pos + 5)
           C3(KeyNo, CMCLAVEN(KeyNo)) = CAS(TabData, Pos + 7)
           If KeyNo > NuCla Then NuCla = KeyNo
-          ' Each part adds C3-C2+1 to the key length. For example, C2=3 and C3=10 add 8.
-          KeyLen(KeyNo) += C3(KeyNo, CMCLAVEN(KeyNo)) - C2(KeyNo, CMCLAVEN(KeyNo)) + 1
+          ' Each part adds its length C3 to the key length.
+          KeyLen(KeyNo) += C3(KeyNo, CMCLAVEN(KeyNo))
         ElseIf TabData(Pos) = 69 Then
           Dim Found As Boolean = False
           Dim LinkNo As Integer = TabData(Pos + 1) - 48
@@ -405,6 +407,8 @@ Partial Public Class NSFile
         LockKeyFile()
         ErroIdx = 0
         NREG = get_first(m_index)
+        ' A new position ends the browse that a Delete or Update set to resume.
+        MustRestorePosition = False
         If Not LockOn Then UnlockKeyFile()
         Select Case ErroIdx
           Case 0
@@ -477,6 +481,7 @@ Partial Public Class NSFile
   End Function
 
   Public Function CheckKeys() As String
+    SBX = New System.Text.StringBuilder
     For KeyNo As Integer = 1 To NuCla
       MissingKeys(KeyNo, -1, True)
     Next
