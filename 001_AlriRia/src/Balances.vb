@@ -37,6 +37,7 @@ Class Balances
 	Dim Natural As Integer
 	Public Function DoBalanceEspecial(ByVal m As Menu, ByVal EntreFechas1 As Boolean, ByVal BalDir As String) As String
 		EntreFechas = EntreFechas1
+		Empresa = m.Empresa
 		Dim E As String
 		Dim fileError As Boolean
 		Dim cfiscal As String

@@ -199,6 +199,7 @@ Partial Class ObviNor
                     Dim be As New Balances()
                     be.DatosDir = DatosDir("")
                     be.ConfigDir = ConfigDir()
+                    be.User = Usuario
                     mResult = be.DoBalanceEspecial(m, False, BalDir())
 
                 Case 431
@@ -206,6 +207,7 @@ Partial Class ObviNor
                     Dim be As New Balances()
                     be.DatosDir = DatosDir("")
                     be.ConfigDir = ConfigDir()
+                    be.User = Usuario
 
                     mResult = be.DoBalanceEspecial(m, True, BalDir())
 

@@ -19,7 +19,7 @@ Public Class WSRatios
     Public UserName As String = ""
     Public Sub New(ByVal ConfigDir1 As String, ByVal DatosDir1 As String, ByVal VBADir1 As String, ByVal Empresa1 As String)
         ConfigDir = ConfigDir1
-        TempDir = ConfigDir.ToUpper.Replace("CONFIG", "Temp")
+        TempDir = ConfigDir.ToLower.Replace("config", "temp")
         RatiosDir = ConfigDir & "Ratios\"
         VBADir = VBADir1
         DatosDir = DatosDir1

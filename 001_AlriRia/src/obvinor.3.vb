@@ -143,7 +143,7 @@ Partial Friend Class ObviNor
             .StartsWith(normalizedRoot, StringComparison.OrdinalIgnoreCase) Then _
             Return ""
 
-            Return fullPath
+            Return fullPath.Replace(Path.DirectorySeparatorChar, "\"c)
 
         Catch
 
