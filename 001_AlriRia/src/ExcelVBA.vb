@@ -15,7 +15,7 @@ Friend Class ExcelVBA
     ''' (ratios) returns the copy's name within Tempdir. Failures come back as "ERROR ..." text.
     ''' </summary>
     Public Function ProcesarExcelVBA(ByVal Archivo As String, ByVal Modo As Integer, ByVal m As Menu) As String
-        Dim H As New H_varios With {.DatosDir = DatosDir, .Empresa = Empresa, .VBADir = VBADir}
+        Dim H As New H_varios With {.DatosDir = DatosDir, .Empresa = LgVarios.m_Separate(Empresa), .VBADir = VBADir}
         If m IsNot Nothing AndAlso m.Empresa <> "" Then H.Empresa = m.Empresa.Substring(m.Empresa.LastIndexOf("\") + 1)
         Dim Hojas(5) As String
         Dim Resultado As String = H.ProcesarExcelHoja(H.Empresa, Archivo, Tempdir, Hojas, m)

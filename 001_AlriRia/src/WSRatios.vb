@@ -74,13 +74,13 @@ Public Class WSRatios
             Case Opcion = "LIST"
                 Return List()
             Case Opcion.StartsWith("READ")
-                Return System.IO.File.ReadAllText(RatioPath(Opcion.Substring(5), ".JSON"))
+                Return System.IO.File.ReadAllText(RatioPath(Opcion.Substring(5), ".json"))
             Case Opcion.StartsWith("WRITE")
                 Dim data() = Opcion.Split("|")
                 IO.File.WriteAllText(RatioPath(data(1), ".json"), data(2))
                 Return LeerRatios()
             Case Opcion.StartsWith("BORRAR")
-                System.IO.File.Delete(RatioPath(Opcion.Substring(7), ".JSON"))
+                System.IO.File.Delete(RatioPath(Opcion.Substring(7), ".json"))
                 Return LeerRatios()
             Case Else
                 Return LeerRatios()

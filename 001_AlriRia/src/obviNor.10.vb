@@ -502,7 +502,7 @@ Partial Friend Class ObviNor
         Contador += Contador
         result &= "<EMPRESA>" & vbCrLf
         result &= "<Name>"
-        result &= Encode(Carpetas(i).ToString)
+        result &= Encode(Carpetas(i).Name)
         result &= "</Name>" & vbCrLf
         result &= "</EMPRESA>" & vbCrLf
       Next i

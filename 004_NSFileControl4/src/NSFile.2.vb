@@ -36,11 +36,14 @@ Partial Public Class NSFile
             KeyField = GetFieldNo(Trim(Left(Parametros, InStr(Parametros, "=") - 1)))
             KeyValue = VariosIdx.CleanApostrofes(Trim(Mid(Parametros, InStr(Parametros, "=") + 1)))
             ' A "*" turns equality into a wildcard search only when it ends the text or follows
-            ' the "=" directly. A star anywhere else stays part of an exact match.
+            ' the "=" directly. A star anywhere else stays part of an exact match. A "?" stands
+            ' for any one character, as in "CUENTA =400???????".
             If InStr(Parametros, "*") > 0 Then
                 If Right(Parametros, 1) = "*" Or InStr(Parametros, "=*") > 0 Or InStr(Parametros, "= *") > 0 Then
                     Condition = 6    '  "*"
                 End If
+            ElseIf InStr(KeyValue, "?") > 0 Then
+                Condition = 6
             ElseIf Absolute Then
                 Select Case D(KeyField)
                     Case 1, 2, 3, 4, 6     '5 e 7 não gravam em absoluto
