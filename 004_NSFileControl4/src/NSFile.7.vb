@@ -901,6 +901,8 @@ Partial Public Class NSFile
             IsLocked = False
             IsOpened = False
             m_FilterOn = False
+            ' The cached record belongs to the closed file.
+            NRegA = 0
 
         End Try
 
