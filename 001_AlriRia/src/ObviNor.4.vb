@@ -20,7 +20,7 @@ Partial Class ObviNor
                     .UserName = UserName
                 }
 
-                ws.EXE()
+                Return ws.EXE()
 
             Case m.Funct.StartsWith("Balance")
 

@@ -495,7 +495,7 @@ Public Class WSGrabarAsiento
                         Analitica.CuentaAnalitica = Lines(LinePos, 18)
                         Analitica.CuentaContable = Lines(LinePos, 2)
                         Analitica.Descripción = Lines(LinePos, 7)
-                        Analitica.Importe = Lines(LinePos, 9)
+                        Analitica.Importe = If(Lines(LinePos, 8) = "2", Lines(LinePos, 9).Substring(1), Lines(LinePos, 9))
                         MovAnali.Add(Analitica)
                     ElseIf Lines(LinePos, 0).StartsWith("@EFECT") Then
                         Cartera = New CarteraClass
@@ -825,7 +825,7 @@ Public Class WSGrabarAsiento
                         Analitica.CuentaAnalitica = Lines(LinePos, 18)
                         Analitica.CuentaContable = Lines(LinePos, 2)
                         Analitica.Descripción = Lines(LinePos, 7)
-                        Analitica.Importe = Lines(LinePos, 9)
+                        Analitica.Importe = If(Lines(LinePos, 8) = "2", Lines(LinePos, 9).Substring(1), Lines(LinePos, 9))
                         MovAnali.Add(Analitica)
                     ElseIf Lines(LinePos, 0).StartsWith("@EFECT") Then
                         Cartera = New CarteraClass
