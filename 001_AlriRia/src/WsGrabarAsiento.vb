@@ -60,6 +60,7 @@ Public Class WSGrabarAsiento
         FileOpen(Pos, Emp, OpenMode.Binary, OpenAccess.ReadWrite, OpenShare.Shared)
         FileGet(Pos, comun, 1, False)
         FileClose(Pos)
+        Maxaux = GetMaxAux(GetTotal("AUX", DatosDir, Empresa))
         Planc = DatosDir & "PLANC" & comun & ".NSD"
         Extra1 = DatosDir & "EXTRA" & comun & ".NSD"
         Datos1 = DatosDir & "DATOS" & comun & ".NSD"
