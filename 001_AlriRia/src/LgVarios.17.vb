@@ -511,7 +511,7 @@ buscafradat:
             tabla.MoveFirst()
             While Not tabla.EOF
 
-                referencia = ""
+                referencia = tabla.KField(22, 0)
                 numref = numref + 1
                 Select Case opcion
                     Case 0

@@ -288,6 +288,7 @@ Partial Friend Class ObviNor
     End Function
 
     Public Function CommonDir() As String
+        If Not IO.Directory.Exists(RootDir() & "Default\") Then IO.Directory.CreateDirectory(RootDir() & "Default\")
         Return RootDir() & "Default\"
     End Function
     Public Function ConfigDir() As String
