@@ -26,7 +26,7 @@ Partial Friend Class ObviNor
 				ctaName = m.GetValue(dgl.FieldName(1))
 				dgl.SeekKey(ctaName)
 				If dgl.BookMark = 0 Then dgl.AddNew() Else dgl.Edit()
-				For i = 2 To 61
+				For i = 1 To 61
 					Select Case i
 						Case 1 To 9, 13 To 23, 26 To 31, 59 To 61
 							dgl.Fields(i) = m.GetValue(dgl.FieldName(i))

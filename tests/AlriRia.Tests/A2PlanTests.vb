@@ -117,6 +117,20 @@ Public Class A2PlanTests
         Assert.Equal("CUENTA</>10</>10</>7000000001", Pedir("LEERDATOSSIMPLE", "7000000001").Split({vbCrLf}, StringSplitOptions.None)(0))
     End Sub
 
+    <Fact> Public Sub DatosGlobalesPorNif()
+        ' Menu 107 with the global data grid files them by NIF; the account's data then show them.
+        Dim Nombres = ("NIF|NOMBRE|APELLIDOS/RAZON SOCIAL|TIPO VIA|DOMICILIO|NUMERO|TIPO IDENTIFICACION|AÑO ALTA|RAZON SOCIAL|CODIGO POSTAL|" &
+            "POBLACION|PROVINCIA|RESERVADO 8|RESERVADO 9|TELEFONO|FAX|SIN USO 20|RESERVADO 12|CUENTA BANCARIA|RESERVADO 18|RESERVADO 13|" &
+            "RESERVADO 14|PAIS|DATOS FISCALES|RESERVADO 19|CRITERIO CAJA|ENTIDAD|SIN USO 60|SIN USO 61").Split("|"c)
+        Dim Valor = Function(N As String) If(N = "NIF", "12345678Z", If(N = "POBLACION", "TOLEDO", ""))
+        Assert.Equal("OK", U.Pedir("NSMENU", E & "<HIDDEN>4300000001</HIDDEN><FUNCT>107</FUNCT>" &
+                                    "<ITEM>" & String.Concat(Nombres.Select(Function(N) "<DESCRIPCION>" & N & "</DESCRIPCION><VALOR>" & Valor(N) & "</VALOR>")) & "</ITEM>"))
+        Dim Html As String = Pedir("LEERDATOS2", "4300000001")
+        Assert.Contains("<TD>NIF</TD><TD>12345678Z</TD>", Html)
+        Assert.EndsWith("<title>Datos Globales</title>", Html)
+        Assert.Contains("<TD>POBLACION</TD><TD>TOLEDO</TD>", Html)
+    End Sub
+
     <Fact> Public Sub CrearYRenombrarCuentas()
         Assert.Equal("4300000003", Pedir("CREARCTA", "<CUENTA>4300*</CUENTA><TITULO>CLIENTE TRES</TITULO>").Trim)
         Assert.Equal("OK", Pedir("UPDATE", "<ARCHIVO>1</ARCHIVO><CAMPOS>1=4300000004" & vbTab & "2=CLIENTE CUATRO" & vbTab & "3=0</CAMPOS>"))
