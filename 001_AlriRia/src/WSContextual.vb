@@ -1091,7 +1091,7 @@ Partial Public Class WSContextual
                             If Val(Analitica) > 0 Then
                                 ni.Filter("Analitica = " & Analitica)
                                 Do While Not ni.Eof
-                                    If Not Electricas Then ns.UpdatePlan(nc2, ni.KField(2), -ni.KField(6), ni.KField(5), ni.KField(8), ni.KField(1).Substring(3, 2))
+                                    If Not Electricas Then ns.UpdatePlan(nc2, ni.KField(19), -ni.KField(6), ni.KField(5), ni.KField(8), ni.KField(1).Substring(3, 2))
                                     ni.MoveNext()
                                 Loop
                                 ni.Delete(-1)

@@ -392,7 +392,7 @@ Partial Public Class NSFile
                             ' the key first converted by CorrectType.
                             NNregs = DoSearch(KeyField, CorrectType(KeyField, KeyValue, True), NNregs, False)
                         Case 5
-                            ' FilterGetCondition has already packed the date.
+                            ' CorFecha above has already packed the date.
                             NNregs = DoSearch(KeyField, Encod.GetBytes(KeyValue), NNregs, True)
                         Case Else
                             NNregs = DoSearch(KeyField, CorrectType(KeyField, KeyValue, True), NNregs, True)
