@@ -1703,7 +1703,7 @@ Public Class WSGrabarAsiento
                             NsfIva1.KField(9) = IVA.CuentaIVA
                             NsfIva1.KField(10) = IVA.SRTC
                             NsfIva1.KField(11) = IVA.FechaFactura
-                            If IVA.NumeroOrden = "0" Or IVA.NumeroOrden = "" Or IVA.NumeroOrden.Trim.ToUpper = "(AUTO)" Then
+                            If IVA.NumeroOrden = "0" OrElse IVA.NumeroOrden = "" OrElse IVA.NumeroOrden.Trim.ToUpper = "(AUTO)" Then
                                 NsfIva1.KField(12) = GetOrden(Empresa, IVA.SRTC, DatosDir)
                             Else
                                 NsfIva1.KField(12) = IVA.NumeroOrden
