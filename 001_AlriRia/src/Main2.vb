@@ -20,7 +20,7 @@ Module Main2
     End Sub
     Function LeerFiltro(ByVal DatosDir As String) As String
         Dim NumFile As Integer = FreeFile()
-        FileOpen(NumFile, DatosDir & "FILTER.NSF", OpenMode.Binary)
+        FileOpen(NumFile, DatosDir & "Filter.nsf", OpenMode.Binary)
         Dim Text As String = Space(LOF(NumFile))
         FileGet(NumFile, Text, 1)
         FileClose(NumFile)

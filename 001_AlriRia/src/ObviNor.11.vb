@@ -26,7 +26,7 @@ Partial Class ObviNor
         Dim Resultado As String = ""
         Dim sTemp As String = ""
         Dim Name4 As String = ""
-        Name4 = Mid(TemDir, InStrRev(TemDir, "\") + 1)
+        Name4 = Path.GetFileName(TemDir)
         If Position = 0 Then
             Resultado = "<Apuntes_Modelo>" & vbCrLf
         Else
@@ -162,7 +162,7 @@ Partial Class ObviNor
             If UnDir.Contains("_Online") Then
                 Continue For
             End If
-            sb.Append(UnDir.Substring(k) & ",")
+            sb.Append(UnDir.Substring(k).TrimStart("/"c) & ",")
             sTemp = ReadDirs3(UnDir, Position + 1)
             If sTemp.Length > 0 Then
                 sb.Append(sTemp)
@@ -280,13 +280,13 @@ Partial Class ObviNor
         If BackGroundImage <> "" Then
             sBackImage = "background-image: url(" & BackGroundImage & ");"
         End If
-        Name4 = Mid(RootFolder, InStrRev(RootFolder, "\") + 1)
+        Name4 = Path.GetFileName(RootFolder)
         If Position = 0 Then
             sb.Append("<div id='markup" & ID & "' class= 'roundCorners' style='padding-right: 20px; padding-top: 2px; padding-bottom: 2px; padding-left: 2px; background-color:" & BackGroundColor & ";" & sBackImage & "text-align:left; font-size: 16px;'>" & vbCrLf)
             sb.Append("   <ul id='UL" & ID & "' class='nsLL'>" & vbCrLf)
         End If
         Dim di As New IO.DirectoryInfo(RootFolder)
-        Dim aryFi As IO.FileInfo() = di.GetFiles(FileType)
+        Dim aryFi As IO.FileInfo() = Array.FindAll(di.GetFiles(), Function(F) LCase(F.Name) Like LCase(FileType))
 
         Dim Hay As Boolean = False
         If aryFi.Length > 0 And Position > 0 Then

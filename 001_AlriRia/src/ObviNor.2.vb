@@ -837,7 +837,9 @@ VuelveAEmpezar:
                             Dim Filtro As String() = Split(XR.Value.ToString, ",")
                             Try
                                 Dim webcli As New WebClient
-                                Dim miUrl = "https://updates.example/modelo/apmodelo.txt"
+                                ' The CN_MODELO_URL setting names the server of the model entries.
+                                Dim miServidor As String = If(Environment.GetEnvironmentVariable("CN_MODELO_URL"), "https://updates.example/modelo/")
+                                Dim miUrl = miServidor & "apmodelo.txt"
                                 Dim miFile As String = miUrl.Substring(miUrl.LastIndexOf("/") + 1)
                                 Dim miuriptmp As String = String.Concat(ModeloDir, miFile)
                                 If Not FileIO.FileSystem.DirectoryExists(ModeloDir()) Then FileIO.FileSystem.CreateDirectory(ModeloDir)
@@ -857,7 +859,7 @@ VuelveAEmpezar:
                                             Vuelta = True
                                         End If
                                         If Vuelta Then
-                                            miUrl = "https://updates.example/modelo/" & Replace(fila(0), "\", "/")
+                                            miUrl = miServidor & Replace(fila(0), "\", "/")
                                             Dim Direc2 As String = ""
                                             Dim Direc3 As String = ""
                                             m_Separate(fila(0), Direc, Direc2, Direc3)
