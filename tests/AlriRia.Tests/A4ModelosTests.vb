@@ -40,19 +40,28 @@ Public Class A4ModelosTests
     End Function
 
     <Fact> Public Sub CarpetasYApuntesModelo()
+        ' The first look at a user's model entries creates the folder with one subfolder in it.
+        Assert.Equal("Mis apuntes modelo", XElement.Parse(U.Pedir("LEERMODELOTREE", "")).Element("TreeNode").Attribute("text").Value)
         Assert.Equal("OK", U.Pedir("CREARDIRECTORIOMODELO", "Ventas"))
         Assert.Equal("OK", Menu(9010, "", "Ventas", "Mayo"))
         Assert.StartsWith(" Carpeta ", U.Pedir("CREARDIRECTORIOMODELO", "Ventas"))
         Assert.Equal("OK", Menu(9020, "", "Ventas/Mayo", "Factura", "uno"))
         Assert.Equal("OK", Menu(9020, "", "Ventas", "Cobro", "dos"))
         Assert.Equal("ERROR: Ruta no válida", Menu(9020, "", "../..", "Fuera", "x"))
-        Assert.Equal("Ventas,Ventas/Mayo", U.Pedir("LEERCARPETASMODELO", ""))
-        Dim Arbol = XElement.Parse(U.Pedir("LEERMODELOTREE", "")).Element("TreeNode")
-        Assert.Equal("Ventas", Arbol.Attribute("text").Value)
+        Assert.Equal({"Mis apuntes modelo", "Ventas", "Ventas/Mayo"}, U.Pedir("LEERCARPETASMODELO", "").Split(","c).OrderBy(Function(C) C))
+        Dim Arbol = XElement.Parse(U.Pedir("LEERMODELOTREE", "")).Elements("TreeNode").Single(Function(N) N.Attribute("text").Value = "Ventas")
         Assert.Equal({"Mayo"}, Arbol.Elements("TreeNode").Where(Function(N) N.Attribute("text").Value <> "TEXTO").Select(Function(N) N.Attribute("text").Value))
         Assert.Equal({"Cobro" & ChrW(&HA0)}, Arbol.Elements("TreeNode").Where(Function(N) N.Attribute("text").Value = "TEXTO").Select(Function(N) N.Attribute("Value").Value))
         Assert.Equal("dos", U.Pedir("LEERMODELO", Path.Combine(Modelos, "Ventas", "Cobro.NSM")))
         Assert.Equal("", U.Pedir("LEERMODELO", Path.Combine(Modelos, "..", "Config", "GLOBAL00000.NSF")))
+        ' The tree first drops empty entries and mends doubled spaces in their names.
+        File.WriteAllText(Path.Combine(Modelos, "Ventas", "Vacio.NSM"), "")
+        File.WriteAllText(Path.Combine(Modelos, "Ventas", "Doble  espacio.NSM"), "tres")
+        Assert.Contains("Value=""Doble espacio", U.Pedir("LEERMODELOTREE", ""))
+        Assert.Equal({"Cobro.NSM", "Doble espacio.NSM"}, Directory.GetFiles(Path.Combine(Modelos, "Ventas")).Select(Function(F) Path.GetFileName(F)).OrderBy(Function(F) F))
+        ' ACTUALIZARAPMODELO makes a model folder named after the user's configuration folder.
+        Assert.Equal("OK", U.Pedir("ACTUALIZARAPMODELO", E))
+        Assert.StartsWith(" Carpeta ", U.Pedir("ACTUALIZARAPMODELO", E))
     End Sub
 
     <Fact> Public Sub EditarBorrarYSubirApuntesModelo()
