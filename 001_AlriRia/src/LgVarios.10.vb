@@ -264,7 +264,7 @@ Partial Module LgVarios
                     ' This call leaves aux_config_dir pointing at the folder of the .NST file. The
                     ' next m_Separate takes the company name from the file name.
                     m_Separate(losdatos(INDICE), aux_config_dir, RutaTrabajo)
-                    Comun = Main1.GetComun(Replace(RutaTrabajo.ToUpper, ".NST", ""), aux_config_dir)
+                    Comun = Main1.GetComun(Replace(RutaTrabajo, ".NST", ""), aux_config_dir)
                     ultima_carpeta_TRABAJO = losdatos(INDICE)
                     m_Separate(ultima_carpeta_TRABAJO, aux_config_dir, aux_empresa, RutaComun)
                     MainMenu.SharedSubs.OpenTable(NSF, aux_empresa, "Datos", aux_config_dir)

@@ -883,8 +883,8 @@ Module Main1
         CLAVE1 = CLAVE1.ToUpper
         For i = 0 To UBound(Vector)
             If Left(Vector(i), Len(CLAVE1)).ToUpper = CLAVE1 Then
-                Return Replace(Trim(Mid(Vector(i), _
-                                    (InStr(Vector(i), "=")) + 1)), "#", vbCrLf)
+                Return Trim(Mid(Vector(i), _
+                                    (InStr(Vector(i), "=")) + 1)).Replace("#", vbCrLf)
             End If
         Next
         Return ""
@@ -917,7 +917,7 @@ Module Main1
                 PutTotal("EmpRelW" & idx, Linea, DatosDir & EmpresaAModificar & ".nst")
             Next
             For i As Integer = idx + 1 To 30
-                If GetTotal("EmpRelW" & i, DatosDir, Empresa) > "" Then
+                If GetTotal("EmpRelW" & i, DatosDir, EmpresaAModificar) > "" Then
                     PutTotal("EmpRelW" & i, "", DatosDir & EmpresaAModificar & ".nst")
                 End If
             Next

@@ -247,7 +247,7 @@ Partial Class ObviNor
         ' When the company has no note file of its own, the common MEMORIA.TXT is read instead.
         If Len(Dir(MemPath)) = 0 Then MemPath = CommonDir() & "MEMORIA.TXT"
 
-        Return LoadFileToMem(MemPath)
+        Return IO.File.ReadAllText(MemPath, System.Text.Encoding.GetEncoding(1252))
 
     End Function
 

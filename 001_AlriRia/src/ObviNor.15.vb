@@ -258,7 +258,7 @@ Partial Friend Class ObviNor
         If LocalIp Then
             ret = MainMenu.SharedSubs.ReadReg("Datos_Dir", "Settings", "", "SelvoRio")
         Else
-            ret = UserDir() & "Datos\"
+            ret = UserDir() & "DATOS\"
 
         End If
 

@@ -642,11 +642,11 @@ Siguiente:
             CreateDir(User)
             CreateDir(User & "\DOWNLOAD")
             CreateDir(User & "\ZIP")
-            CreateDir(User & "\Datos")
+            CreateDir(User & "\DATOS")
             CreateDir(User & "\Global")
-            CreateDir(User & "\Datos\Datos")
+            CreateDir(User & "\DATOS\DATOS")
 
-            CopyDir(RootDir() & "Datos", User & "\Datos\Datos")
+            CopyDir(RootDir() & "Datos", User & "\DATOS\DATOS")
 
         Catch ex As Exception
             Return ex.ToString
@@ -654,8 +654,8 @@ Siguiente:
         Try
 
 
-            CopyDir(RootDir() & "CONFIG", User & "\CONFIG")
-            User = User & "\MODELO"
+            CopyDir(RootDir() & "CONFIG", User & "\Config")
+            User = User & "\Modelo"
 
             If Not FileIO.FileSystem.DirectoryExists(User) Then
                 MkDir(User)

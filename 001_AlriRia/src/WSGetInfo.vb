@@ -49,7 +49,7 @@ Public Class WSGetInfo
                     If GI.Empresa > "" Then
                         FileName = GetFileName(GI.Empresa, GI.Tabla)
                     Else
-                        FileName = DatosDir + GI.Tabla + Comun + ".nsd"
+                        FileName = DatosDir + UCase(GI.Tabla) + Comun + ".NSD"
                     End If
 
                     If IO.File.Exists(FileName) Then
@@ -97,10 +97,10 @@ Public Class WSGetInfo
             End If
 
 
-            Return DatosRaiz + SubDir + Tabla + Comun1 + ".nsd"
+            Return DatosRaiz + SubDir + UCase(Tabla) + Comun1 + ".NSD"
         ElseIf IO.File.Exists(DatosDir + Empresa + ".nst") Then
             Dim Comun1 = GetComun(DatosDir + Empresa + ".nst", "")
-            Return DatosDir + Tabla + Comun1 + ".nsd"
+            Return DatosDir + UCase(Tabla) + Comun1 + ".NSD"
         Else
             Return "Error No existe la empresa: " + Empresa + " "
         End If

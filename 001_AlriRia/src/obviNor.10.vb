@@ -417,7 +417,7 @@ Partial Friend Class ObviNor
   Private Function LeerCarpetasSelvoRio2() As String
     Dim i As Integer
     Dim result As String = ""
-    Dim UpperBase As String = DatosBaseDir().ToUpper()
+    Dim UpperBase As String = DatosBaseDir()
     UpperBase = Left(UpperBase, Len(UpperBase) - 1)
     Dim Carpetas() As String = Split(AddCarpeta(UpperBase), vbCrLf)
 
