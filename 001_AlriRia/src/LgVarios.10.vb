@@ -252,7 +252,7 @@ Partial Module LgVarios
 
             NSF1.OpenFile(Datosglobales & "DATGL00.NSD", System.Reflection.Assembly.GetExecutingAssembly)
             losdatos = Split(Carpeta, "|")
-            For INDICE = 1 To losdatos.Length - 1
+            For INDICE = 0 To losdatos.Length - 1
 
                 TEMPANO = "19"
 
