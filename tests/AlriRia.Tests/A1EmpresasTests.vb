@@ -140,6 +140,11 @@ Public Class A1EmpresasTests
         Dim Html As String = U.Pedir("LEERCONFIGHTML", "")
         Assert.StartsWith("<?xml", Html)
         Assert.Contains("<FUNCT>ConfiguracionHTML2</FUNCT>", Html)
+        ' The form comes back as a menu of its own and is saved as the user's document.
+        Dim Cuerpo = Html.Substring(Html.IndexOf("<NSMENU>") + 8).Replace("</NSMENU>", "")
+        Assert.Contains("<VALOR>DARKRED</VALOR>", Cuerpo)
+        Assert.Equal("OK", U.Pedir("NSMENU", Cuerpo.Replace("DARKRED", "NAVY")))
+        Assert.Contains("<VALOR>NAVY</VALOR>", U.Pedir("LEERCONFIGHTML", ""))
         ' Output option 2 (PDF) is stored as 1; item 13 holds the lines per page.
         Dim Items = {"Pantalla=?0", "PDF=?1"}.Concat(Enumerable.Range(2, 11).Select(Function(I) "V" & I & "=x")).Concat({"Lineas=1.500"}).ToArray()
         U.CrearEmpresa("Taller")
@@ -328,6 +333,7 @@ Public Class A1EmpresasTests
         Assert.Equal("", U.Pedir("ISSERIALGOOD", "ABCD-EFGH-IJKL"))
         Assert.Equal("", U.Pedir("ISSERIALGOOD", "1234"))
         Assert.Equal("", U.Pedir("CHECKSERIAL", "123456|000000"))
+        Assert.Equal("", Menu("IsSerialGood", "", "Serie=ABCD-EFGH-IJKL"))
         Assert.Equal("NO", U.Pedir("CHECKCLAVEIP", "<CLAVEIP>abcdef</CLAVEIP>"))
         Assert.Equal("", U.Pedir("READCLAVEIP", ""))
         Assert.Equal("valor1", U.Pedir("WRITEREG", "<CLAVE>PruebaA1,valor1</CLAVE>"))
