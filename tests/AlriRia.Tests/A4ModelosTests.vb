@@ -236,7 +236,7 @@ Public Class A4ModelosTests
     End Sub
 
     <Fact> Public Sub BuscarFiltrarYCambiarPorFiltro()
-        Dim Filas = Function(Filtro As String) U.Pedir("BUSCAR", E & "<ARCHIVO>2</ARCHIVO><FILTER>" & Filtro & "</FILTER>").Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).Skip(1).Select(Function(F) F.Split(vbTab)(2) & " " & F.Split(vbTab)(3).Trim).ToArray()
+        Dim Filas = Function(Filtro As String) U.Pedir("BUSCAR", E & "<ARCHIVO>2</ARCHIVO><FILTER>" & Filtro & "</FILTER>").Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).Skip(1).Select(Function(F) F.Split(vbTab)(5) & " " & F.Split(vbTab)(6).Trim).ToArray()
         Assert.Equal({"000001 Venta", "000002 Cobro"}, Filas("CUENTA = 5720000001"))
         Dim Filtrado = U.Pedir("FILTRO", E & "<PARAMS>CUENTA = 5720000001</PARAMS><SORT>ASIENTO</SORT><INDEX>0</INDEX>")
         Assert.EndsWith("|0|1|3|150|0", Filtrado)
