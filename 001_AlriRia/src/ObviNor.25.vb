@@ -40,7 +40,7 @@ Partial Class ObviNor
         Dim Var2 As String = ""
 
         LgVarios.m_Separate(Var, Ev, Var2, lExtension1)
-        If Not var.Contains(Chr(58)) Then var = Ev & var
+        If Not IO.Path.IsPathRooted(var) Then var = Ev & var
         Try
 
             OpenTable(Tabla1, EmpName, "IVA01")

@@ -380,7 +380,7 @@ Module WsCartera
             End If
 
             Dim myEncoding As System.Text.Encoding = Text.Encoding.Default
-            sw = New System.IO.FileStream(strFileDir, FileMode.OpenOrCreate, FileAccess.Write, FileShare.None)
+            sw = New System.IO.FileStream(strFileDir, FileMode.Create, FileAccess.Write, FileShare.None)
             Dim bw As System.IO.BinaryWriter = New System.IO.BinaryWriter(sw)
             Dim bytes() As Byte = myEncoding.GetBytes(Contenidofich)
             bw.Write(bytes)
@@ -1464,18 +1464,18 @@ Module WsCartera
         Dim Ffiltro As String
 
         If MarcaEfectos.ToUpper = "TODOS" Then
-            FiltroAcum = ""
+            filtroPago = ""
 
         ElseIf MarcaEfectos.ToUpper <> "SÓLO PENDIENTES" Then
             MarcaEfectos = Mid(MarcaEfectos, 1, 1)
 
 
         End If
-        If InStr(1, FiltroAcum.ToUpper, "PAGO") Then
+        If InStr(1, filtroPago.ToUpper, "PAGO") Then
             FiltroAcum = "AND CUENTA LIKE 40* OR CUENTA LIKE 41*"
 
 
-        ElseIf InStr(1, FiltroAcum.ToUpper, "COBRO") Then
+        ElseIf InStr(1, filtroPago.ToUpper, "COBRO") Then
 
             FiltroAcum = "AND CUENTA >= 4300000000"
 
@@ -1579,6 +1579,10 @@ Module WsCartera
 
             End If
             If Listadoindividual = "1" Then
+                If CuentaAnterior <> "" Then
+                    Buffer.Append(Trim(CuentaAnterior) & vbTab & TituloCuenta & vbTab & Str(Main1.RoundD(ImporteCuenta, 2)) & vbCr)
+                    TotalCartera = TotalCartera + ImporteCuenta
+                End If
                 Buffer.Append(vbTab & "TOTAL" & vbTab & Str(Main1.RoundD(TotalCartera, 2)) & vbCr)
                 Listadosx = "20,0,3"
                 If ListadoPago = "3" Then

@@ -319,7 +319,7 @@ Public Class WsPrevisionLiquidez
         Dim MesesIniFin() As String = {"", "Mensual", "Bimensual", "Trimestral", "Semestral", "Anual", "Bianual", "Puntual"}
         Dim formadepago() As String = {"", "Efectivo", "Recibo", "Domiciliación", "Transferencia"}
         Dim TipoOperacion As String = ""
-        Dim Nuevo As String = Datetime.Now.ToString("yyyyMMddHHmmssms")
+        Dim Nuevo As String = Datetime.Now.ToString("yyyyMMddHHmmssfff")
 
 
         If Datos$(0).Length = 2 Then

@@ -391,6 +391,9 @@ Partial Public Class NSFile
                             ' Numeric types pass False to DoSearch and all others pass True, with
                             ' the key first converted by CorrectType.
                             NNregs = DoSearch(KeyField, CorrectType(KeyField, KeyValue, True), NNregs, False)
+                        Case 5
+                            ' CorFecha above has already packed the date.
+                            NNregs = DoSearch(KeyField, Encod.GetBytes(KeyValue), NNregs, True)
                         Case Else
                             NNregs = DoSearch(KeyField, CorrectType(KeyField, KeyValue, True), NNregs, True)
                     End Select
