@@ -204,6 +204,8 @@ Partial Friend Class ObviNor
             tBodyColsWidth = tBodyColsWidth & ",3"
             theadColsWidth = theadColsWidth & ",12"
         Next
+        ' Each row ends with its values joined by "~", shown as a plain cell (type 10).
+        tBodyColsWidth = tBodyColsWidth & ",10"
         If GrdName = "" Then Return sb.ToString
         Return NSMenus.DoInnerHTML("Presupuestos", "0", NombresDeColumnas, sb.ToString(), tBodyColsWidth, theadColsWidth, GrdName, "khaki")
     End Function

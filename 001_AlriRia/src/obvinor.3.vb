@@ -143,7 +143,8 @@ Partial Friend Class ObviNor
             .StartsWith(normalizedRoot, StringComparison.OrdinalIgnoreCase) Then _
             Return ""
 
-            Return fullPath
+            ' In the "\" form the rest of the program builds and tests for.
+            Return fullPath.Replace(Path.DirectorySeparatorChar, "\"c)
 
         Catch
 
