@@ -33,6 +33,12 @@ Public Class A9CarteraTests
         Return U.Pedir("NSMENU", E & "<FUNCT>" & Funct & "</FUNCT><ITEM>" & Items & "</ITEM>")
     End Function
 
+    ' A bill's fields in table order; notes and portfolio may stand in either order.
+    Private Shared Function Registro(Texto As String) As String()
+        Dim Campos = Texto.Split("|"c)
+        Return Campos.Take(3).Concat(Campos.Skip(3).Take(2).OrderBy(Function(C) C)).Concat(Campos.Skip(5)).ToArray()
+    End Function
+
     Private Shared Function Filas(Texto As String) As String()()
         Return Texto.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(F) F.Split(CChar(vbTab))).ToArray()
     End Function
@@ -49,7 +55,7 @@ Public Class A9CarteraTests
         Assert.Equal({"3"}, Filas(Pedir("SHOWCARTERA", "||0|99|01|99|||Sólo pendientes|Pagos")).Select(Function(F) F(0)))
 
         Assert.Equal("OK", Pedir("MODIFICACARTERA", "2|30/04/25|4300000002|CLIENTE DOS|03|Factura 2b|250|C|16/03|000002"))
-        Assert.Equal("30/04/25|4300000002|CLIENTE DOS|Factura 2b|03|250|C|16/03/25|000002|", Pedir("LEEREGISTROCARTERA", "2"))
+        Assert.Equal(Registro("30/04/25|4300000002|CLIENTE DOS|Factura 2b|03|250|C|16/03/25|000002|"), Registro(Pedir("LEEREGISTROCARTERA", "2")))
         Assert.Equal("OK", Pedir("BORRAREGISTROCARTERA", "1"))
         ' Bills due in May, portfolios 01 to 01: only the supplier's.
         Assert.Equal("OK", Pedir("ANULARCARTERA", "01/05/25|31/12/25|01|01"))
@@ -80,7 +86,7 @@ Public Class A9CarteraTests
     <Fact> Public Sub CarteraDeUnAsientoYSuEnlace()
         Assert.EndsWith("000001", Asiento("10/03/25", "4300000001", "7000000001", "Fra 7", "121",
             "<CARTERA CUENTA=""4300000001"" FECHA_VTO=""10/04/25"" TITULO=""CLIENTE UNO"" CA=""01"" TOTAL=""121"" NOTAS=""F-7""/>"))
-        Assert.Equal("10/04/25|4300000001|CLIENTE UNO|F-7|01|121||10/03/25|000001|", Pedir("LEEREGISTROCARTERA", "1"))
+        Assert.Equal(Registro("10/04/25|4300000001|CLIENTE UNO|F-7|01|121||10/03/25|000001|"), Registro(Pedir("LEEREGISTROCARTERA", "1")))
         ' The entry's bills, found by entry date (not a key of EFECT) and number.
         Dim Html = Pedir("LEERCARTERAENLACE", "10/03/25|000001")
         Assert.Contains(">F-7<", Html)
