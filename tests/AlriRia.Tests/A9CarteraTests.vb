@@ -252,6 +252,9 @@ Public Class A9CarteraTests
 
         Dim Resumen = XElement.Parse(Menu("PrevisionLiquidezInforme2", "1", "x", "1")).Descendants("Row").Select(Function(R) R.Attribute("C1").Value).ToList()
         Assert.Equal({"6.000,00", "9.600,00", "3.600,00"}, Resumen.Skip(1).Take(3))
+        Dim Gastos = XElement.Parse(U.Pedir("NSMENU", E & "<FUNCT>PrevisionLiquidezInforme2</FUNCT><HIDDEN>01</HIDDEN><ITEM><DESCRIPCION>A</DESCRIPCION><VALOR>0</VALOR><DESCRIPCION>B</DESCRIPCION><VALOR>x</VALOR><DESCRIPCION>C</DESCRIPCION><VALOR>1</VALOR></ITEM>"))
+        Assert.Equal("Gastos", Gastos.Element("Fecha").Value)
+        Assert.Equal({"Alquiler|500,00|Mensual|Transferencia"}, Gastos.Descendants("Row").Select(Function(R) R.Attribute("C1").Value & "|" & R.Attribute("C3").Value & "|" & R.Attribute("C4").Value & "|" & R.Attribute("C7").Value))
 
         Assert.Equal("No hay empresa anterior", Pedir("LPREVISIONLIQUIDEZ", "IMPORTARREGISTROS|x"))
         U.CrearEmpresa("Taller26", "26")
