@@ -549,7 +549,7 @@ Partial Friend Class ObviNor
                                 M.Empresa = RDR.Value.Trim
                             End Try
                             ' EmpName is resolved under DatosDir through GetSafeChildPath.
-                            EmpName = GetSafeChildPath(DatosDir(""), M.Empresa & ".nst").Replace(System.IO.Path.DirectorySeparatorChar, "\"c)
+                            EmpName = GetSafeChildPath(DatosDir(""), M.Empresa & ".nst")
                         Case "TITULO"
                             RDR.Read()
                             M.Caption = RDR.Value
