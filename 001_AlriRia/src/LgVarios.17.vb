@@ -296,7 +296,7 @@ buscafradat:
         Dim nummax As Integer
 
         Dim resultado As New System.Text.StringBuilder()
-        Dim TamAsto As Integer = Main1.GetTotal("asiento", Datosdir, EmpresaCn)
+        Dim TamAsto As Integer = Val(Main1.GetTotal("asiento", Datosdir, EmpresaCn))
 
 
         Try

@@ -121,9 +121,9 @@ Module Main2
         Dim I As Integer
         Do While IO.File.Exists(Ddir & RES)
             I = I + 1
-            ' The suffix is always built from FName, so "A.NST" tries "A~1.NST", "A~2.NST" and so
+            ' The suffix is always built from FName, so "A.nst" tries "A~1.nst", "A~2.nst" and so
             ' on. FName must contain ".NST" in any case.
-            RES = Left(FName, InStr(UCase(FName), ".NST") - 1) & "~" & I & ".NST"
+            RES = Left(FName, InStr(UCase(FName), ".NST") - 1) & "~" & I & ".nst"
         Loop
         Return RES
     End Function

@@ -327,7 +327,7 @@ Partial Friend Class ObviNor
         SQL.Add("ANALI")
         SQL.Add("INMO3")
         Dim Datos As String = DatosDir("")
-        If InStr(UCase(EMPRESA), ".NST") = 0 Then EMPRESA = Datos & EMPRESA & ".NST"
+        If InStr(UCase(EMPRESA), ".NST") = 0 Then EMPRESA = Datos & EMPRESA & ".nst"
         Dim NumFichero As Integer = FreeFile()
         Dim IndAnali As String = "  "
         Try
@@ -373,7 +373,7 @@ Partial Friend Class ObviNor
         Dim NumFichero As Integer = FreeFile()
         If Empresa = "" Or Trim(UCase(Empresa)) = ".NST" Then Err.Raise(50500, , "Empresa no existe ")
         Dim Datos As String = DatosDir("")
-        If InStr(UCase(Empresa), ".NST") = 0 Then Empresa = Datos & Empresa & ".NST"
+        If InStr(UCase(Empresa), ".NST") = 0 Then Empresa = Datos & Empresa & ".nst"
         Try
             FileOpen(NumFichero, Empresa, OpenMode.Binary, OpenAccess.Read, OpenShare.Shared)
             FileGet(NumFichero, Total, 1, False)
@@ -383,7 +383,7 @@ Partial Friend Class ObviNor
         End Try
         If Total = "" Then Err.Raise(50501, , "La empresa no tiene numero de empresa")
         Try
-            FileOpen(NumFichero, Datos & Tabla & Total & ".nsd", OpenMode.Binary, OpenAccess.ReadWrite, OpenShare.LockReadWrite)
+            FileOpen(NumFichero, Datos & Tabla & Total & ".NSD", OpenMode.Binary, OpenAccess.ReadWrite, OpenShare.LockReadWrite)
             FileClose(NumFichero)
         Catch ex As Exception
             Return 2

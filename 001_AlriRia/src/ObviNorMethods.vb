@@ -170,7 +170,7 @@ Siguiente:
 
         Dim ApteIva, ApteCar, ApteRete, ApteAnali As New Collection
         Dim Gra As WSGrabarAsiento
-        Gra = New WSGrabarAsiento(ConfigDir(), DatosDir(""), EmpName, False)
+        Gra = New WSGrabarAsiento(ConfigDir(), DatosDir(""), Empresa, False)
         Return Gra.GA(Fecha, Asiento, Aptes, ApteIva, ApteCar, ApteAnali, ApteRete)
     End Function
 
@@ -453,10 +453,10 @@ Siguiente:
         Dim Copias As New StringBuilder
         filename = ""
         Try
-            Dim Directorios() As String = Directory.GetFiles(BackUpDir() & "SELVORIO", "*.ZIP", SearchOption.TopDirectoryOnly)
+            Dim Directorios() As String = Directory.GetFiles(BackUpDir() & "SELVORIO", "*.zip", SearchOption.TopDirectoryOnly)
             For Each Directorio As String In Directorios
 
-                filename = Mid(Directorio, InStrRev(Directorio, "\") + 1)
+                filename = Path.GetFileName(Directorio)
                 filename = Left(filename, Len(filename) - 4)
                 Copias.Append(filename & vbTab)
             Next
@@ -481,7 +481,7 @@ Siguiente:
             Dim Directorios() As String = Directory.GetFiles(BackUpDir() & "PERSONAL", "*.*", SearchOption.TopDirectoryOnly)
             For Each Directorio As String In Directorios
 
-                filename = Mid(Directorio, InStrRev(Directorio, "\") + 1)
+                filename = Path.GetFileName(Directorio)
                 BKFiles = BKFiles & filename & vbTab
 
             Next
@@ -513,7 +513,7 @@ Siguiente:
         Dim Fichero, CurFichero As String
         Dim Fecha, Actual As Date
         CurFichero = ""
-        Fichero = Dir$(DirPath & "*.ZIP")
+        Fichero = Dir$(DirPath & "*.zip")
         While Len(Fichero) > 0
             Fecha = FileDateTime(DirPath & Fichero)
             If Actual < Fecha Then

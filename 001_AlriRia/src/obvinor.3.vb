@@ -70,7 +70,7 @@ Partial Friend Class ObviNor
         FName = GetSafeChildPath(Path, p(0))
         If FName = "" Then Return "ERROR: Ruta no válida"
 
-        SubCarpeta = Mid(FName, InStrRev(FName, "\") + 1)
+        SubCarpeta = IO.Path.GetFileName(FName)
         CleanDownloadDir()
         If IO.File.Exists(FName) Then
             If p(2) = "1" Then
