@@ -31,7 +31,7 @@ Public Class BetelWS
 		Dim m1 = New NSFileControl4.NSFile
 		MainMenu.SharedSubs.OpenTable(m1, Menu.Empresa, "EXTRA", DatosDir)
 		Dim Path As String = DatosDir & Menu.Empresa & "\"
-		Dim ExportPath = AppPath & "\downloads\Zip\"
+		Dim ExportPath = AppPath & "\Downloads\Zip\"
 		' Clearing the folder keeps earlier runs' PDFs out of this zip.
 		If Directory.Exists(ExportPath) Then Directory.Delete(ExportPath, True)
 		Dim Prefix = Menu.GetValue(2)
@@ -75,7 +75,7 @@ cicle:
 			.CloseDB()
 		End With
 		If found Then
-			Dim Zip = AppPath & "\downloads\" & Menu.Id.Substring(0, 8) & ".zip"
+			Dim Zip = AppPath & "\Downloads\" & Menu.Id.Substring(0, 8) & ".zip"
 			' CreateFromDirectory throws if the zip already exists.
 			If File.Exists(Zip) Then File.Delete(Zip)
 			System.IO.Compression.ZipFile.CreateFromDirectory(ExportPath, Zip)

@@ -404,7 +404,7 @@ Partial Friend Class ObviNor
 
         Dim RemoteFile As String = ""
         Dim LocalFile As String = ""
-        Dim DownloadDir As String = SvrMapPath() & "downloads\bin"
+        Dim DownloadDir As String = SvrMapPath() & "Downloads\bin"
         Try
             Dim WebClient As WebClient = New WebClient()
             RemoteFile = "http://www.updates.example/·%20Descargar/AlriRia.dll"

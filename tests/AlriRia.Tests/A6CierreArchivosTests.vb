@@ -179,7 +179,7 @@ Public Class A6CierreArchivosTests
         Dim Dia As String = Path.Combine(U.Datos, "Taller", "Images", Format(Now, "yyMMdd"))
         Assert.Equal({"img1.pdf", "img2.pdf"}, Directory.GetFiles(Dia).Select(AddressOf Path.GetFileName).OrderBy(Function(N) N))
         Dim Arbol As String = U.Pedir("LEERIMAGETREE", "T1,Abrir,white,pagina.aspx,VER<EMPRESA>Taller</EMPRESA>")
-        Assert.Contains("<li class='nsLL'>/" & Format(Now, "yyMMdd"), Arbol)
+        Assert.Contains("<li class='nsLL'>" & Format(Now, "yyMMdd"), Arbol)
         Assert.Contains("img2.pdf"")'>img2</a>", Arbol)
     End Sub
 
