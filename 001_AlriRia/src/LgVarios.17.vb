@@ -296,7 +296,7 @@ buscafradat:
         Dim nummax As Integer
 
         Dim resultado As New System.Text.StringBuilder()
-        Dim TamAsto As Integer = Main1.GetTotal("asiento", Datosdir, EmpresaCn)
+        Dim TamAsto As Integer = Val(Main1.GetTotal("asiento", Datosdir, EmpresaCn))
 
 
         Try
@@ -511,7 +511,7 @@ buscafradat:
             tabla.MoveFirst()
             While Not tabla.EOF
 
-                referencia = ""
+                referencia = tabla.KField(22, 0)
                 numref = numref + 1
                 Select Case opcion
                     Case 0

@@ -258,7 +258,7 @@ Partial Friend Class ObviNor
         If LocalIp Then
             ret = MainMenu.SharedSubs.ReadReg("Datos_Dir", "Settings", "", "SelvoRio")
         Else
-            ret = UserDir() & "Datos\"
+            ret = UserDir() & "DATOS\"
 
         End If
 
@@ -288,6 +288,7 @@ Partial Friend Class ObviNor
     End Function
 
     Public Function CommonDir() As String
+        If Not IO.Directory.Exists(RootDir() & "Default\") Then IO.Directory.CreateDirectory(RootDir() & "Default\")
         Return RootDir() & "Default\"
     End Function
     Public Function ConfigDir() As String

@@ -204,6 +204,8 @@ Partial Friend Class ObviNor
             tBodyColsWidth = tBodyColsWidth & ",3"
             theadColsWidth = theadColsWidth & ",12"
         Next
+        ' Each row ends with its values joined by "~", shown as a plain cell (type 10).
+        tBodyColsWidth = tBodyColsWidth & ",10"
         If GrdName = "" Then Return sb.ToString
         Return NSMenus.DoInnerHTML("Presupuestos", "0", NombresDeColumnas, sb.ToString(), tBodyColsWidth, theadColsWidth, GrdName, "khaki")
     End Function
@@ -327,7 +329,7 @@ Partial Friend Class ObviNor
         SQL.Add("ANALI")
         SQL.Add("INMO3")
         Dim Datos As String = DatosDir("")
-        If InStr(UCase(EMPRESA), ".NST") = 0 Then EMPRESA = Datos & EMPRESA & ".NST"
+        If InStr(UCase(EMPRESA), ".NST") = 0 Then EMPRESA = Datos & EMPRESA & ".nst"
         Dim NumFichero As Integer = FreeFile()
         Dim IndAnali As String = "  "
         Try
@@ -373,7 +375,7 @@ Partial Friend Class ObviNor
         Dim NumFichero As Integer = FreeFile()
         If Empresa = "" Or Trim(UCase(Empresa)) = ".NST" Then Err.Raise(50500, , "Empresa no existe ")
         Dim Datos As String = DatosDir("")
-        If InStr(UCase(Empresa), ".NST") = 0 Then Empresa = Datos & Empresa & ".NST"
+        If InStr(UCase(Empresa), ".NST") = 0 Then Empresa = Datos & Empresa & ".nst"
         Try
             FileOpen(NumFichero, Empresa, OpenMode.Binary, OpenAccess.Read, OpenShare.Shared)
             FileGet(NumFichero, Total, 1, False)
@@ -383,7 +385,7 @@ Partial Friend Class ObviNor
         End Try
         If Total = "" Then Err.Raise(50501, , "La empresa no tiene numero de empresa")
         Try
-            FileOpen(NumFichero, Datos & Tabla & Total & ".nsd", OpenMode.Binary, OpenAccess.ReadWrite, OpenShare.LockReadWrite)
+            FileOpen(NumFichero, Datos & Tabla & Total & ".NSD", OpenMode.Binary, OpenAccess.ReadWrite, OpenShare.LockReadWrite)
             FileClose(NumFichero)
         Catch ex As Exception
             Return 2
@@ -402,7 +404,7 @@ Partial Friend Class ObviNor
 
         Dim RemoteFile As String = ""
         Dim LocalFile As String = ""
-        Dim DownloadDir As String = SvrMapPath() & "downloads\bin"
+        Dim DownloadDir As String = SvrMapPath() & "Downloads\bin"
         Try
             Dim WebClient As WebClient = New WebClient()
             RemoteFile = "http://www.updates.example/·%20Descargar/AlriRia.dll"

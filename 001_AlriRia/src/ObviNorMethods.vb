@@ -170,7 +170,7 @@ Siguiente:
 
         Dim ApteIva, ApteCar, ApteRete, ApteAnali As New Collection
         Dim Gra As WSGrabarAsiento
-        Gra = New WSGrabarAsiento(ConfigDir(), DatosDir(""), EmpName, False)
+        Gra = New WSGrabarAsiento(ConfigDir(), DatosDir(""), Empresa, False)
         Return Gra.GA(Fecha, Asiento, Aptes, ApteIva, ApteCar, ApteAnali, ApteRete)
     End Function
 
@@ -453,10 +453,10 @@ Siguiente:
         Dim Copias As New StringBuilder
         filename = ""
         Try
-            Dim Directorios() As String = Directory.GetFiles(BackUpDir() & "SELVORIO", "*.ZIP", SearchOption.TopDirectoryOnly)
+            Dim Directorios() As String = Directory.GetFiles(BackUpDir() & "SELVORIO", "*.zip", SearchOption.TopDirectoryOnly)
             For Each Directorio As String In Directorios
 
-                filename = Mid(Directorio, InStrRev(Directorio, "\") + 1)
+                filename = Path.GetFileName(Directorio)
                 filename = Left(filename, Len(filename) - 4)
                 Copias.Append(filename & vbTab)
             Next
@@ -481,7 +481,7 @@ Siguiente:
             Dim Directorios() As String = Directory.GetFiles(BackUpDir() & "PERSONAL", "*.*", SearchOption.TopDirectoryOnly)
             For Each Directorio As String In Directorios
 
-                filename = Mid(Directorio, InStrRev(Directorio, "\") + 1)
+                filename = Path.GetFileName(Directorio)
                 BKFiles = BKFiles & filename & vbTab
 
             Next
@@ -513,7 +513,7 @@ Siguiente:
         Dim Fichero, CurFichero As String
         Dim Fecha, Actual As Date
         CurFichero = ""
-        Fichero = Dir$(DirPath & "*.ZIP")
+        Fichero = Dir$(DirPath & "*.zip")
         While Len(Fichero) > 0
             Fecha = FileDateTime(DirPath & Fichero)
             If Actual < Fecha Then
@@ -642,11 +642,11 @@ Siguiente:
             CreateDir(User)
             CreateDir(User & "\DOWNLOAD")
             CreateDir(User & "\ZIP")
-            CreateDir(User & "\Datos")
+            CreateDir(User & "\DATOS")
             CreateDir(User & "\Global")
-            CreateDir(User & "\Datos\Datos")
+            CreateDir(User & "\DATOS\DATOS")
 
-            CopyDir(RootDir() & "Datos", User & "\Datos\Datos")
+            CopyDir(RootDir() & "Datos", User & "\DATOS\DATOS")
 
         Catch ex As Exception
             Return ex.ToString
@@ -654,8 +654,8 @@ Siguiente:
         Try
 
 
-            CopyDir(RootDir() & "CONFIG", User & "\CONFIG")
-            User = User & "\MODELO"
+            CopyDir(RootDir() & "CONFIG", User & "\Config")
+            User = User & "\Modelo"
 
             If Not FileIO.FileSystem.DirectoryExists(User) Then
                 MkDir(User)
