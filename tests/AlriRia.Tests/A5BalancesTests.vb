@@ -185,6 +185,8 @@ Public Class A5BalancesTests
         ' Average supplier balance (200 in March, over 13 periods) against purchases of 240, in days.
         Assert.Equal("2025" & vbTab & "23,4" & vbCrLf & vbTab & vbCrLf, U.Pedir("LINFORMESV", "CALCULO_PMP_ABREVIADO|400|600|0|0|1" & E))
         Assert.Equal("2025" & vbTab & "23,4" & vbCrLf & vbTab & vbCrLf, Menu("LInformesPagoAProveedoresInforme", "400", "600", "", "", "1"))
+        ' Without months the base is the mean of the ten-digit accounts "600???????" (240) against 700 (-100).
+        Assert.Equal("2025" & vbTab & "876" & vbCrLf & vbTab & vbCrLf, Menu("LInformesPagoAProveedoresInforme", "600", "700", "", "", "0"))
         Dim Trimestres = U.Pedir("LINFORMESV", "CALCULO_PMP_ADMINISTRACIONES|400|30|0|1|0|TODOS|0|0|0" & E)
         Assert.Contains("_2º Trimestre" & vbCrLf & "*_Pagos realizados en el trimestre", Trimestres)
         Assert.Equal("", U.Pedir("LINFORMESV", "OTRO|400" & E))
