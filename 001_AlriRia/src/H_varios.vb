@@ -247,11 +247,11 @@ Partial Friend Class H_varios
 
         Dim nivelC As String = GetTotal2("NivelesCosto", "")
         ' The levels string is read here as level 3 at position 1, level 2 at 2, level 1 at 3 and
-        ' the auxiliary length at positions 4-5.
+        ' the auxiliary length at positions 6-7.
         Dim niv1 = Mid(nivelC, 3, 1)
         Dim niv2 = Mid(nivelC, 2, 1)
         Dim niv3 = Mid(nivelC, 1, 1)
-        Dim niv9 = Mid(nivelC, 4, 2)       ' cuentas sin definir nivel
+        Dim niv9 = Mid(nivelC, 6, 2)       ' cuentas sin definir nivel
 
         Dim Cuenta, cuenta1 As String
 

@@ -58,7 +58,7 @@ Module Main1
             Extra.Filter("Canal = " & Canal)
             Extra.Sort("Cuenta")
         ElseIf Trim(CtaAnalitica) > "" Then
-            OpenTable(Extra, Empresa, "EXTRA", DatosDir)
+            OpenTable(Extra, Empresa, "ANALI", DatosDir)
             Extra.Filter("Cuenta Analítica = " & CtaAnalitica)
             Extra.Sort("Cuenta Contable")
         Else

@@ -618,7 +618,7 @@ VuelveAEmpezar:
                             XR.Read()
                             Dim cuentaEnlaceAna As String = XR.Value
                             Dim FInta As NSFile = New NSFile("", "", False)
-                            OpenTable2(FInta, EmpName, DatosDir, "ANALI")
+                            OpenTable2(FInta, EmpName, DatosDir, If(GET_TOTAL("ModuloElectricas", EmpName) = "1", "MELEC", "ANALI"))
                             Dim tContexto = LeerAnaliticaPorEnlace(FInta, 0, "0", cuentaEnlaceAna, DatosDir, EmpName, ConfigDir())
                             FInta.CloseDB()
                             Return tContexto.Datos

@@ -458,7 +458,7 @@ Partial Class ObviNor
                         OpenTable(cuentasCC, m.Empresa, "COSTO")
                         Dim nivel As String = GetTotal("NIVEL", "").Trim
 
-                        ActualizaMayores(mayores, cuentasCC, Niveles)
+                        ActualizaMayores(mayores, cuentasCC, nivel)
                         mayores.CloseDB()
                         cuentasCC.CloseDB()
                     End If

@@ -465,7 +465,7 @@ Partial Friend Class ObviNor
         OpenTable(File, Empresa, "Costo")
         With File
             If cuenta.EndsWith("*") Then
-                a = cuenta.Replace("*", "").Trim & "??????????".Substring(0, MaxAnali)
+                a = cuenta.Replace("*", "").Trim & "??????????".Substring(0, MaxAnali - cuenta.Replace("*", "").Trim.Length)
                 .Filter("CUENTA LIKE " + a)
                 If .RecordCount = 0 Then
                     Return (cuenta.Replace("*", "").Trim + "0000000000").Substring(0, MaxAnali)

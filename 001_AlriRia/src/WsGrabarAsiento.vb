@@ -1790,7 +1790,7 @@ Public Class WSGrabarAsiento
                         For Each TablaAnali In ExtraPend
                             If cCDbl(Apunte.Importe) <> 0 Then
                                 If Apunte.GRD = Nothing Then Apunte.GRD = "0"
-                                If TablaAnali.BookMark > 0 Then
+                                If TablaAnali.BookMark > 0 AndAlso Apunte.CuentaContable = TablaAnali.Cuenta AndAlso Apunte.GRD = TablaAnali.GRD Then
                                     NsfExtra.BookMark = TablaAnali.BookMark
                                     NsfAnali1.AddNew()
                                     For Pos = 1 To 18

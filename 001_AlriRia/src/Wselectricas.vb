@@ -76,7 +76,7 @@ Public Class WsElectricas
             ' between the first check and taking the lock.
             If IO.File.Exists(CommonMasterFilePath) AndAlso New IO.FileInfo(CommonMasterFilePath).Length > 0 Then Return
             IO.Directory.CreateDirectory(DatoscomunesDir)
-            Dim Extensions() As String = {"NSC", "NSW", "NSD"}
+            Dim Extensions() As String = {"nsc", "nsw", "NSD"}
             Dim Resources As New Dictionary(Of String, Byte())
             ' All three resources are loaded before any file is written, so a missing resource
             ' throws before anything reaches disk and no partial set is left behind.
