@@ -87,7 +87,7 @@ NextRegFC:
                     ' the key "A 123 5" and the summary end "A 123 5 9". Any parts after the
                     ' second pipe are ignored.
                     NumFacturaActual = Trim(FCliente.KField(24, 0) & " " & Trim(FCliente.KField(36, 0)))
-                    If Trim(FCliente.KField(20, 6) <> "") Then
+                    If Trim(FCliente.KField(20, 6)) <> "" Then
 
                         If InStr(FCliente.KField(20, 6), "|") Then
                             MisFacturas = Split(FCliente.KField(20, 6), "|")
@@ -200,7 +200,7 @@ NextRegFC:
                     ' not touched until a new group starts.
                     NumFacturaActual = ""
                     NumFacturaActual = Trim(FCliente.KField(24, 0) & " " & Trim(FCliente.KField(36, 0)))
-                    If Trim(FCliente.KField(20, 6) <> "") Then
+                    If Trim(FCliente.KField(20, 6)) <> "" Then
 
                         If InStr(FCliente.KField(20, 6), "|") Then
                             MisFacturas = Split(FCliente.KField(20, 6), "|")
@@ -300,7 +300,7 @@ NextRegFC:
                         COLIVAIGIC.IMPUESTONOMBRE = Trim(FCliente.KField(2, 0))
                         NumFacturaActual = ""
                         NumFacturaActual = Trim(FCliente.KField(24, 0) & " " & Trim(FCliente.KField(36, 0)))
-                        If Trim(FCliente.KField(20, 6) <> "") Then
+                        If Trim(FCliente.KField(20, 6)) <> "" Then
 
                             If InStr(FCliente.KField(20, 6), "|") Then
                                 MisFacturas = Split(FCliente.KField(20, 6), "|")

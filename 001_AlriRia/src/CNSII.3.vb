@@ -323,7 +323,7 @@ Partial Public Class CNSII
                             COLEM.COLEM14FACTURAEXPEDIDAIMPORTERECTIFICACIONCUOTARECTIFICADA = 0
                             If EsIVA Then COLEM.COLEM15FACTURAEXPEDIDAIMPORTERECTIFICACIONCUOTARECARGORECTIFICADA = 0
 
-                        ElseIf InStr("D|DA|DB|DI|DE|DR|D1|D2|D3|D4|D5|JR|K|KS|S1|S2|S3|S4|S5", Clave1) <> 0 Then
+                        ElseIf InStr("D|DA|DB|DI|DE|DR|D1|D2|D3|D4|D5|JR|K|KS|S1|S2|S3|S4|S5", Clave1) <> 0 And Clave1 <> "" Then
                             Select Case Clave1
                                 Case "D", "DA", "DB", "DE", "DI", "DR", "D1", "D2", "D3", "D4", "D5", "JR", "K"
                                     COLEM.COLEM08FACTURAEXPEDIDATIPORECTIVICATIVA = "I"

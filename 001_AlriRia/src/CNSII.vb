@@ -184,7 +184,7 @@ Partial Public Class CNSII
             Case "00010" '  *****
                 '**************************************
                 Dim DataField() As String = Split(INFO, "|")
-                INFO = GetFilesFromFolders(DataField(1), SIIXMLDir, 0, "NS.MenuAjax", "*.XML", False, "Gainsboro", "CNSII.aspx", "LeerXMLCarpetaSII", True, SIIXMLDir, "", "0")
+                INFO = GetFilesFromFolders(DataField(1), SIIXMLDir, 0, "NS.MenuAjax", "*.xml", False, "Gainsboro", "CNSII.aspx", "LeerXMLCarpetaSII", True, SIIXMLDir, "", "0")
                 '**************************************
             Case "00011" '  *****
                 '**************************************

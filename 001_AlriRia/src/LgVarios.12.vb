@@ -108,7 +108,7 @@ Partial Module LgVarios
 
             IO.File.WriteAllBytes(ConfigDir & "iva03.nsf", AlriRia.MainMenu.SharedSubs.LoadBinaryResource("iva03.nsf"))
 
-            PathFile = "Not exists"
+            Return ArchivoTiposdeiva(EmpresaCn, Datosdir, ConfigDir)
 
         Else
 

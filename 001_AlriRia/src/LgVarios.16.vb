@@ -359,7 +359,7 @@ Partial Module LgVarios
                 End If
             End With
 
-            Return ""
+            Return "0"
         Catch ex As Exception
             Return ""
         Finally

@@ -856,7 +856,7 @@ Partial Friend Class ObviNor
         ff.Close()
         If ReturnValue.Length > 0 Then ReturnValue.Append(vbCr)
 
-        For I = line To 300
+        For I = line + 1 To 300
             ReturnValue.Append(GetTIVA(I) & vbTab & vbTab & NSFormat(0, "###,###,##0.00") & vbTab & NSFormat(0, "###,###,##0.00") & vbCr)
         Next
         Return ReturnValue.ToString

@@ -201,8 +201,8 @@ Partial Class ObviNor
             IV.Sort("CLIENTE/PROVEEDOR")
             IV.MoveFirst()
             OldCta = IV.KField(1)
-            While Not IV.Eof
-                If OldCta <> IV.KField(1) Then
+            Do
+                If IV.Eof OrElse OldCta <> IV.KField(1) Then
                     ' The comparison is strictly greater: with a threshold of 3000, an account
                     ' totalling exactly 3000 is not stored.
                     If TotalAcum > Operacion Then
@@ -227,12 +227,13 @@ Partial Class ObviNor
                             PC.Update()
                         End If
                     End If
+                    If IV.Eof Then Exit Do
                     OldCta = IV.KField(1)
                     TotalAcum = 0
                 End If
                 TotalAcum = TotalAcum + IV.KField(6)
                 IV.MoveNext()
-            End While
+            Loop
             PC.CloseDB()
             IV.CloseDB()
             PD.CloseDB()

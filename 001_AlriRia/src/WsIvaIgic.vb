@@ -86,7 +86,7 @@ Public Class WsIvaIgic
                 'si comparamos la cuenta y el digito de control y existe
                 'actualizamos el registro, si no, añadimos uno nuevo al final
                 partes2 = Split(partes(i), vbTab)
-                If partes2(1).Trim <> "" Then
+                If partes2(1).Trim <> "" OrElse (NuevoRegistro AndAlso Trim(partes2(0)) = Trim(Split(data, "@~")(0))) Then
                     Start = i
                     Exit For
                 End If
@@ -193,7 +193,7 @@ Public Class WsIvaIgic
         FS.Close()
         If retorno.Length > 0 Then retorno.Append(Chr(13))
         ' Pads the list up to code 300 so the editor always receives the full range.
-        For i As Integer = NumRegistro To 300
+        For i As Integer = NumRegistro + 1 To 300
             retorno.Append(GetTIVA(i) + vbTab + vbTab + NSFormat(0, "###,###,##0.00") + vbTab + NSFormat(0, "###,###,##0.00") + Chr(13))
         Next
         Return retorno.ToString()
