@@ -60,6 +60,7 @@ Public Class WSGrabarAsiento
         FileOpen(Pos, Emp, OpenMode.Binary, OpenAccess.ReadWrite, OpenShare.Shared)
         FileGet(Pos, comun, 1, False)
         FileClose(Pos)
+        Maxaux = GetMaxAux(GetTotal("AUX", DatosDir, Empresa))
         Planc = DatosDir & "PLANC" & comun & ".NSD"
         Extra1 = DatosDir & "EXTRA" & comun & ".NSD"
         Datos1 = DatosDir & "DATOS" & comun & ".NSD"
@@ -495,7 +496,7 @@ Public Class WSGrabarAsiento
                         Analitica.CuentaAnalitica = Lines(LinePos, 18)
                         Analitica.CuentaContable = Lines(LinePos, 2)
                         Analitica.Descripción = Lines(LinePos, 7)
-                        Analitica.Importe = Lines(LinePos, 9)
+                        Analitica.Importe = If(Lines(LinePos, 8) = "2", Lines(LinePos, 9).Substring(1), Lines(LinePos, 9))
                         MovAnali.Add(Analitica)
                     ElseIf Lines(LinePos, 0).StartsWith("@EFECT") Then
                         Cartera = New CarteraClass
@@ -825,7 +826,7 @@ Public Class WSGrabarAsiento
                         Analitica.CuentaAnalitica = Lines(LinePos, 18)
                         Analitica.CuentaContable = Lines(LinePos, 2)
                         Analitica.Descripción = Lines(LinePos, 7)
-                        Analitica.Importe = Lines(LinePos, 9)
+                        Analitica.Importe = If(Lines(LinePos, 8) = "2", Lines(LinePos, 9).Substring(1), Lines(LinePos, 9))
                         MovAnali.Add(Analitica)
                     ElseIf Lines(LinePos, 0).StartsWith("@EFECT") Then
                         Cartera = New CarteraClass
@@ -1702,7 +1703,7 @@ Public Class WSGrabarAsiento
                             NsfIva1.KField(9) = IVA.CuentaIVA
                             NsfIva1.KField(10) = IVA.SRTC
                             NsfIva1.KField(11) = IVA.FechaFactura
-                            If IVA.NumeroOrden = "0" Or IVA.NumeroOrden = "" Or IVA.NumeroOrden.Trim.ToUpper = "(AUTO)" Then
+                            If IVA.NumeroOrden = "0" OrElse IVA.NumeroOrden = "" OrElse IVA.NumeroOrden.Trim.ToUpper = "(AUTO)" Then
                                 NsfIva1.KField(12) = GetOrden(Empresa, IVA.SRTC, DatosDir)
                             Else
                                 NsfIva1.KField(12) = IVA.NumeroOrden
