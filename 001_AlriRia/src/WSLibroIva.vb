@@ -257,7 +257,7 @@ Public Class WSLibroIva
                 For i = 0 To nt
                     If Trim(campos(i)) = "" Then Exit For
                     Nk = CInt(campos(i))
-                    If Nk = 7 Then
+                    If Nk = 6 Then
                         o1.Fields(Nk) = Left(M.GetValue(Nk - 1), 2)
                     Else
                         o1.Fields(Nk) = M.GetValue(Nk - 1)
