@@ -434,16 +434,16 @@ Partial Class ObviNor
         Dim Sb As New System.Text.StringBuilder
         For Each file As String In IO.Directory.GetFiles(Q43Dir(""), "*.*", IO.SearchOption.TopDirectoryOnly)
             If Sb.Length > 0 Then Sb.Append(vbTab)
-            Sb.Append(file.Substring(InStrRev(file, "\")))
+            Sb.Append(IO.Path.GetFileName(file))
         Next
         Return Sb.ToString
     End Function
     Function GetQ43Excel() As String
         'Devuelve un tab de archivos en el directorio Q43
         Dim Sb As New System.Text.StringBuilder
-        For Each file As String In IO.Directory.GetFiles(Q43Dir(""), "*.xls", IO.SearchOption.TopDirectoryOnly)
+        For Each file As String In IO.Directory.GetFiles(Q43Dir(""), "*.xls*", IO.SearchOption.TopDirectoryOnly)
             If Sb.Length > 0 Then Sb.Append(vbTab)
-            Sb.Append(file.Substring(InStrRev(file, "\")))
+            Sb.Append(IO.Path.GetFileName(file))
         Next
         Return Sb.ToString
     End Function
@@ -452,7 +452,7 @@ Partial Class ObviNor
         Dim Sb As New System.Text.StringBuilder
         For Each file As String In IO.Directory.GetFiles(Q43Dir("PlantillasExcel"), "*.*", IO.SearchOption.TopDirectoryOnly)
             If Sb.Length > 0 Then Sb.Append(vbTab)
-            Sb.Append(file.Substring(InStrRev(file, "\")))
+            Sb.Append(IO.Path.GetFileName(file))
         Next
         Return Sb.ToString
     End Function

@@ -102,7 +102,7 @@ VuelveAEmpezar:
                             Return New WsPeriodificaciones(ConfigDir, DatosDir, XR.Value, EmpName).EjecutaFunction(XR.Value)
                         Case "LCONCILIACIONBANCARIA"
                             XR.Read()
-                            Return New WsConciliacion(ConfigDir, DatosDir, XR.Value, EmpName, Q43Dir(), Q43Dir("Plantillasexcel"), UpLoadDir).EjecutaFunction(XR.Value)
+                            Return New WsConciliacion(ConfigDir, DatosDir, XR.Value, EmpName, Q43Dir(), Q43Dir("PlantillasExcel"), UpLoadDir) With {.User = Usuario}.EjecutaFunction(XR.Value)
                         Case "LPRESUPUESTOS"
                             XR.Read()
                             Return New WsPresupuestos(ConfigDir, DatosDir, XR.Value, EmpName).EjecutaFunction(XR.Value)

@@ -1429,7 +1429,7 @@ Public Class WsConciliacion
                     Fecha_Operacion_Bancos = Format(CDate(Cpto1), "d")
                     If CDate(Fecha_Operacion_Bancos) < CDate(Dfecha) Then
                         If Opc = 1 Then 'Tipo de Importe Pagado
-                            Tot_Db_Bancos = Tot_Db_Bancos + Impor  'Importe Bancos
+                            Tot_Db_Bancos = Tot_Db_Bancos - Impor  'Importe Bancos
                         Else 'Tipo de Importe Abonado
                             Tot_Hb_Bancos = Tot_Hb_Bancos + Impor 'Importe Bancos
                         End If
@@ -1437,7 +1437,7 @@ Public Class WsConciliacion
 
                     If CDate(Fecha_Operacion_Bancos) <= CDate(Hfecha) Then
                         If Opc = 1 Then 'Tipo de Importe Pagado
-                            Tot1 = Tot1 + Impor  'Importe Bancos
+                            Tot1 = Tot1 - Impor  'Importe Bancos
                         Else 'Tipo de Importe Abonado
                             Tot2 = Tot2 + Impor 'Importe Bancos
                         End If
