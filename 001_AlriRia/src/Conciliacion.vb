@@ -971,7 +971,7 @@ Continuacion:
         AlriRia.MainMenu.SharedSubs.OpenTable(k, Empresa, "EXTRA", Me.DatosDir)
 
         k.Filter(filtro, 0, 2000000000, "", "")
-        Sa_Di = k.sum(6)
+        Sa_Di = k.sum(k.GetKeyField(6))
         k.CloseDB()
 
         Return Sa_Di

@@ -2162,7 +2162,7 @@ Public Class WsConciliacion
         Dim newcontab As New NSFile("", "", False)
         MainMenu.SharedSubs.OpenTable(newcontab, Empresa, "EXTRA", DatosDir)
         newcontab.Filter(SqlQuery)
-        Total = newcontab.sum(6)
+        Total = newcontab.sum(newcontab.GetKeyField(6))
         newcontab.CloseDB()
 
         Saldo_Contabilidad = Total
