@@ -521,7 +521,7 @@ Public Class NsAmortizaciones
             While Not Inmo3.Eof
 
                 Impamortizado = 0
-                ImportePrevio = 0
+                ImportePrevio = 0 : lastamortdate = Nothing
                 MODO = 2
                 calc_amort2(Inmo3)
                 Inmo3.MoveNext(True)
@@ -619,7 +619,7 @@ Public Class NsAmortizaciones
             Inmo3.MoveFirst()
 
             Do While Not Inmo3.Eof
-                If CInt(Inmo3.KField(1)) >= CInt(m.GetValue(1)) AndAlso CInt(Inmo3.KField(1)) <= CInt(m.GetValue(1)) AndAlso (HayPorcueto Or CDbl(Inmo3.KField(16)) = CDbl(m.GetValue(2))) Then
+                If CLng(Inmo3.KField(1)) >= CLng(m.GetValue(1)) AndAlso CLng(Inmo3.KField(1)) <= CLng(m.GetValue(1)) AndAlso (HayPorcueto Or CDbl(Inmo3.KField(16)) = CDbl(m.GetValue(2))) Then
                     Inmo3.Edit()
                     Inmo3.KField(PARAM1) = Vida
                     Inmo3.KField(PARAM2) = CStr(Porc)
@@ -1045,7 +1045,7 @@ Public Class NsAmortizaciones
                         .Edit()
                         'No grabar fecha baja
                         .KField(19) = (ImportePrevio + Impamortizado).ToString
-                        .KField(20) = (vi - (vant + newia)).ToString
+                        .KField(20) = (vi - (vanterior + ImportePrevio + Impamortizado)).ToString
                         .KField(24) = Format(lastamortdate, "dd/MM/yy")
 
                         .Update()
