@@ -524,9 +524,9 @@ Public Class WSAmortizacion
                             Bajas.Append(Lineas.ToString)
                             ' suma adds the customer and accumulated depreciation amounts and
                             ' subtracts the asset and VAT amounts. A positive balance is written
-                            ' on side 2 with its sign flipped; zero or negative goes on side 1 as
-                            ' is. For example, price 1000 at 21% VAT (1210 total), 3000
-                            ' depreciated and 5000 cost give -1000, which is written on side 1.
+                            ' on side 2 with its sign flipped; zero or negative (a loss) goes on
+                            ' side 1, flipped too. For example, price 1000 at 21% VAT (1210 total),
+                            ' 3000 depreciated and 5000 cost give -1000, a debit of 1000.
                             If suma > 0 Then
                                 Bajas.Append("2")
                                 Bajas.Append(",")
@@ -534,7 +534,7 @@ Public Class WSAmortizacion
                             Else
                                 Bajas.Append("1")
                                 Bajas.Append(",")
-                                Bajas.Append(Str(suma))
+                                Bajas.Append(Str(-suma))
                             End If
                             Bajas.Append(Cabecera.ToString)
                         Case Else

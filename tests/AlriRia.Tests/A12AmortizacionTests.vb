@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Xml.Linq
 Imports Xunit
 
 ' Fixed assets and depreciation (issue 19): each test on a fresh user whose company "Activos"
@@ -133,6 +134,15 @@ Public Class A12AmortizacionTests
         Assert.Contains("C1=""2180000001"" C2=""Cuenta sin Titulo"" C3=""30/06/25"" C4=""000001"" C5=""Baja por deterioro del elemento"" C6=""1"" C7="""" C8=""-24.000,00""", A(0))
         Assert.Contains("C1=""2818000001""", A(1)) : Assert.Contains("C7=""4.520,55""", A(1))
         Assert.Contains("C1=""6710000001""", A(2)) : Assert.Contains("C7=""19.479,45""", A(2))
+        ' A sale at 1000 + 21 % VAT (type 01 of the user's VAT table): the loss balances the entry.
+        Using F As New BinaryWriter(File.Create(Path.Combine(Path.GetDirectoryName(U.Datos), "Config", "iva03.nsf")))
+            F.Write(Text.Encoding.ASCII.GetBytes("IVA GENERAL".PadRight(25))) : F.Write(21.0F) : F.Write(0.0F)
+        End Using
+        Baja = String.Join(vbTab, {"2180000001", "Furgoneta reparto", "X", "ENAJENACIÓN", "6710000001", "4300000009", "4770000001", "1000", "01", "2180000001", "24000", "2818000001", "4520,55", "19479,45", "30/06/25"})
+        Assert.Equal("000002 30/06/25 2180000001", U.Pedir("CONTABILIZARBAJASYFINALIZACION", Baja & E))
+        A = Apuntes("000002", "30/06/25")
+        Assert.Equal({"1.210,00", "4.520,55", "", "", "18.479,45"}, A.Select(Function(R) XElement.Parse(R).Attribute("C7").Value))
+        Assert.Equal({"", "", "-24.000,00", "-210,00", ""}, A.Select(Function(R) XElement.Parse(R).Attribute("C8").Value))
     End Sub
 
     <Fact> Public Sub CodigosSeRenumeranModificanYBorran()
