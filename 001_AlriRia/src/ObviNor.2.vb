@@ -102,7 +102,7 @@ VuelveAEmpezar:
                             Return New WsPeriodificaciones(ConfigDir, DatosDir, XR.Value, EmpName).EjecutaFunction(XR.Value)
                         Case "LCONCILIACIONBANCARIA"
                             XR.Read()
-                            Return New WsConciliacion(ConfigDir, DatosDir, XR.Value, EmpName, Q43Dir(), Q43Dir("Plantillasexcel"), UpLoadDir).EjecutaFunction(XR.Value)
+                            Return New WsConciliacion(ConfigDir, DatosDir, XR.Value, EmpName, Q43Dir(), Q43Dir("PlantillasExcel"), UpLoadDir) With {.User = Usuario}.EjecutaFunction(XR.Value)
                         Case "LPRESUPUESTOS"
                             XR.Read()
                             Return New WsPresupuestos(ConfigDir, DatosDir, XR.Value, EmpName).EjecutaFunction(XR.Value)
@@ -618,7 +618,7 @@ VuelveAEmpezar:
                             XR.Read()
                             Dim cuentaEnlaceAna As String = XR.Value
                             Dim FInta As NSFile = New NSFile("", "", False)
-                            OpenTable2(FInta, EmpName, DatosDir, "ANALI")
+                            OpenTable2(FInta, EmpName, DatosDir, If(GET_TOTAL("ModuloElectricas", EmpName) = "1", "MELEC", "ANALI"))
                             Dim tContexto = LeerAnaliticaPorEnlace(FInta, 0, "0", cuentaEnlaceAna, DatosDir, EmpName, ConfigDir())
                             FInta.CloseDB()
                             Return tContexto.Datos
