@@ -12,9 +12,7 @@ Public Class A10PresupuestosTests
     End Function
 
     Private Sub Asiento(Empresa As String, Fecha As String, Debe As String, Haber As String, Importe As String)
-        Assert.StartsWith("OK", U.Pedir("GRABARASIENTO", "<EMPRESA>" & Empresa & "</EMPRESA><ASIENTO NUMERO=""(AUTO)"" FECHA=""" & Fecha & """>" &
-            "<APUNTE CUENTA=""" & Debe & """ DESCRIPCION=""X"" TIPO=""D"" IMPORTE=""" & Importe & """/>" &
-            "<APUNTE CUENTA=""" & Haber & """ DESCRIPCION=""X"" TIPO=""H"" IMPORTE=""" & Importe & """/></ASIENTO>"))
+        Assert.StartsWith("OK", U.Asiento(Empresa, Fecha, Debe, Haber, Importe, "X"))
     End Sub
 
     Private Function Menu(Empresa As String, Funct As String, ParamArray Valores() As String) As String

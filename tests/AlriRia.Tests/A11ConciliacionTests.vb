@@ -25,9 +25,7 @@ Public Class A11ConciliacionTests
     End Sub
 
     Private Sub Asiento(Fecha As String, Debe As String, Haber As String, Texto As String, Importe As String)
-        U.Pedir("GRABARASIENTO", E & "<ASIENTO NUMERO=""(AUTO)"" FECHA=""" & Fecha & """>" &
-                "<APUNTE CUENTA=""" & Debe & """ DESCRIPCION=""" & Texto & """ TIPO=""D"" IMPORTE=""" & Importe & """/>" &
-                "<APUNTE CUENTA=""" & Haber & """ DESCRIPCION=""" & Texto & """ TIPO=""H"" IMPORTE=""" & Importe & """/></ASIENTO>")
+        U.Asiento("Banco", Fecha, Debe, Haber, Importe, Texto)
     End Sub
 
     ''' <summary>A Norma 43 statement: record 11 (account, period, opening balance, holder), a 22

@@ -43,9 +43,7 @@ Public Class A1EmpresasTests
     End Function
 
     Private Sub Asiento(Empresa As String, Fecha As String, Importe As String)
-        Assert.StartsWith("OK", U.Pedir("GRABARASIENTO", Emp(Empresa) & "<ASIENTO NUMERO=""(AUTO)"" FECHA=""" & Fecha & """>" &
-            "<APUNTE CUENTA=""5720000001"" DESCRIPCION=""Venta"" TIPO=""D"" IMPORTE=""" & Importe & """/>" &
-            "<APUNTE CUENTA=""7000000001"" DESCRIPCION=""Venta"" TIPO=""H"" IMPORTE=""" & Importe & """/></ASIENTO>"))
+        Assert.StartsWith("OK", U.Asiento(Empresa, Fecha, "5720000001", "7000000001", Importe, "Venta"))
     End Sub
 
     Private Function Nombres(Xml As String) As String()

@@ -24,9 +24,7 @@ Public Class A4ModelosTests
     End Sub
 
     Private Sub Asiento(Fecha As String, Importe As String, Texto As String)
-        U.Pedir("GRABARASIENTO", E & "<ASIENTO NUMERO=""(AUTO)"" FECHA=""" & Fecha & """>" &
-                "<APUNTE CUENTA=""5720000001"" DESCRIPCION=""" & Texto & """ TIPO=""D"" IMPORTE=""" & Importe & """/>" &
-                "<APUNTE CUENTA=""7000000001"" DESCRIPCION=""" & Texto & """ TIPO=""H"" IMPORTE=""" & Importe & """/></ASIENTO>")
+        U.Asiento("Taller", Fecha, "5720000001", "7000000001", Importe, Texto)
     End Sub
 
     ''' <summary>An NSMENU request with the given values, and HIDDEN when one is given.</summary>

@@ -26,9 +26,7 @@ Public Class A6CierreArchivosTests
     End Sub
 
     Private Sub Asiento(Numero As String, Fecha As String, Debe As String, Haber As String, Importe As String)
-        Assert.StartsWith("OK", U.Pedir("GRABARASIENTO", "<EMPRESA>Taller</EMPRESA><ASIENTO NUMERO=""" & Numero & """ FECHA=""" & Fecha & """>" &
-            "<APUNTE CUENTA=""" & Debe & """ DESCRIPCION=""x"" TIPO=""D"" IMPORTE=""" & Importe & """/>" &
-            "<APUNTE CUENTA=""" & Haber & """ DESCRIPCION=""x"" TIPO=""H"" IMPORTE=""" & Importe & """/></ASIENTO>"))
+        Assert.StartsWith("OK", U.Asiento("Taller", Fecha, Debe, Haber, Importe, Numero:=Numero))
     End Sub
 
     ''' <summary>NSMENU with the FUNCT code and one item per value, as the menus send them.</summary>

@@ -23,9 +23,7 @@ Public Class A9CarteraTests
     End Sub
 
     Private Function Asiento(Fecha As String, Debe As String, Haber As String, Texto As String, Importe As String, Optional Extra As String = "", Optional Empresa As String = "Taller") As String
-        Return U.Pedir("GRABARASIENTO", "<EMPRESA>" & Empresa & "</EMPRESA><ASIENTO NUMERO=""(AUTO)"" FECHA=""" & Fecha & """>" &
-                       "<APUNTE CUENTA=""" & Debe & """ DESCRIPCION=""" & Texto & """ TIPO=""D"" IMPORTE=""" & Importe & """/>" &
-                       "<APUNTE CUENTA=""" & Haber & """ DESCRIPCION=""" & Texto & """ TIPO=""H"" IMPORTE=""" & Importe & """/>" & Extra & "</ASIENTO>")
+        Return U.Asiento(Empresa, Fecha, Debe, Haber, Importe, Texto, Extra)
     End Function
 
     Private Function Menu(Funct As String, ParamArray Valores() As String) As String

@@ -39,6 +39,14 @@ Public Class Usuario
         Return New PelnoNo().CNXML(Peticion(Comando, Contenido), Nothing)
     End Function
 
+    ''' <summary>Posts a two-line entry, debit and credit of one amount, and returns the answer.</summary>
+    Public Function Asiento(Empresa As String, Fecha As String, Debe As String, Haber As String, Importe As String,
+                            Optional Texto As String = "x", Optional Extra As String = "", Optional Numero As String = "(AUTO)") As String
+        Return Pedir("GRABARASIENTO", "<EMPRESA>" & Empresa & "</EMPRESA><ASIENTO NUMERO=""" & Numero & """ FECHA=""" & Fecha & """>" &
+                     "<APUNTE CUENTA=""" & Debe & """ DESCRIPCION=""" & Texto & """ TIPO=""D"" IMPORTE=""" & Importe & """/>" &
+                     "<APUNTE CUENTA=""" & Haber & """ DESCRIPCION=""" & Texto & """ TIPO=""H"" IMPORTE=""" & Importe & """/>" & Extra & "</ASIENTO>")
+    End Function
+
     ''' <summary>Creates a company with the bundled chart 00 and returns the service's answer.</summary>
     Public Function CrearEmpresa(Nombre As String, Optional Año As String = "25") As String
         Return Pedir("CREAREMPRESA", Nombre & "<EMPRESA></EMPRESA><VALOR>A=" & Año & "/P=01/I=0/Z=00/N=12345/X=0010/M=0</VALOR>")
