@@ -1,4 +1,4 @@
-﻿Imports System.Web, System.Xml, System.Web.Mail, System.IO
+Imports System.Web, System.Xml, System.Web.Mail, System.IO
 Imports System.Collections, System.Text, System.Web.UI, System.Web.UI.WebControls
 Imports System.Threading, System.Timers, Timer = System.Timers.Timer, System.Web.Script.Serialization
 
