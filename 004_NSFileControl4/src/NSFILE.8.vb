@@ -400,6 +400,9 @@ Partial Public Class NSFile
             EndWriteTransaction(State)
         End Try
         ReIndex()
+        ' The table starts afresh: record numbers taken before the rebuild point elsewhere now.
+        NREG = 0
+        m_FilterOn = False
         Return 0
     End Function
 

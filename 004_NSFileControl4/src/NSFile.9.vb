@@ -672,9 +672,9 @@ Partial Public Class NSFile
 
         If Parameters = "ALL" Then
 
-            ' The record count is file length over record length minus the deleted-record counter.
-            ' Example: 10000 bytes, REGLEN 100 and 5 deleted give 95.
-            Dim Nr As Integer = CInt((DataFStream.Length / REGLEN) - mh.del_nreg_counter)
+            ' Every record in the file is walked: a delete only marks its record in place, so the
+            ' deleted ones are left out below.
+            Dim Nr As Integer = CInt(DataFStream.Length \ REGLEN)
 
             If ID <> "" Then
                 ' With an ID only undeleted records are kept, and the list goes through
@@ -690,13 +690,15 @@ Partial Public Class NSFile
                 End If
                 m_CurrentPositionPercent = NS2.CurrentPositionPercent
             Else
-                ' Without an ID, Nregs(r) = r from StartPos and slots below StartPos stay 0.
-                ' Example: StartPos 10, MaxRecords 50 and 95 records fill slots 10 to 60.
+                ' Without an ID, the live records from StartPos fill the slots from StartPos on, and
+                ' slots below StartPos stay 0.
                 If Nr > MaxRecords Then Nr = StartPos + MaxRecords
                 ReDim Nregs(Nr)
+                Dim n As Integer = Math.Max(StartPos - 1, 0)
                 For r As Integer = StartPos To Nr
-                    Nregs(r) = r
+                    If Not IsAnulado(r) Then n += 1 : Nregs(n) = r
                 Next
+                ReDim Preserve Nregs(n)
 
             End If
 

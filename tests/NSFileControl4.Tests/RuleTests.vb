@@ -94,6 +94,30 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub FilterAllAfterADeleteWalksEveryLiveRecordOnce()
+        Using X As New Tabla
+            X.Add({"C001"}, {"C002"}, {"C003"}, {"C004"}, {"C005"}, {"C006"})
+            X.T.Delete(2)
+            X.T.Filter("ALL")
+            Assert.Equal("C001,C003,C004,C005,C006", X.Walk)
+            Assert.DoesNotContain("ANULADO", X.T.GetDataString(1))
+            X.T.Filter("ALL", 0, 2000000000, "P1")
+            Assert.Equal("C001,C003,C004,C005,C006", X.Walk)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AWalkRightAfterRebuildStartsAfresh()
+        Using X As New Tabla
+            X.Add({"R10"}, {"R20"}, {"R30"}, {"R40"})
+            X.T.Delete(1)
+            X.Walk()
+            X.T.Rebuild()
+            Assert.Equal("R20,R30,R40", X.Walk)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WritesWithoutEditAndUnknownNamesRaise()
         Using X As New Tabla
             X.Add({"C001"})
