@@ -168,6 +168,9 @@ Partial Class ObviNor
                         F = Dir()
                     End While
 
+                    ' A backup with the shared data (COPIASEGURIDAD's third flag) brings its global tables back.
+                    If Directory.Exists(UploadDir & "Global") Then Main2.CopyDirectory(UploadDir & "Global", GlobalDataDir(), True)
+
                     'Ahora ya podemos meter los archivos de la copia en el directorio de la empresa
                     Dim LiStDirEmp As String
                     Dim LiStDirDest As String

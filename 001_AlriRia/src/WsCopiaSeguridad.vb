@@ -93,8 +93,9 @@ Public Class WsCopiaSeguridad
                         ' Every "Config" in the path is replaced, not only the last folder name.
                         Dim ConfigGlobal As String = ConfigDir.Replace("Config", "Global")
                         dirInfo = New DirectoryInfo(ConfigGlobal)
-                        ncount = dirInfo.GetFiles("?????00.ns*").Length
-                        For Each file As FileInfo In dirInfo.GetFiles("?????00.ns*")
+                        ' The names are matched regardless of case: NSFile writes DATGL00.NSD in capitals.
+                        ncount = Array.FindAll(dirInfo.GetFiles(), Function(F) LCase(F.Name) Like "?????00.ns*").Length
+                        For Each file As FileInfo In Array.FindAll(dirInfo.GetFiles(), Function(F) LCase(F.Name) Like "?????00.ns*")
                             FileCopy(file.FullName, txconta & "Global\" & file.Name)
                             filecount += 1
                         Next

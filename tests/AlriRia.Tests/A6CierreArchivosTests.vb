@@ -124,6 +124,22 @@ Public Class A6CierreArchivosTests
         Assert.StartsWith("ERROR:Archivo: ", U.Pedir("UPLOAD", Sitio & "\Uploads\nada.zip"))
     End Sub
 
+    <Fact> Public Sub CopiaConDatosComunesLlevaYRestauraLaTablaGlobal()
+        ' Menu 107 files a NIF in the global table; the third flag takes every file of it.
+        Assert.Equal("OK", U.Pedir("NSMENU", "<EMPRESA>Taller</EMPRESA><FUNCT>107</FUNCT><ITEM><DESCRIPCION>CUENTA</DESCRIPCION><VALOR>4300000001</VALOR>" &
+                                   "<DESCRIPCION>N.I.F.</DESCRIPCION><VALOR>B12345674</VALOR></ITEM>"))
+        Dim Carpeta As String = Path.Combine(Usuario, "Global")
+        Dim Datos As Byte() = File.ReadAllBytes(Path.Combine(Carpeta, "DATGL00.NSD"))
+        Dim Zip As String = U.Pedir("COPIASEGURIDAD", "MULTIEMPRESA|1~1~1#Taller~")
+        Using Copia = Compression.ZipFile.OpenRead(Path.Combine(Sitio, Zip))
+            Assert.Contains("Global/DATGL00.NSD", Copia.Entries.Select(Function(E) E.FullName.Replace("\", "/")))
+        End Using
+        File.Copy(Path.Combine(Sitio, Zip), Path.Combine(Sitio, "Uploads", "global.zip"), True)
+        Directory.Delete(Carpeta, True)
+        Assert.Equal("Taller~1", U.Pedir("UPLOAD", Sitio & "\Uploads\global.zip"))
+        Assert.Equal(Datos, File.ReadAllBytes(Path.Combine(Carpeta, "DATGL00.NSD")))
+    End Sub
+
     <Fact> Public Sub CopiasDelServidorSeListanDescarganYRestauran()
         ' The server's backup job leaves zips in BACKUP\SELVORIO and files in BACKUP\PERSONAL.
         Assert.Equal("", U.Pedir("SHOWCOPIAS", ""))
