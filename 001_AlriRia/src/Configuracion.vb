@@ -190,6 +190,7 @@ Public Class Configuracion
 
         Try
 
+            WsElectricas.EnsureEmbeddedMasterData(DatoscomunesDir, "VSNSN00", {"nsc", "NSD"})
             Tabla.OpenFile(DatoscomunesDir & "VSNSN00.NSD", System.Reflection.Assembly.GetExecutingAssembly())
             Tabla.MoveFirst()
 
@@ -490,6 +491,7 @@ Public Class Configuracion
             Comunidades(51) = "18"
             Comunidades(52) = "19"
 
+            WsElectricas.EnsureEmbeddedMasterData(DatoscomunesDir, "CPNSN00", {"nsc", "NSD"})
             CodPostal.OpenFile(DatoscomunesDir & "cpnsn00.nsd", System.Reflection.Assembly.GetExecutingAssembly())
             CodPostal.MoveFirst()
             If Trim(Elcp) <> "" Then

@@ -43,9 +43,10 @@ Public Class WsElectricas
         Empresa = Empresa1
 
         ' Must run after DatoscomunesDir is set on the line above, and before any report opens
-        ' Cecos or Cocos.
-        EnsureEmbeddedMasterData("CECOS00")
-        EnsureEmbeddedMasterData("COCOS00")
+        ' Cecos, Cocos or the postcodes.
+        EnsureEmbeddedMasterData(DatoscomunesDir, "CECOS00")
+        EnsureEmbeddedMasterData(DatoscomunesDir, "COCOS00")
+        EnsureEmbeddedMasterData(DatoscomunesDir, "CPNSN00", {"nsc", "NSD"})
 
         Comun = Main1.GetComun(Empresa1, DatosDir)
 
@@ -62,11 +63,12 @@ Public Class WsElectricas
     End Sub
 
     ''' <summary>
-    ''' Installs the three files of a master table (.NSC, .NSW, .NSD) from embedded resources. Only
-    ''' the .NSD is checked, so a missing or zero-length .NSD rewrites all three, and a present
-    ''' non-empty .NSD skips the install even if its companions are absent.
+    ''' Installs the files of a master table (.NSC, .NSW, .NSD, or the Extensions given) from embedded
+    ''' resources into DatoscomunesDir. Only the .NSD is checked, so a missing or zero-length .NSD
+    ''' rewrites them all, and a present non-empty .NSD skips the install even if its companions are
+    ''' absent.
     ''' </summary>
-    Private Sub EnsureEmbeddedMasterData(tableName As String)
+    Friend Shared Sub EnsureEmbeddedMasterData(DatoscomunesDir As String, tableName As String, Optional Extensions() As String = Nothing)
         Dim CommonMasterFilePath As String = IO.Path.Combine(DatoscomunesDir, tableName & ".NSD")
         ' Checked without the lock so the common case, where the table is already installed, never
         ' waits on other instances.
@@ -76,9 +78,9 @@ Public Class WsElectricas
             ' between the first check and taking the lock.
             If IO.File.Exists(CommonMasterFilePath) AndAlso New IO.FileInfo(CommonMasterFilePath).Length > 0 Then Return
             IO.Directory.CreateDirectory(DatoscomunesDir)
-            Dim Extensions() As String = {"nsc", "nsw", "NSD"}
+            If Extensions Is Nothing Then Extensions = {"nsc", "nsw", "NSD"}
             Dim Resources As New Dictionary(Of String, Byte())
-            ' All three resources are loaded before any file is written, so a missing resource
+            ' All the resources are loaded before any file is written, so a missing resource
             ' throws before anything reaches disk and no partial set is left behind.
             For Each Extension As String In Extensions
                 Dim ResourceName As String = tableName & "." & Extension

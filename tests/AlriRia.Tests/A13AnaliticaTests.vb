@@ -194,6 +194,9 @@ Public Class A13AnaliticaTests
         Asiento("Luz", "28/02/2025", Apunte("6400000001", "D", "150") & Apunte("4753000001", "H", "150"))
         Pedir("PUTTOTAL", "CCAA<VALOR>13</VALOR>", "Luz")
         Assert.Equal({"0000", "00", "13", "", "150"}, Filas(Electricas("DOINFORMEC2")).Single())
+        ' With the account's postcode in the shipped CPNSN00, its code is split into country and region.
+        Pedir("UPDATE", "<ARCHIVO>4</ARCHIVO><CAMPOS>1=4753000001" & vbTab & "5=41001</CAMPOS>", "Luz")
+        Assert.Equal({"091", "41", "13", "", "150"}, Filas(Electricas("DOINFORMEC2")).Single())
         ' The check finds the concept that does not admit the account and the centre that needs a CINI.
         Dim Errores = Filas(Electricas("COMPROBARDATOSCECOCOCOS"))
         Assert.Equal({"*_Cuenta contable no compatible", "*_Movimientos sin Cini Obligatorio"}, Errores.Where(Function(F) F(0).StartsWith("*_")).Select(Function(F) F(0)))

@@ -236,6 +236,13 @@ Public Class A1EmpresasTests
         Assert.EndsWith("Taller" & vbCrLf, Informe)
     End Sub
 
+    <Fact> Public Sub EpigrafesYCodigosPostalesDeLasTablasComunes()
+        ' VSNSN00 and CPNSN00 ship with the service and reach DatosComunes on first use.
+        U.CrearEmpresa("Taller")
+        Assert.StartsWith("501.1 Construcción completa reparación y conservación de edificaciones,641 ", Configuracion("LEETODOSEPIGRAFES|x", "Taller"))
+        Assert.Equal("01~Sevilla~Sevilla~Sevilla~41091~", Configuracion("RELLENARDATOSEMPRESA|41001", "Taller"))
+    End Sub
+
     <Fact> Public Sub ConfiguracionDeLaEmpresa()
         U.CrearEmpresa("Taller")
         Assert.Equal("OK", U.Pedir("NSMENU", Emp("Taller") & "<FUNCT>105</FUNCT><ITEM><DESCRIPCION>Referencia</DESCRIPCION><VALOR>1</VALOR><CLAVE>#REFERENCIA</CLAVE>" &
