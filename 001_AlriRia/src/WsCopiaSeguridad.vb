@@ -94,8 +94,9 @@ Public Class WsCopiaSeguridad
                         Dim ConfigGlobal As String = ConfigDir.Replace("Config", "Global")
                         dirInfo = New DirectoryInfo(ConfigGlobal)
                         ' The names are matched regardless of case: NSFile writes DATGL00.NSD in capitals.
-                        ncount = Array.FindAll(dirInfo.GetFiles(), Function(F) LCase(F.Name) Like "?????00.ns*").Length
-                        For Each file As FileInfo In Array.FindAll(dirInfo.GetFiles(), Function(F) LCase(F.Name) Like "?????00.ns*")
+                        Dim Globales As FileInfo() = Array.FindAll(dirInfo.GetFiles(), Function(F) LCase(F.Name) Like "?????00.ns*")
+                        ncount = Globales.Length
+                        For Each file As FileInfo In Globales
                             FileCopy(file.FullName, txconta & "Global\" & file.Name)
                             filecount += 1
                         Next
