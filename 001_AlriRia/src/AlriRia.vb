@@ -7,16 +7,13 @@ Partial Public Class CNSII
     ''' </summary>
     Function LimpiarErroresLetrasXMLHacienda(ByVal Info As String) As String
 
-        ' Runs first and consumes every "Ã" that follows a space, so a garbled pair after a space
-        ' becomes "Á" plus a stray character before the later patterns can match it. The space is
-        ' dropped along with it.
-        Info = Replace(Info, " Ã", "Á")
+        ' The second character of a garbled "Á" is the undefined byte 129, kept as ChrW(129).
+        Info = Replace(Info, "Ã" & ChrW(129), "Á")
         Info = Replace(Info, "Ã¡", "á")
         Info = Replace(Info, "Ã‰", "É")
         Info = Replace(Info, "Ã©", "é")
-        ' This pattern includes a trailing space, so that space is removed along with the garbled
-        ' pair.
-        Info = Replace(Info, "Ã" & ChrW(141) & " ", "Í")
+        ' The second character of a garbled "Í" is the undefined byte 141, kept as ChrW(141).
+        Info = Replace(Info, "Ã" & ChrW(141), "Í")
         Info = Replace(Info, "Ã" & ChrW(173), "í")
         ' Chr, unlike ChrW, maps 128 to 255 through the current ANSI code page, so the character
         ' searched for here can change with the machine's regional settings.
@@ -27,13 +24,12 @@ Partial Public Class CNSII
         Info = Replace(Info, "Ã³", "ó")
         Info = Replace(Info, "Ãš", "Ú")
         Info = Replace(Info, "Ãº", "ú")
-        Info = Replace(Info, "Ã'", "Ñ")
+        Info = Replace(Info, "Ã" & ChrW(&H2018), "Ñ")
         Info = Replace(Info, "Ã±", "ñ")
         Info = Replace(Info, "Ã‡", "Ç")
         Info = Replace(Info, "Ã§", "ç")
 
-        ' The result keeps the input's line breaks and spacing, except for the spaces the patterns
-        ' above consume.
+        ' The result keeps the input's line breaks and spacing.
         Return Info
 
     End Function
