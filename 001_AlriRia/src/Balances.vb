@@ -196,10 +196,10 @@ Class Balances
 								Subcta = Left(Subcta, Len(Subcta) - 1)
 								fill_Xarray_551(Column:=Column, Linea:=i, Cuenta:=Subcta)
 							Else
-								Cla = Left(Cuenta(t1), 1)
+								Cla = Left(Trim(Cuenta(t1)), 1)
 								If Cla = "-" Then
 									Negate = True
-									Fill_Xarray(Column:=Column, Linea:=i, Cuenta:=Mid(Cuenta(t1), 2))
+									Fill_Xarray(Column:=Column, Linea:=i, Cuenta:=Mid(Trim(Cuenta(t1)), 2))
 								Else
 									Negate = False
 									Fill_Xarray(Column:=Column, Linea:=i, Cuenta:=Cuenta(t1))
@@ -722,7 +722,7 @@ Class Balances
 		Dim i As Integer
 		DebAct = 0
 		HabAct = 0
-		If Natural = 0 Then
+		If Natural > 1 Then
 			Dim Debe1(14) As Double
 			Dim Haber1(14) As Double
 			Dim mes11 As Integer
