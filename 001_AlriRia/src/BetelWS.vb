@@ -38,6 +38,7 @@ Public Class BetelWS
 		Directory.CreateDirectory(ExportPath)
 		Dim SourceFile = ""
 		With m1
+			Try
 			.Filter(Filter)
 			.MoveFirst()
 			Do While Not .EOF
@@ -65,14 +66,16 @@ Public Class BetelWS
 				Dim importe As Double = .KField(6)
 				Dim SubGrupoCoste As String = GetGrupoCoste(Cuenta, G, 1)
 				Final.Append($"{RefArx};;")
-				Final.Append($"{.KField(1)};{Cuenta};{.KField(2)};{.KField(3)};{.KField(4)};;{.KField(6)};{.Fields("Notas")};{SubGrupoCoste};{grupoCoste};{PdfFile}")
+				Final.Append($"{.KField(1)};{Cuenta};{.KField(2)};{.KField(3)};{.KField(4)};;{.KField(6)};{.Fields("Notas")};{grupoCoste};{SubGrupoCoste};{PdfFile}")
 				Final.Append(vbCrLf)
 				NumAsiento += 1
 
 cicle:
 				.MoveNext(True)
 			Loop
+			Finally
 			.CloseDB()
+			End Try
 		End With
 		If found Then
 			Dim Zip = AppPath & "\Downloads\" & Menu.Id.Substring(0, 8) & ".zip"
