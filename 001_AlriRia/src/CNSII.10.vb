@@ -88,7 +88,7 @@ Partial Public Class CNSII
                     ' the breakdown. Only the message and the state mark it.
                     If COLEM.COLEM00ESTADOFACTURA() < 3 Then COLEM.COLEM00ESTADOFACTURA = 2
                 End If
-                DETEMSUJEX.DETEMSUJEX02DETALLEXENTABASEIMPONIBLE = TRANSDET.IVABASE
+                DETEMSUJEX.DETEMSUJEX02DETALLEXENTABASEIMPONIBLE = Main1.RoundD(TRANSDET.IVABASE, 2)
                 ' Only this case adds to BaseTotal, and it adds the base as read, not a RoundD
                 ' value.
                 BaseTotal += TRANSDET.IVABASE
@@ -270,6 +270,7 @@ Partial Public Class CNSII
                     InfoErrorDet = "ERROR: LA EXPORTACIÓN TIENE UNA CUOTA DE IMPUESTO EN EL LIBRO. EL TOTAL FACTURA NO COINCIDIRÁ CON LA BASE, CORRIJA EN SELVORIO" & vbCrLf
                     Sberrores(1).Append(InfoErrorBase & InfoErrorDet)
                     COLEM.COLEM50INCIDENCIASFRA += InfoErrorBase & InfoErrorDet
+                    If COLEM.COLEM00ESTADOFACTURA() < 3 Then COLEM.COLEM00ESTADOFACTURA = 2
                 End If
                 COLEMDET.DETEM07DESGLOSETIPOOPERACIONPRESTANCIONSERVICIOSSUJETAEXENTA.Add(DETEMPSSUEX)
             Case 6, 7 ' PRESTACION DE SERVICIOS. NO EXENTA Q PUEDE TENER CUALQUIER TIPO DE NO EXENTA O S2
