@@ -18,7 +18,7 @@ Partial Public Class CNSII
                 EstadoF = 3
                 CompruebaFechaEmitidas = True
                 InfoErrorD = "ERROR GRAVE: REGISTRO CON FECHA EMISIÓN SUPERIOR A LA FECHA ACTUAL, HACIENDA DENEGARÁ LA FACTURA."
-            ElseIf CDate(FechaExpedicionFacturaEmisor) > Now() Then
+            ElseIf CDate(FechaExpedicionFacturaEmisor) < DateAdd(DateInterval.Year, -20, Now()) Then
                 EstadoF = 3
                 CompruebaFechaEmitidas = True
                 InfoErrorD = "ERROR GRAVE: REGISTRO CON FECHA EMISIÓN ANTERIOR A 20 AÑOS A DÍA DE HOY, HACIENDA DENEGARÁ LA FACTURA."
@@ -222,11 +222,11 @@ Partial Public Class CNSII
             ' characters become the country when the second character falls in the tested letter
             ' range.
             If Not m_ComprobarNif(Nif) And Pais = "" And TiopoID = "" Then
-                If Asc(Mid(Nif, 2, 1)) > 65 And Asc(Mid(Nif, 2, 1)) < 90 Then
+                If Asc(Mid(Nif, 2, 1)) >= 65 And Asc(Mid(Nif, 2, 1)) <= 90 Then
                     Pais = Mid(Nif, 1, 2)
                     TiopoID = "02"
                 Else
-                    If Asc(Mid(Nif, 2, 1)) > 97 And Asc(Mid(Nif, 2, 1)) < 122 Then
+                    If Asc(Mid(Nif, 2, 1)) >= 97 And Asc(Mid(Nif, 2, 1)) <= 122 Then
                         Pais = Mid(Nif, 1, 2)
                         TiopoID = "04"
                         SeLeAsignaID = True
@@ -446,7 +446,7 @@ Partial Public Class CNSII
             If n3.RecordCount = 0 Then
                 'Comprobar si la empresa anterior tiene el dato y si era la del año actual
                 If Trim(EmpresaAñoAnterior) <> "" And CarpetaEmpresaAñoAnterior <> "" And ComunEmpresaAñoAnterior <> "" Then
-                    AlriRia.MainMenu.SharedSubs.OpenTable(n3Pasado, Empresa, "IVA01", DatosDir)
+                    AlriRia.MainMenu.SharedSubs.OpenTable(n3Pasado, EmpresaAñoAnterior, "IVA01", CarpetaEmpresaAñoAnterior)
                     n3Pasado.MoveFirst()
                     If Trim(Nifcliente) = "" Then
                         Cadena = "CLIENTE/PROVEEDOR = " & Trim(clienteprov) & " and FACTURA No. =" & Nfactura
