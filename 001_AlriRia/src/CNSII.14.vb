@@ -129,9 +129,7 @@ Partial Public Class CNSII
 					End If
 				End If
 			Else
-				'Codigo de error recogido
-				GrabarAnuladas = "OK"
-				Exit Function
+				'Codigo de error recogido, se procesan las respuestas por linea
 			End If
 
 		Else
@@ -196,6 +194,8 @@ Partial Public Class CNSII
 
 				' Obtengo los errores
 				If UCase(Estado) = "CORRECTO" Then
+					TipoCom = ""
+					TextoError = ""
 					' NO hay Errores 
 				Else
 					inicio_tag = InStr(1, UCase(ElementosNecesarios(cont1)), RecursosNecesarios(4), CompareMethod.Binary)
@@ -312,7 +312,7 @@ Partial Public Class CNSII
                     Case "ACEPTADOCONERRORES"
                         Texto.Append("<b><font color=darkorange>" & UCase(ObjectFile.KField(NSFileControl4.ucFieldConstants.Autorizacion).Trim) & "</font color=darkorange></b>" & Chr(9))
                     Case "ANULADO"
-                        Texto.Append("<b><font color=grey>" & UCase(ObjectFile.KField(NSFileControl4.ucFieldConstants.Autorizacion).Trim) & "<font color=grey></b>" & Chr(9))
+                        Texto.Append("<b><font color=grey>" & UCase(ObjectFile.KField(NSFileControl4.ucFieldConstants.Autorizacion).Trim) & "</font color=grey></b>" & Chr(9))
                     Case "CORRECTO"
                         Texto.Append("<b>" & UCase(ObjectFile.KField(NSFileControl4.ucFieldConstants.Autorizacion).Trim) & "</b>" & Chr(9))
                     Case "INCORRECTO"
