@@ -73,13 +73,14 @@ Partial Public Class CNSII
                         Else
                             NSF.KFIELD(4, 0) = VALOR
                         End If
-                        NSF.KFIELD(5, 0) = FECHA
+                        NSF.KFIELD(5, 0) = If(IsDate(FECHA), FECHA, Format(Now, "dd/MM/yyyy"))
                         NSF.Update()
                     End If
                     NSF.MoveNext()
                 Loop
             End If
         Catch ex As Exception
+            Throw
         Finally
             ' This runs even after an error is caught, so the table is closed either way.
             NSF.CloseDB()
