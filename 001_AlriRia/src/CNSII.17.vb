@@ -13,7 +13,7 @@ Partial Public Class CNSII
 		If IDU = 9999 Then
 			IDU = 0
 		End If
-		IdNuevo = Format(Now, "MMddhhmmssms") & Format(IDU, "0000")
+		IdNuevo = Format(Now, "MMddHHmmssfff") & Format(IDU, "0000")
 		Return IdNuevo
 	End Function
 	Public Sub AsignaTiposiva()
@@ -59,7 +59,12 @@ Partial Public Class CNSII
 		lRegistros = 0
 		Existe = False
 		MainMenu.SharedSubs.OpenTable(NFs, Empresa, "NSSII", DatosDir)
-		MainMenu.SharedSubs.OpenTable(NFd, Empresa, "IVA01", DatosDir)
+		Try
+			MainMenu.SharedSubs.OpenTable(NFd, Empresa, "IVA01", DatosDir)
+		Catch
+			NFs.CloseDB()
+			Throw
+		End Try
 		strFiltro = "NUMERO FACTURA =" & NumFact & " AND TIPO COMUNICACION =" & TCom
 		If Nif <> "" Then
 			strFiltro &= " AND NIF=" & Nif
@@ -173,6 +178,8 @@ Partial Public Class CNSII
 		Catch ex As Exception
 			sb.Clear()
 			sb.Append(ex.Message)
+		Finally
+			N.CloseDB()
 		End Try
 
 		Return sb.ToString()
@@ -204,7 +211,7 @@ Partial Public Class CNSII
 				Nif = Mid$(Nif, 3)
 			End If
 			Select Case Left$(Nif, 2)
-				Case "AT", "BE", "BG", "CY", "CZ", "DE", "DK", "EE", "EL", "FI", "FR", "GB", "HU", "IE", "IT", "LT", "LU", "LV", "MT", "NL", "PL", "PT", "RO"
+				Case "AT", "BE", "BG", "CY", "CZ", "DE", "DK", "EE", "EL", "FI", "FR", "GB", "HU", "IE", "IT", "LT", "LU", "LV", "MT", "NL", "PL", "PT", "RO", "SE", "SI", "SK"
 					m_ComprobarNif = True
 				Case Else
 
