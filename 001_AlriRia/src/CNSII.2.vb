@@ -26,7 +26,7 @@ Partial Public Class CNSII
 
         Dim Cif As String = ""
         Dim cifanterior As String = ""
-        If MyFilter.Length < 3 Then LeerLibroImpuestos = "ERROR FALTA PARÁMETROS DE FILTRO PARA LEER EL LIBRO DE IMPUESTOS"
+        If MyFilter.Length < 3 Then LeerLibroImpuestos = "ERROR FALTA PARÁMETROS DE FILTRO PARA LEER EL LIBRO DE IMPUESTOS" : Exit Function
 
         MainMenu.SharedSubs.OpenTable(FCliente, Empresa, "IVA01", DatosDir)
 
@@ -66,12 +66,13 @@ Partial Public Class CNSII
 
             Do While Not FCliente.Eof
 
+                ' A line with no tax type is kept, so that CrearColEmitidas reports it as a serious error.
                 If Trim(FCliente.KField(7, 0)) = "" Or Trim(FCliente.KField(7, 0)) = "00" Then GoTo NextRegFC
 
 
 NextRegFC:
                 ' Se tiene en cuenta o no registro según letras del libro que está leyendo
-                If InStr(1, LetrasBuscadas, UCase(Trim(FCliente.KField(10, 0)))) = False Then GoTo RegFCNoValido
+                If UCase(Trim(FCliente.KField(10, 0))) = "" OrElse InStr(1, LetrasBuscadas, UCase(Trim(FCliente.KField(10, 0)))) = False Then GoTo RegFCNoValido
 
                 ' A line with anything in field 38 is left out entirely. It is not added to a
                 ' group and not stamped with an ID or date.
