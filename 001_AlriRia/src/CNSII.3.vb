@@ -146,8 +146,8 @@ Partial Public Class CNSII
                         End If
 
                         ' These invoice-level checks sit inside the line loop, so an invoice with
-                        ' three tax lines records the same message three times. Here the state is
-                        ' set straight to ErrorFactura instead of keeping the higher value.
+                        ' three tax lines records the same message three times. Both checks
+                        ' only return True with level 3, so the state is set straight to ErrorFactura.
                         If CompruebaIlegalesFacturaEmitida(COLEM.COLEM04NUMSERIEFACTURAEMISOR, COLEM.COLEM05NUMSERIEFACTURAEMISORRESUMENFIN, ErrorFactura, Mensaje) Then
                             COLEM.COLEM00ESTADOFACTURA = ErrorFactura
                             Sberrores(ErrorFactura - 1).Append(Linea & Mensaje & vbCrLf)
@@ -297,7 +297,7 @@ Partial Public Class CNSII
                         If Clave3 = "F4" And Iva.IMPUESTONUMSERIEFACTURAEMISORRESUMENFIN = "" Then
                             COLEM.COLEM00ESTADOFACTURA = 3
                             Mensaje = "ERROR GRAVE: LA FACTURA RESUMEN DE FACTURAS NO TIENE ASIGNADA LAS FACTURAS DEL RESUMEN" & vbCrLf
-                            Sberrores(1).Append(Linea & Mensaje)
+                            Sberrores(2).Append(Linea & Mensaje)
                             COLEM.COLEM50INCIDENCIASFRA = COLEM.COLEM50INCIDENCIASFRA & Linea & Mensaje
 
                         End If
@@ -372,8 +372,8 @@ Partial Public Class CNSII
                                         FechaFacturaRect = Saber_Fecha_Factura(DetIva.IVACLIENTEPROVEEDOR, Iva.IMPUESTONIF, Trim(CadenaVueltaTributos(2)), True, DetIva.IVAPORCIVAIGIC)
                                     End If
                                 End If
-                                If FechaFacturaRect = "" Then
-                                    Mensaje = UCase("ERROR: NO SE HA ENCONTRADO LA FACTURA SUSTITUIDA " & CadenaVueltaTributos(2) & " POR LO QUE NO SE PUEDE ASIGNAR LA INFORMACIÓN OBLIGATORIA DE LA BASE Y CUOTA A RECTIFICAR") & vbCrLf
+                                If FechaFacturaRect = "" OrElse UBound(CadenaVueltaTributos) < 2 Then
+                                    Mensaje = UCase("ERROR: NO SE HA ENCONTRADO LA FACTURA SUSTITUIDA " & If(UBound(CadenaVueltaTributos) >= 2, CadenaVueltaTributos(2), DetIva.IVAFACTURARECTDUA) & " POR LO QUE NO SE PUEDE ASIGNAR LA INFORMACIÓN OBLIGATORIA DE LA BASE Y CUOTA A RECTIFICAR") & vbCrLf
                                     Sberrores(2).Append(Linea & Mensaje)
                                     COLEM.COLEM50INCIDENCIASFRA = COLEM.COLEM50INCIDENCIASFRA & Linea & Mensaje
                                     COLEM.COLEM00ESTADOFACTURA = 3
@@ -681,14 +681,14 @@ Partial Public Class CNSII
                             DetEm.DETEM06DESGLOSEFACTURANOSUJETAIMPORTETAIREGLASLOCALIZACIONTiene = 1 Then
                             If DetEm.DETEM07DESGLOSETIPOOPERACIONPRESTANCIONSERVICIOSSUJETAEXENTA.Count > 0 Then
                                 Mensaje = "ERROR GRAVE: LA FACTURA TIENE UNA PARTE COMO FACTURA NORMAL Y OTRA CON DESGLOSE DE PRESTACIÓN DE SERVICIOS SUJETA EXENTA, NO ES COMPATIBLE" & vbCrLf
-                                Sberrores(0).Append(Linea & Mensaje)
+                                Sberrores(2).Append(Linea & Mensaje)
                                 COLEM.COLEM50INCIDENCIASFRA = COLEM.COLEM50INCIDENCIASFRA & Linea & Mensaje
                                 COLEM.COLEM00ESTADOFACTURA = 3
                             End If
 
                             If DetEm.DETEM08DESGLOSETIPOOPERACIONPRESTANCIONSERVICIOSSUJETANOEXENTA.Count > 0 Then
                                 Mensaje = "ERROR GRAVE: LA FACTURA TIENE UNA PARTE COMO FACTURA NORMAL Y OTRA CON DESGLOSE DE PRESTACIÓN DE SERVICIOS SUJETA NO EXENTA, NO ES COMPATIBLE" & vbCrLf
-                                Sberrores(0).Append(Linea & Mensaje)
+                                Sberrores(2).Append(Linea & Mensaje)
                                 COLEM.COLEM50INCIDENCIASFRA = COLEM.COLEM50INCIDENCIASFRA & Linea & Mensaje
                                 COLEM.COLEM00ESTADOFACTURA = 3
                             End If
@@ -697,14 +697,14 @@ Partial Public Class CNSII
                                 DetEm.DETEM10DESGLOSETIPOOPERACIONPRESTANCIONSERVICIOSNOSUJETAIMPORTEPORARTICULOS9OTROSTiene = 1 Or
                                 DetEm.DETEM11DESGLOSETIPOOPERACIONPRESTANCIONSERVICIOSNOSUJETAIMPORTETAIREGLASLOCALIZACIONTiene = 1 Then
                                 Mensaje = "ERROR GRAVE: LA FACTURA TIENE UNA PARTE COMO FACTURA NORMAL Y OTRA CON DESGLOSE DE PRESTACIÓN DE SERVICIOS NO SUJETA, NO ES COMPATIBLE" & vbCrLf
-                                Sberrores(0).Append(Linea & Mensaje)
+                                Sberrores(2).Append(Linea & Mensaje)
                                 COLEM.COLEM50INCIDENCIASFRA = COLEM.COLEM50INCIDENCIASFRA & Linea & Mensaje
                                 COLEM.COLEM00ESTADOFACTURA = 3
                             End If
 
                             If DetEm.DETEM13DESGLOSETIPOOPERACIONENTREGASUJETANOEXENTA.Count > 0 Then
                                 Mensaje = "ERROR GRAVE: LA FACTURA TIENE UNA PARTE COMO FACTURA NORMAL Y OTRA CON DESGLOSE DE ENTREGA SUJETA NO EXENTA, NO ES COMPATIBLE" & vbCrLf
-                                Sberrores(0).Append(Linea & Mensaje)
+                                Sberrores(2).Append(Linea & Mensaje)
                                 COLEM.COLEM50INCIDENCIASFRA = COLEM.COLEM50INCIDENCIASFRA & Linea & Mensaje
                                 COLEM.COLEM00ESTADOFACTURA = 3
                             End If
@@ -713,7 +713,7 @@ Partial Public Class CNSII
                              DetEm.DETEM15DESGLOSETIPOOPERACIONENTREGANOSUJETAIMPORTEPORARTICULOS9OTROSTiene = 1 Or
                              DetEm.DETEM16DESGLOSETIPOOPERACIONENTREGANOSUJETAIMPORTETAIREGLASLOCALIZACIONTiene = 1 Then
                                 Mensaje = "ERROR GRAVE: LA FACTURA TIENE UNA PARTE COMO FACTURA NORMAL Y OTRA CON DESGLOSE DE ENTREGA NO SUJETA, NO ES COMPATIBLE" & vbCrLf
-                                Sberrores(0).Append(Linea & Mensaje)
+                                Sberrores(2).Append(Linea & Mensaje)
                                 COLEM.COLEM50INCIDENCIASFRA = COLEM.COLEM50INCIDENCIASFRA & Linea & Mensaje
                                 COLEM.COLEM00ESTADOFACTURA = 3
                             End If
