@@ -177,7 +177,6 @@ Partial Public Class CNSII
                 MDescripcion = ""
                 LaFechaExpedicionFactura = ""
                 NifPresentador = ""
-                ElTipoComunicacion = ""
                 ErrorGrave = ""
                 BaseImponible = 0
                 PosEI = InStr(1, UCase(Resultadoarray(k)), ConstIVA(1))
