@@ -22,7 +22,7 @@ Partial Public Class CNSII
                 wobj.DETALLEINMUEBLESITUACIONINMUEBLE = Val(wAux(0))
                 wobj.DETALLEINMUEBLEREFERENCIACATASTRAL = Trim(wAux(1))
                 COLEM.COLEM30FACTURAEXPEDIDADETALLEDATOSINMUEBLE.Add(wobj)
-            ElseIf UBound(wAux) > 3 Then
+            ElseIf UBound(wAux) >= 3 Then
                 wobj.DETALLEINMUEBLESITUACIONINMUEBLE = Val(wAux(0))
                 wobj.DETALLEINMUEBLEREFERENCIACATASTRAL = Trim(wAux(1))
                 COLEM.COLEM30FACTURAEXPEDIDADETALLEDATOSINMUEBLE.Add(wobj)
