@@ -261,6 +261,7 @@ Partial Public Class CNSII
                         Else
                             If InStr(1, "CIKY", Letra) Then
                                 CLAVE1 = "01"
+                                CLAVE2 = ""
                             Else
                                 CLAVE1 = "08"
                                 CLAVE2 = "01"
