@@ -25,9 +25,8 @@ Partial Public Class CNSII
                 If OPCIONIDEXPORTACION = -1 Then
                     COLEM.COLEM00ESTADOFACTURA = 3
                     InfoErrorDet = "ERROR GRAVE: NIF/ID VACÍA SIN SER CUENTA DE CLIENTE SIN IDENTIFICAR, HACIENDA DENEGARÁ LA FACTURA" & vbNewLine
-                    ' The buffer is chosen by the incoming EstadoFra, not by the state 3 just set,
-                    ' so EstadoFra must be at least 1 here.
-                    Sberrores(EstadoFra - 1).Append(InfoErrorBase & InfoErrorDet)
+                    ' The message goes into the error buffer, matching the state 3 just set.
+                    Sberrores(2).Append(InfoErrorBase & InfoErrorDet)
                     COLEM.COLEM50INCIDENCIASFRA = COLEM.COLEM50INCIDENCIASFRA & InfoErrorBase & InfoErrorDet
                 ElseIf Left(TRANSDET.IVAPAIS, 2) = "ES" Then
                     COLEM.COLEM00ESTADOFACTURA = 3
