@@ -21,6 +21,7 @@ Partial Public Class CNSII
                 ' This removes the entry already stored under Index. Collection keys compare
                 ' without regard to case, so "a1" and "A1" clash.
                 Me.ELLIBROIVAIGIC.Remove(Index)
+                Me.ELLIBROIVAIGIC.Add(Detalle, Index)
                 For Each I In Detalle.IMPUESTODETALLES
                 Next
 
@@ -38,10 +39,10 @@ Partial Public Class CNSII
     ''' </summary>
     Public Function CompruebaIlegalesNombreEmitida(ByVal NombreClienteFacturaEmisor As String, ByRef EstadoF As Long, ByRef InfoErrorD As String) As Boolean
         CompruebaIlegalesNombreEmitida = False
-        ' The length comes from the trimmed name, but characters are read from the untrimmed
-        ' string starting at position 1. With "  AB", only the two spaces are scanned. Nothing or
+        ' The length and the characters both come from the untrimmed string, starting at
+        ' position 1, so every character is scanned. Nothing or
         ' empty gives zero iterations and a result of False.
-        Dim longitudtexto As Long = Len(Trim(NombreClienteFacturaEmisor))
+        Dim longitudtexto As Long = Len(NombreClienteFacturaEmisor)
         Dim i As Long
         Dim lladoCarcater As String
         For i = 1 To longitudtexto
