@@ -166,14 +166,16 @@ Public Class XlsIOCalcSheet
     End Sub
 
     Public Overrides Function GetValueRowCol(ByVal row As Integer, ByVal col As Integer) As Object
-        ' The formula is preferred over the value, and every apostrophe is removed from the text,
-        ' not only a leading one.
+        ' The formula is preferred over the value, and only a leading apostrophe is removed from
+        ' the text.
         Dim cellValue As Object = excelSheet(row, col).Formula
         If cellValue Is Nothing Then
             cellValue = excelSheet(row, col).Value
         End If
         If cellValue IsNot Nothing Then
-            Return cellValue.ToString.Replace("'", "")
+            Dim text As String = cellValue.ToString
+            If text.StartsWith("'") Then Return text.Substring(1)
+            Return text
         Else
             Return cellValue
         End If
