@@ -251,6 +251,7 @@ Leer_Contabilidad:
         Tot_Hb_Bancos = 0
         fs = New System.IO.FileStream(Archivo_Completo, IO.FileMode.Open)
         s = New System.IO.StreamReader(fs)
+        Try
         Me.Itm = s.ReadLine()
 Lectura_Q43:
         If Itm = Nothing Then
@@ -260,6 +261,7 @@ Lectura_Q43:
         If Contador = 1 Then 'primer registro
             If Left(Itm, 2) = "11" Then
                 Saldo_Inicial_Bancos = CDbl(Format(CDbl(Mid(Itm, 34, 12) & "," & Mid(Itm, 46, 2)), "##,##0.00"))
+                If Mid(Itm, 33, 1) = "1" Then Saldo_Inicial_Bancos = -Saldo_Inicial_Bancos
                 Fecha_Inicial_Bancos = Mid(Itm, 25, 2) & "/" & Mid(Itm, 23, 2) & "/" & Mid(Itm, 21, 2)
                 Fecha_Final_Bancos = Mid(Itm, 31, 2) & "/" & Mid(Itm, 29, 2) & "/" & Mid(Itm, 27, 2)
                 If Dfecha <> Fecha_Inicial_Bancos Or Hfecha <> Fecha_Final_Bancos Then
@@ -325,8 +327,10 @@ Lectura_Q43:
         Contador += 1
         GoTo Lectura_Q43
 Continuacion:
+        Finally
         fs.Close()
         s.Close()
+        End Try
         If NO_Actualiza = "0" Then
             If IO.File.Exists(UpLoadDir & Archivo) Then Kill(UpLoadDir & Archivo)
         End If
@@ -964,7 +968,7 @@ Continuacion:
                     Return Saldo_Inicial_Contabilidad
                 End With
             Else
-                filtro = "Cuenta = " & Cuenta & " and   Fecha <= " & Dfecha
+                filtro = "Cuenta = " & Cuenta & " and   Fecha < " & Dfecha
             End If
         End If
 
