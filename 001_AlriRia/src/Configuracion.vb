@@ -745,6 +745,7 @@ Public Class Configuracion
                     Elementos += 1
                     DatEnlace.MoveNext(True)
                 Loop
+                DatEnlace.CloseDB()
                 If Elementos < 10 Then
                     For i = 1 To 10 - Elementos
                         L.Append("")
