@@ -687,6 +687,8 @@ Friend Class Excel
 
         Next
 
+        Plan.CloseDB()
+        If Not Difer Then PlanH.CloseDB()
         '' Pasar resultados a la parrilla
         d1 = 3
         For i = 0 To UBound(tab2)
