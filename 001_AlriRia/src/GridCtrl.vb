@@ -83,11 +83,6 @@ Public Class GridCtrl
         Dim reg As FileStream
         Dim BR As BinaryWriter
 
-        ' FileMode.Open requires the file to exist and does not truncate it. Writing starts at
-        ' offset 0, so records past the last one written keep their old bytes.
-        reg = New FileStream(Archivo, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
-        BR = New BinaryWriter(reg)
-
         ' Scans from the end for the last row whose column 1 is not blank, so trailing blank or
         ' partial grid rows are never written. If no row qualifies, DatosIva stays 0 and row 0 is
         ' still written.
@@ -101,13 +96,18 @@ Public Class GridCtrl
             End If
         Next i
 
+        ' FileMode.Open requires the file to exist. Writing starts at offset 0 and, once all rows
+        ' are written, the file is cut after the last one.
+        reg = New FileStream(Archivo, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+        BR = New BinaryWriter(reg)
+
         For i = 0 To DatosIva
             RowLines = Split(cParAr(i), Chr(9))
-            Numid = System.Net.WebUtility.HtmlDecode(RowLines(1)).Trim
-            TieneRe = System.Net.WebUtility.HtmlDecode(RowLines(4)).Trim
-            Despid = System.Net.WebUtility.HtmlDecode(RowLines(5)).Trim
 
             Try
+                Numid = System.Net.WebUtility.HtmlDecode(RowLines(1)).Trim
+                TieneRe = System.Net.WebUtility.HtmlDecode(RowLines(4)).Trim
+                Despid = System.Net.WebUtility.HtmlDecode(RowLines(5)).Trim
                 ' Each record is 33 bytes: column 1 padded to 21 bytes, column 5 and column 4 at 2
                 ' bytes each, then columns 2 and 3 as 4-byte Singles. Text longer than its width
                 ' makes Space throw, so the call returns ERROR after earlier rows are already in
@@ -129,6 +129,7 @@ Public Class GridCtrl
             End Try
         Next
 
+        reg.SetLength(reg.Position)
         reg.Close()
         Return "OK"
     End Function
@@ -175,6 +176,7 @@ Public Class GridCtrl
             Next
             fDoc.CloseDB()
         Catch ex As Exception
+            If fDoc IsNot Nothing Then fDoc.CloseDB()
             Return "ERROR: " & ex.ToString
         End Try
         Return ActualizarMayoresPresupuesto(Empresa)
@@ -218,7 +220,7 @@ Public Class GridCtrl
                 If Val(Mid$(Niveles, i, 1)) > 0 Then
                     Nivel(i) = Mid$(Niveles, i, 1)
                 Else
-                    ReDim Preserve Nivel(i)
+                    ReDim Preserve Nivel(i - 1)
                     Exit For
                 End If
             Next
