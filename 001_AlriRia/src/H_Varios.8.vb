@@ -72,7 +72,10 @@ Partial Friend Class H_varios
 
             Catch ex As Exception
                 ' Error 57 is reported as the workbook being locked by another user.
-                If Err.Number = 57 Then
+                Dim NumErr As Integer = Err.Number
+                ExcelEngine.Dispose()
+                If System.IO.File.Exists(DownEx) Then Kill(DownEx)
+                If NumErr = 57 Then
                     Return "ERROR El libro de EXCEL <b><i>'" & Archivo & "'</i></b> está abierto por otro usuario.<br>Vuelva a intentarlo más tarde..."
                 Else
                     Return "ERROR El libro de EXCEL <b><i>'" & Archivo & "'</i></b> tiene alguna incompatibilIdad con SelvoRio, intente modificarlo</b><BR>Error: " & ex.Message
@@ -145,6 +148,8 @@ Partial Friend Class H_varios
                         ' returning "MENU:".
                         If ConfigClavier = False Then Exit Try
                         WorkBook.Close()
+                        ExcelEngine.Dispose()
+                        If System.IO.File.Exists(DownEx) Then Kill(DownEx)
                         Return Menu
                     Else
                         For KK = 0 To m.Count - 1
@@ -194,6 +199,9 @@ Partial Friend Class H_varios
                                 An_(K).CloseDB()
                             Next
 
+                            WorkBook.Close()
+                            ExcelEngine.Dispose()
+                            If System.IO.File.Exists(DownEx) Then Kill(DownEx)
                             Return "ERROR La empresa '" & xEmpresa(I) & "' No existe<br>Mensaje de error: " & ex.Message
 
                         End Try
@@ -233,7 +241,7 @@ Partial Friend Class H_varios
                                     ' cell mixing NOW() with a CN marker gets only the NOW()
                                     ' replacement.
                                     If LaFormula.ToUpper.Contains("NOW()") Then
-                                        Hoja.Range(r, c).Formula = LaFormula.Replace("NOW()", Now.ToShortDateString)
+                                        Hoja.Range(r, c).Formula = LaFormula.Replace("NOW()", "DATE(" & Now.Year & "," & Now.Month & "," & Now.Day & ")")
                                     ElseIf LaFormula.ToUpper.Contains("CNMES(") Then
                                         Hoja.Range(r, c).Text = CnMes(Hoja, LaFormula)
                                     ElseIf LaFormula.ToUpper.Contains("CNAÑO(") Then
@@ -305,7 +313,7 @@ Partial Friend Class H_varios
                     Catch ex2 As Exception
                         WorkBook.Close()
 
-                        If System.IO.File.Exists(DownLoadDirExcel & Archivo) Then Kill(DownLoadDirExcel & Archivo)
+                        If System.IO.File.Exists(DownEx) Then Kill(DownEx)
 
                         ExcelEngine.ThrowNotSavedOnDestroy = False
                         ExcelEngine.Dispose()
@@ -317,7 +325,7 @@ Partial Friend Class H_varios
 
 
                 WorkBook.Close()
-                If System.IO.File.Exists(DownLoadDirExcel & Archivo) Then Kill(DownLoadDirExcel & Archivo)
+                If System.IO.File.Exists(DownEx) Then Kill(DownEx)
                 ExcelEngine.ThrowNotSavedOnDestroy = False
                 ExcelEngine.Dispose()
 
@@ -327,11 +335,11 @@ Partial Friend Class H_varios
 
         Catch ex As Exception
             For I = 1 To 9
-                Ta(I).CloseDB()
-                Cn_(I).CloseDB()
-                P_(I).CloseDB()
-                H_(I).CloseDB()
-                An_(I).CloseDB()
+                If Not IsNothing(Ta(I)) Then Ta(I).CloseDB()
+                If Not IsNothing(Cn_(I)) Then Cn_(I).CloseDB()
+                If Not IsNothing(P_(I)) Then P_(I).CloseDB()
+                If Not IsNothing(H_(I)) Then H_(I).CloseDB()
+                If Not IsNothing(An_(I)) Then An_(I).CloseDB()
             Next
             ' The position of the cell being processed is included so the failing formula can
             ' be found in the book.
