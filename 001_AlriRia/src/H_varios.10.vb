@@ -196,16 +196,17 @@ Partial Class H_varios
                                     GetCN = "ERROR: El valor debe estar entre 0 y 6 en la Celda " + ArrModo(2) + "   Fórmula :" + v
                                     Exit Function
                                 Else
+                                    Modo = CInt(Hoja.Range(ArrModo(2)).Value)
                                     If CInt(Hoja.Range(ArrModo(2)).Value) = 5 Then
                                         esCN = False
                                         Formulita = ""
                                         If Abierto(Empre) Then
                                             Select Case TipoDato
-                                                Case "Planc"
+                                                Case "Planc", "Extra"
                                                     If Planc(Empre).SeekKey(N1) > 0 Then
                                                         Formulita = Trim(Planc(Empre).KField(2))
                                                     End If
-                                                Case "Costo"
+                                                Case "Costo", "Anali"
                                                     If Costo(Empre).SeekKey(N1) > 0 Then
                                                         Formulita = Trim(Costo(Empre).KField(2))
                                                     End If
@@ -229,7 +230,7 @@ Partial Class H_varios
                 End If
                 If UsarFecha Then
                     If ArrModo.Length = 4 Then
-                        N2 = Mid(ArrModo(3), 1, Len(ArrModo(3)) - 1)
+                        N2 = ArrModo(3)
                         N3 = N2
                         If Not IsNumeric(N2) Then
 
@@ -438,7 +439,7 @@ Partial Class H_varios
                                                 Tot3 = Tot3 + CDbl(Presu(Empre).KField(3, i))
                                             Next
                                         End If
-                                        If CInt(N2) >= CInt(N3) And TotalS <> "01" Then
+                                        If CInt(N2) > CInt(N3) And TotalS <> "01" Then
                                             For i = CInt(N2) - 1 To 11
                                                 Tot3 = Tot3 + CDbl(Presu(Empre).KField(3, i))
                                             Next
