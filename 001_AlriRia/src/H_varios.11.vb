@@ -120,7 +120,8 @@ Partial Friend Class H_varios
                     If valor.Trim = "" Then
                         valor = "0"
                     End If
-                    formulanueva = Replace(formulaOriginal, Partes(idx), valor)
+                    If formulanueva = "" Then formulanueva = formulaOriginal.Replace("$", "")
+                    formulanueva = Replace(formulanueva, Partes(idx), valor)
                 End If
             Next
 
@@ -283,7 +284,7 @@ Partial Friend Class H_varios
         Formula = CleanParens(Formula)
         ' "+-" is folded to "-" so the text is not split under "+" first.
         Formula = Replace(Formula, "+-", "-")
-        Formula = Replace(Formula, "--", "")
+        Formula = Replace(Formula, "--", "+")
         ' Formulas starting with "=CN" yield "" here.
         If Formula.ToUpper.StartsWith("=CN") Then
             Return ""
@@ -295,7 +296,7 @@ Partial Friend Class H_varios
             Formula = Formula.Substring(1)
         End If
 
-        ' The first operator found, in the order ":", ";", "*", "/", "+", "-", splits the whole
+        ' The first operator found, in the order ":", ";", "+", "*", "/", "-", splits the whole
         ' text, and each piece is resolved again on its own.
         If InStr(Formula, ":") > 0 Then
             Result = DoColon(Formula, Hoja)
@@ -310,6 +311,22 @@ Partial Friend Class H_varios
             Else
                 Result = CType(Res, Double)
             End If
+            For i = 1 To UBound(Ops)
+                Res = ResolveFormula(Ops(i), Hoja)
+                If IsNumeric(Res) Then
+                    Result += CType(Res, Double)
+                End If
+            Next
+        ElseIf InStr(Formula, "+") > 0 Then
+            Dim Ops() As String = Split(Formula, "+")
+            Dim Res As String
+            Res = ResolveFormula(Ops(0), Hoja)
+            If Not IsNumeric(Res) Then
+                Result = 0
+            Else
+                Result = CType(Res, Double)
+            End If
+
             For i = 1 To UBound(Ops)
                 Res = ResolveFormula(Ops(i), Hoja)
                 If IsNumeric(Res) Then
@@ -344,22 +361,6 @@ Partial Friend Class H_varios
                 If Not IsNumeric(Res) Then Return ""
                 If Res = "0" Then Return "0"
                 Result /= CType(Res, Double)
-            Next
-        ElseIf InStr(Formula, "+") > 0 Then
-            Dim Ops() As String = Split(Formula, "+")
-            Dim Res As String
-            Res = ResolveFormula(Ops(0), Hoja)
-            If Not IsNumeric(Res) Then
-                Result = 0
-            Else
-                Result = CType(Res, Double)
-            End If
-
-            For i = 1 To UBound(Ops)
-                Res = ResolveFormula(Ops(i), Hoja)
-                If IsNumeric(Res) Then
-                    Result += CType(Res, Double)
-                End If
             Next
         ElseIf InStr(Formula, "-") > 0 Then
             Dim Ops() As String = Split(Formula, "-")
@@ -402,8 +403,8 @@ Partial Friend Class H_varios
                 Operandos = Split(Formula, ">")
                 Dim Op1 As String = ResolveFormula(Operandos(0), Hoja)
                 Dim Op2 As String = ResolveFormula(Operandos(1), Hoja)
-                ' ">" and "<" compare the resolved strings as text, not as numbers.
-                If Op1 > Op2 Then
+                ' ">" and "<" compare as numbers when both sides are numeric, otherwise as text.
+                If (IsNumeric(Op1) AndAlso IsNumeric(Op2) AndAlso CType(Op1, Double) > CType(Op2, Double)) OrElse (Not (IsNumeric(Op1) AndAlso IsNumeric(Op2)) AndAlso Op1 > Op2) Then
                     Return "-1"
                 Else
                     Return "0"
@@ -414,7 +415,7 @@ Partial Friend Class H_varios
                 Dim Op1 As String = ResolveFormula(Operandos(0), Hoja)
                 Dim Op2 As String = ResolveFormula(Operandos(1), Hoja)
 
-                If Op1 < Op2 Then
+                If (IsNumeric(Op1) AndAlso IsNumeric(Op2) AndAlso CType(Op1, Double) < CType(Op2, Double)) OrElse (Not (IsNumeric(Op1) AndAlso IsNumeric(Op2)) AndAlso Op1 < Op2) Then
                     Return "-1"
                 Else
                     Return "0"
@@ -433,6 +434,7 @@ Partial Friend Class H_varios
                     End If
 
                     If Not IsNumeric(valor) Then
+                        If Trim(valor) = "" Then Return ""
                         Result = CType(ResolveFormula(valor, Hoja), Double) * 0.01
                     Else
                         Result = CType(valor, Double) * 0.01
@@ -574,25 +576,25 @@ Partial Friend Class H_varios
 
                 Next
             Else
-                ' For the same row, letters go through Asc, which reads only the first character,
-                ' and may come in either order: "C5:A5" sums A5, B5 and C5. Any other shape raises
+                ' For the same row, letters are read as column numbers, and may come in either
+                ' order: "C5:A5" sums A5, B5 and C5. Any other shape raises
                 ' error 888.
                 If CType(Ops(0).Substring(pos), Integer) = CType(Ops(1).Substring(pos), Integer) Then
                     Dim LastNum As Integer = CType(Ops(0).Substring(pos), Integer)
                     Dim FirstLetter As Integer
-                    Dim LastLetter As Integer = Asc(Letra2)
-                    If Asc(Letra1) > (Asc(Letra2)) Then
-                        FirstLetter = Asc(Letra2)
-                        LastLetter = Asc(Letra1)
+                    Dim LastLetter As Integer = ColNum(Letra2)
+                    If ColNum(Letra1) > (ColNum(Letra2)) Then
+                        FirstLetter = ColNum(Letra2)
+                        LastLetter = ColNum(Letra1)
                     Else
-                        FirstLetter = Asc(Letra1)
-                        LastLetter = Asc(Letra2)
+                        FirstLetter = ColNum(Letra1)
+                        LastLetter = ColNum(Letra2)
                     End If
                     Dim iActual As Integer
                     For iActual = FirstLetter To LastLetter
 
 
-                        Val = ResolveFormula(Chr(iActual) & LastNum, hoja)
+                        Val = ResolveFormula(ColLetras(iActual) & LastNum, hoja)
                         If IsNumeric(Val) Then
                             Result += CType(Val, Double)
                         End If
@@ -607,6 +609,23 @@ Partial Friend Class H_varios
             Err.Raise(Err.Number, ex.Message)
         End Try
         Return Result
+    End Function
+
+    Private Function ColNum(ByVal Letras As String) As Integer
+        Dim n As Integer = 0
+        For Each c As Char In Letras.ToUpper
+            n = n * 26 + (Asc(c) - 64)
+        Next
+        Return n
+    End Function
+
+    Private Function ColLetras(ByVal n As Integer) As String
+        Dim s As String = ""
+        Do While n > 0
+            s = Chr(65 + (n - 1) Mod 26) & s
+            n = (n - 1) \ 26
+        Loop
+        Return s
     End Function
 
     ''' <summary>
@@ -627,9 +646,13 @@ Partial Friend Class H_varios
         If Pos = -1 Then
             Return Formula
         End If
-        ' The offsets fit "'Datos'!B3": the letter is at +8, the row at +9, and the ten characters
-        ' from Pos are replaced. Only one letter and one digit are read.
-        Num = Formula.Substring(Pos + 9, 1)
+        ' The offsets fit "'Datos'!B3": the letter is at +8, the row starts at +9, and the whole
+        ' reference from Pos is replaced. Only one letter is read; the row takes every digit.
+        Dim LargoNum As Integer = 1
+        Do While Pos + 9 + LargoNum < Formula.Length AndAlso Char.IsDigit(Formula(Pos + 9 + LargoNum))
+            LargoNum += 1
+        Loop
+        Num = Formula.Substring(Pos + 9, LargoNum)
 
         ' The column number comes from the letter's code, so "B" gives 66 - 64 = 2.
         LetraColumna = Formula.Substring(Pos + 8, 1)
@@ -643,7 +666,7 @@ Partial Friend Class H_varios
         If Not IsNumeric(Resultado) Then
             Resultado = CType(Resultado, String)
         End If
-        Formula = Formula.Replace(Formula.Substring(Pos, 10), Resultado)
+        Formula = Formula.Replace(Formula.Substring(Pos, 9 + LargoNum), Resultado)
 
         Return ResolveDatos(Libro, Formula)
 
