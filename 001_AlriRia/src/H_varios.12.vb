@@ -246,9 +246,9 @@ Partial Friend Class H_varios
     End Function
     Public Function FixLLaves(ByVal Formula As String) As String
         If Formula.IndexOf("{") = -1 Then Return Formula
-        If (Formula.ToUpper.StartsWith("CN(") Or Formula.ToUpper.StartsWith("=CN(")) And Formula.IndexOf("(", 4) = -1 And Formula.EndsWith(")") Then
+        If (Formula.ToUpper.StartsWith("CN(") Or Formula.ToUpper.StartsWith("=CN(")) And ClosingParens(Formula) = Formula.Length And Formula.EndsWith(")") Then
             Dim Inicio As Integer = Formula.IndexOf("(") + 1
-            Return CNLLaves(Formula.Substring(Inicio, Formula.IndexOf(")") - Inicio))
+            Return CNLLaves(Formula.Substring(Inicio, Formula.Length - 1 - Inicio))
         End If
         Dim Params() As String = {}
         Dim FixedParams() As String = {}
