@@ -293,7 +293,7 @@ Partial Friend Class H_varios
             Dim muldivExp As New Regex(muldivStr)
 
             ' functions here.
-            Dim funcStr As String = "(Exp/log/ln/sqr/sqrt/sin/cos/tan/asin/acos/atan)\(\s*" & strNum & "\s*\)"
+            Dim funcStr As String = "(Exp|log|ln|sqr|sqrt|sin|cos|tan|asin|acos|atan)\(\s*" & strNum & "\s*\)"
             Dim funcExp As New Regex(funcStr, RegexOptions.IgnoreCase)
             Dim funcStr2 As String = "(atan2)\(\s*" & strNum & "\s*\s*" & strNum & "\s*\)"
             Dim funcExp2 As New Regex(funcStr2, RegexOptions.IgnoreCase)
@@ -311,7 +311,7 @@ Partial Friend Class H_varios
             Dim campoStr3 As String = "^Num & ^\s*(E)[-+]\s*$"
             Dim campoExp3 As New Regex(campoStr3)
 
-            Dim campoStr1 As String = "\s*(e/pi)\s*"
+            Dim campoStr1 As String = "\s*(?<![A-Za-z])(e|pi)(?![A-Za-z])\s*"
             Dim campoExp1 As New Regex(campoStr1)
 
             expr = campoExp1.Replace(expr, AddressOf DoConstants)
@@ -475,18 +475,18 @@ Partial Friend Class H_varios
                 Return Math.Sqrt(firstNum).ToString
             Case "SIN"
                 ' Trigonometric arguments are taken in degrees: sin(30) computes
-                ' Math.Sin(π·30/180) = 0.5.
+                ' Math.Sin(π·30/180) = 0.5. The inverse functions return degrees too.
                 Return Math.Sin(Math.PI * firstNum / 180).ToString
             Case "COS"
                 Return Math.Cos(Math.PI * firstNum / 180).ToString
             Case "TAN"
                 Return Math.Tan(Math.PI * firstNum / 180).ToString
             Case "ASIN"
-                Return Math.Asin(Math.PI * firstNum / 180).ToString
+                Return (Math.Asin(firstNum) * 180 / Math.PI).ToString
             Case "ACOS"
-                Return Math.Acos(Math.PI * firstNum / 180).ToString
+                Return (Math.Acos(firstNum) * 180 / Math.PI).ToString
             Case "ATAN"
-                Return Math.Atan(Math.PI * firstNum / 180).ToString
+                Return (Math.Atan(firstNum) * 180 / Math.PI).ToString
             Case Else
                 Return ""
         End Select
@@ -512,7 +512,9 @@ Partial Friend Class H_varios
     ''' For whole non-negative n: 4 gives 4·3·2·1·1 = 24.
     ''' </summary>
     Public Function Factorial(ByVal n As Double) As Double
-        If n = 0 Then
+        If n < 0 OrElse n <> Math.Floor(n) Then
+            Return Double.NaN
+        ElseIf n = 0 Then
             Return 1
         Else
             Return n * Factorial(n - 1)
@@ -554,21 +556,21 @@ Partial Friend Class H_varios
                 Select Case comparador
                     Case ">"
                         Dim arr() As String = formulas(0).Split(">")
-                        ' Operands are compared as strings, not numbers, so "10" > "9" is
-                        ' false.
-                        If arr(0) > arr(1) Then
+                        ' Operands are compared as numbers when both are numeric, otherwise
+                        ' as strings.
+                        If (IsNumeric(arr(0)) AndAlso IsNumeric(arr(1)) AndAlso CDbl(arr(0)) > CDbl(arr(1))) OrElse (Not (IsNumeric(arr(0)) AndAlso IsNumeric(arr(1))) AndAlso arr(0) > arr(1)) Then
                             Return formulas(1)
                         Else
                             Return formulas(2)
                         End If
                     Case "<"
                         Dim arr() As String = formulas(0).Split("<")
-                        ' "<" is resolved by testing arr(0) > arr(1), so equal operands give
-                        ' the "then" part.
-                        If arr(0) > arr(1) Then
-                            Return formulas(2)
-                        Else
+                        ' "<" is resolved by testing arr(0) < arr(1), so equal operands give
+                        ' the "else" part.
+                        If (IsNumeric(arr(0)) AndAlso IsNumeric(arr(1)) AndAlso CDbl(arr(0)) < CDbl(arr(1))) OrElse (Not (IsNumeric(arr(0)) AndAlso IsNumeric(arr(1))) AndAlso arr(0) < arr(1)) Then
                             Return formulas(1)
+                        Else
+                            Return formulas(2)
                         End If
                     Case "="
                         Dim arr() As String = formulas(0).Split("=")
