@@ -28,6 +28,7 @@ Friend Partial Class H_varios
             If Ccosto = "0" And Trim(Left(Nsf.KField(1), Len(cuenta))) = cuenta Then
                 j = Array.IndexOf(CuentaCosto, cuenta)
                 For K = 1 To 12
+                    If K > 1 AndAlso (UCase(Tipo) = "A" OrElse UCase(Tipo) = "B" OrElse UCase(Tipo) = "C") Then Continue For
                     Select Case UCase(Tipo)
                         Case "A"
                             If ND = "1" Then
@@ -125,8 +126,8 @@ Friend Partial Class H_varios
             While Not Nsf.Eof
                 J += 1
                 s = 1
-                Debe = True
-                If Subt <> Trim(Nsf.KField(19)) Then
+                If Not Debe OrElse Subt <> Trim(Nsf.KField(19)) Then
+                    Debe = True
                     Subt = Trim(Nsf.KField(19))
                     sb.Append(Cta & vbTab)
                     sb.Append(Titulo & vbTab)
