@@ -15,6 +15,8 @@ Partial Class H_varios
         Dim d3 As String = ""
         Dim dd3 As String = ""
         Dim titd3 As String = ""
+        Dim fec3 As String = ""
+        Dim asi3 As String = ""
         Dim tdeu, tacr, d2deu, d2acr, totafo, totafa As Double
         cta = m.GetValue(2)
         ctaf = m.GetValue(3)
@@ -66,7 +68,7 @@ Partial Class H_varios
                         If first Then
                             If dd3 <> "" Then
                                 If tdeu <> 0 Or tacr <> 0 Then
-                                    sb.Append(vbTab & vbTab & dd3 & vbTab & .KField(1, 0) & vbTab & .KField(3, 0) & vbTab & titd3 & vbTab & tdeu & vbTab & tacr & vbNewLine)
+                                    sb.Append(vbTab & vbTab & dd3 & vbTab & fec3 & vbTab & asi3 & vbTab & titd3 & vbTab & tdeu & vbTab & tacr & vbNewLine)
                                     d2deu += tdeu
                                     totafo += tdeu
                                     d2acr += tacr
@@ -92,6 +94,8 @@ Partial Class H_varios
                         Else
                             tdeu += CDbl(.KField(6, 0))
                         End If
+                        fec3 = .KField(1, 0)
+                        asi3 = .KField(3, 0)
 
                         .MoveNext(True)
 
@@ -133,7 +137,7 @@ Partial Class H_varios
 
                             If d3 <> "" Then
                                 If tdeu <> 0 Or tacr <> 0 Then
-                                    sb.Append(vbTab & vbTab & d3 & vbTab & .KField(1, 0) & vbTab & .KField(3, 0) & vbTab & d2 & vbTab & tdeu & vbTab & tacr & vbNewLine)
+                                    sb.Append(vbTab & vbTab & d3 & vbTab & fec3 & vbTab & asi3 & vbTab & d2 & vbTab & tdeu & vbTab & tacr & vbNewLine)
                                     d2deu += tdeu
                                     totafo += tdeu
                                     d2acr += tacr
@@ -182,6 +186,8 @@ Partial Class H_varios
                         Else
                             tdeu += CDbl(.KField(6, 0))
                         End If
+                        fec3 = .KField(1, 0)
+                        asi3 = .KField(3, 0)
                         .MoveNext(True)
                     End While
 
@@ -221,7 +227,7 @@ Partial Class H_varios
                         If first Or allfirst Then
                             If dd3 <> "" Then
                                 If tdeu <> 0 Or tacr <> 0 Then
-                                    sb.Append(vbTab & vbTab & dd3 & vbTab & .KField(1, 0) & vbTab & .KField(3, 0) & vbTab & titd3.Trim() & vbTab & tdeu & vbTab & tacr & vbNewLine)
+                                    sb.Append(vbTab & vbTab & dd3 & vbTab & fec3 & vbTab & asi3 & vbTab & titd3.Trim() & vbTab & tdeu & vbTab & tacr & vbNewLine)
                                     d2deu += tdeu
                                     totafo += tdeu
                                     d2acr += tacr
@@ -275,6 +281,8 @@ Partial Class H_varios
                         Else
                             tdeu += CDbl(.KField(6, 0))
                         End If
+                        fec3 = .KField(1, 0)
+                        asi3 = .KField(3, 0)
 
                         .MoveNext(True)
 
