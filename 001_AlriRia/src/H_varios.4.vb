@@ -113,8 +113,8 @@ Friend Partial Class H_varios
             nsplc.MoveNext(True)
         Loop
 
-        Array.Sort(ctas)
-        Array.Sort(cuentas)
+        Array.Sort(ctas, Titulos)
+        Array.Sort(cuentas, contractuentas)
         nsplc.MoveFirst()
         Dim salir As Boolean = True
 
@@ -126,7 +126,7 @@ Friend Partial Class H_varios
 
         Dim MaxReg As Integer = nsanali.RecordCount
 
-        If MaxReg > MaxLines Then MaxReg = MaxLines * 2 : MasDatos = True
+        If MaxReg > MaxLines * 2 Then MaxReg = MaxLines * 2 : MasDatos = True
         ReDim Preserve ArrayAnalitica(MaxReg)
         If MaxReg = 0 Then
             nsanali.CloseDB()
@@ -213,7 +213,6 @@ Friend Partial Class H_varios
                             If intk < 0 Then intk = 0
                             Dim Titulo2 As String = IIf(intk = 0, "Sin Título", contractuentas(intk))
                             sb.Append(Titulo2 + vbTab)
-                            sb.Append(Titulo2 + vbTab)
                             If Ta < 0 Then
                                 sb.Append(" " + vbTab)
                                 sb.Append(Ta & vbCr)
@@ -247,14 +246,14 @@ Friend Partial Class H_varios
                         sb.Append(" " + vbTab)
                         sb.Append(" " + vbTab)
                         sb.Append("Diferencia" + vbTab)
-                        If SaldoDeudor - SaldoAcreedor > 0 Then
+                        If SaldoDeudor + SaldoAcreedor > 0 Then
                             SaldoDeudor2 += SaldoDeudor + SaldoAcreedor
                             sb.Append(SaldoDeudor + SaldoAcreedor & vbTab)
                             sb.Append(" " + vbCr)
                         Else
                             sb.Append(" " + vbTab)
                             SaldoAcreedor2 += SaldoDeudor + SaldoAcreedor
-                            sb.Append(SaldoDeudor - SaldoAcreedor & vbCr)
+                            sb.Append(SaldoDeudor + SaldoAcreedor & vbCr)
                         End If
                     End If
 
@@ -286,7 +285,7 @@ Friend Partial Class H_varios
                     sb.Append(" " + vbTab)
                     sb.Append("Diferencia" + vbTab)
                     If Total + Total2 > 0 Then
-                        sb.Append(Total2 - Total & vbTab)
+                        sb.Append(Total2 + Total & vbTab)
                         sb.Append(" " + vbCr)
                     Else
                         sb.Append(" " + vbTab)
@@ -366,13 +365,13 @@ Friend Partial Class H_varios
                     sb.Append(" " + vbTab)
                     sb.Append(" " + vbTab)
                     sb.Append("Diferencia" + vbTab)
-                    If SaldoDeudor - SaldoAcreedor > 0 Then
-                        SaldoDeudor2 += SaldoDeudor + SaldoAcreedor
+                    If SaldoDeudor + SaldoAcreedor < 0 Then
+                        SaldoAcreedor2 += SaldoDeudor + SaldoAcreedor
                         sb.Append(" " + vbTab)
                         sb.Append(SaldoDeudor + SaldoAcreedor & vbCr)
                     Else
-                        SaldoAcreedor2 += SaldoDeudor - SaldoAcreedor
-                        sb.Append(SaldoDeudor - SaldoAcreedor & vbTab)
+                        SaldoDeudor2 += SaldoDeudor + SaldoAcreedor
+                        sb.Append(SaldoDeudor + SaldoAcreedor & vbTab)
                         sb.Append(" " + vbCr)
 
                     End If
