@@ -102,7 +102,7 @@ Partial Friend Class H_varios
                 End If
             Next
             Array.Sort(VDD)
-            Dim VAA As String() = Trim(cVarAcreedor).Split(New Char() {" "c, ","c, "."c, ":"c})
+            Dim VAA As String() = Trim(cVarAcreedor).Split(New Char() {" "c, ","c, "."c, ":"c}, StringSplitOptions.RemoveEmptyEntries)
             For Each Str In VAA
                 Dim Dato As String = Str
                 If Dato.Trim <> "" Then
@@ -161,8 +161,8 @@ Partial Friend Class H_varios
                 Next j
                 W_nP = Mid(W_aux, 3, 2)
                 If IsNumeric(W_nP) And W_nP <> "00" Then S = S & Mid(W_aux, 3, 2)
-                Dim Vsub() As String = Split(S, ",")
-                Array.Sort(Vsub)
+                Dim Vsub() As String = S.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
+                Array.Sort(Vsub, Function(a As String, b As String) CInt(a).CompareTo(CInt(b)))
                 AL_Presu = CType(Vsub(0), Integer)
             End If
             MainMenu.SharedSubs.OpenTable(REnlace, m.Empresa, "Presu", DatosDir)
@@ -280,13 +280,16 @@ Partial Friend Class H_varios
                         Else
                             If Left(CtaAnt, AL_Presu) <> Left(Trim(Cta), AL_Presu) Then
                                 If CtaAnt <> ChrW(160) & ChrW(160) Then
-                                    Dim SubT As Double = Total2 / Total1 * 100 - 100
+                                    Dim SubT As Double
+                                    If Total1 <> 0.0 Then SubT = Total2 / Total1 * 100 - 100 Else SubT = 0
                                     If SubT < 0 Then SubT = SubT * -1
                                     If Tabla = "PLANC" Then
                                         BS = Left(CtaAnt, AL_Presu)
+                                        Dim GrupoAnt As Boolean = False
                                         For i = 0 To UBound(VAA)
                                             BD = VAA(i)
                                             If Left(CtaAnt, Len(BD)) = BD Then
+                                                GrupoAnt = True
                                                 Exit For
                                             End If
                                         Next i
@@ -295,7 +298,7 @@ Partial Friend Class H_varios
                                         SQLData.Append("Total Grupo" & ChrW(160) & BS & vbTab)
                                         SQLData.Append(Total1 & vbTab)
                                         SQLData.Append(Total2 & vbTab)
-                                        If Grupo Then
+                                        If GrupoAnt Then
                                             Diferencia = Total1 - Total2
                                             If Diferencia < 0 Then Diferencia = Diferencia * -1
                                             If Total2 > Total1 Then
@@ -454,7 +457,8 @@ Partial Friend Class H_varios
                 SQLData.Append(Total1 & vbTab)
                 SQLData.Append(Total2 & vbTab)
 
-                Dim SubT As Double = Total2 / Total1 * 100 - 100
+                Dim SubT As Double
+                If Total1 <> 0.0 Then SubT = Total2 / Total1 * 100 - 100 Else SubT = 0
                 If SubT < 0 Then SubT = -SubT
                 If Tabla = "COSTO" Then
                     If Total2 > Total1 Then
@@ -504,7 +508,7 @@ Partial Friend Class H_varios
                     SQLData.Append(vbTab)
                     SQLData.Append(Total5 - Total4 & vbCr)
                 Else
-                    SQLData.Append("3" & ChrW(160) & vbTab)
+                    SQLData.Append(ChrW(160) & vbTab)
                     SQLData.Append(Total4 - Total5 & vbCr)
                 End If
             End If
