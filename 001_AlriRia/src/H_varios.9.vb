@@ -97,6 +97,13 @@ Partial Class H_varios
                         MainMenu.SharedSubs.OpenTable(ConCodigosPre(iEmp), ArrayExcel(iEmp), "Presu", DatosDir)
                         HayConexionEmp(iEmp) = True
                     Catch
+                        For i = 1 To iEmp
+                            ProxPer(i).CloseDB()
+                            ConCodigosEmp(i).CloseDB()
+                            ConCodigosPre(i).CloseDB()
+                        Next
+                        lcLibro.Close()
+                        objXLS.Dispose()
                         Return "ERROR La empresa " & ArrayExcel(iEmp) & " No existe"
                     End Try
 
@@ -264,11 +271,11 @@ Partial Class H_varios
                                             ' cell holding it.
                                             If IsNumeric(arrayForm(1)) Then
                                                 NroEmp = CInt(arrayForm(1))
-                                                XlEmp = GetTotal2("Apertura", ArrayExcel(NroEmp))
                                                 If NroEmp < 1 Or NroEmp > 9 Then
                                                     CType(lcHojaWork.Range(r, c), Syncfusion.XlsIO.IRange).Text = "ERROR: Empresa  debe estar entre 1 y 9  (" & Trim(NroEmp) & ")  Fórmula :" & vValores
                                                     Exit For
                                                 End If
+                                                XlEmp = GetTotal2("Apertura", ArrayExcel(NroEmp))
                                             Else
                                                 '¿La celda está vacia?
                                                 If Trim(lcHojaWork.Range(arrayForm(1)).Value) = ChrW(160) Or Trim(lcHojaWork.Range(arrayForm(1)).Value) = Nothing Then
@@ -281,6 +288,9 @@ Partial Class H_varios
                                                         CType(lcHojaWork.Range(r, c), Syncfusion.XlsIO.IRange).Text = "ERROR: La Empresa  debe estar entre 1 y 9 en la Celda " & arrayForm(1) & "   Fórmula :" & vValores
                                                         Exit For
                                                     End If
+                                                Else
+                                                    CType(lcHojaWork.Range(r, c), Syncfusion.XlsIO.IRange).Text = "ERROR: La Empresa  debe estar entre 1 y 9 en la Celda " & arrayForm(1) & "   Fórmula :" & vValores
+                                                    Exit For
                                                 End If
                                                 NroEmp = lcHojaWork.Range(arrayForm(1)).Value
                                                 XlEmp = GetTotal2("Apertura", ArrayExcel(NroEmp))
@@ -563,10 +573,12 @@ Partial Class H_varios
                                                 If PosicionParentesis = 1 AndAlso Mid(ColumnaCelda, 2, Len(ColumnaCelda)) = vValores Then
                                                     bExisteC = True
                                                 End If
-                                                ' This sets ValorEvaluado to the total alone, so the
-                                                ' rest of the cell's formula text is not part of the
-                                                ' value written at the end.
-                                                ValorEvaluado = CStr(Math.Round(Total, 2))
+                                                ' This replaces only the call's text with the total,
+                                                ' so the rest of the cell's formula text stays part
+                                                ' of the value written at the end.
+                                                If Not bExisteC Then
+                                                    ValorEvaluado = ValorEvaluado.Replace(vValores, """" & (Trim(Str(Math.Round(Total, 2)))) & """")
+                                                End If
                                             Else
                                                 ' Budget figures are totalled only for value type 0;
                                                 ' types 1 to 4 give 0.
@@ -592,7 +604,7 @@ Partial Class H_varios
                                                                     Total += ConCodigosPre(NroEmp).KField(3, i)
                                                                 Next
                                                             End If
-                                                            If CInt(CodMesDesde) >= CInt(CodMesHasta) And XlEmp <> "01" Then
+                                                            If CInt(CodMesDesde) > CInt(CodMesHasta) And XlEmp <> "01" Then
                                                                 For i = CInt(CodMesDesde) - 1 To 11
                                                                     Total += ConCodigosPre(NroEmp).KField(3, i)
                                                                 Next
