@@ -130,7 +130,7 @@ Partial Module LgVarios
             Case "AT", "BE", "BG", "CY", "CZ", "DE", "DK", _
                 "EE", "EL", "FI", "FR", "GB", "HU", _
                 "IE", "IT", "LT", "LU", "LV", "MT", "NL", "PL", _
-                "PT", "RO", "EU"
+                "PT", "RO", "SE", "SI", "SK", "EU"
                 ' Other EU country prefixes are accepted on the prefix alone, with no check digit
                 ' validated.
                 RL = True
@@ -407,9 +407,9 @@ ErrorTratar:
                 Loop
             End If
         Catch ex As Exception
+            Throw
         Finally
-            ' The table is always closed. Any error while reading is swallowed, and the rows built
-            ' so far are returned.
+            ' The table is always closed. Any error while reading is passed on to the caller.
             ArchivoOpen.CloseDB()
         End Try
         Return (rstr.ToString)
