@@ -75,7 +75,7 @@ Partial Module LgVarios
                             If CN.FieldType(k1) = 73 Or CN.FieldType(k1) = 74 Then
                                 strTextFile.Append(Separator & "")
                             Else
-                                strTextFile.Append(CN.Fields(CN.FieldName(k1)) & ";")
+                                strTextFile.Append(CN.Fields(CN.FieldName(k1)) & Separator)
                             End If
                         Next
 
@@ -85,7 +85,7 @@ Partial Module LgVarios
 
             End Select
         Catch ex As Exception
-
+            Throw
         Finally
 
             CN.CloseDB()
@@ -298,7 +298,7 @@ Partial Module LgVarios
         Dim ValorMuestra As String
 
         nflotante = ""
-        lafila = True
+        lafila = False
         codigo = 0
 
         Dim subclave(0) As String
