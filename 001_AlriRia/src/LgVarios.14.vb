@@ -186,7 +186,7 @@ Partial Module LgVarios
                     mivieja = Trim(oExt.KField(3, 0)) + Trim(oExt.KField(2, 0)) + Trim(oExt.KField(1, 0))
                     miasi = Trim(oExt.KField(3, 0))
 
-                    If InStr(1, mifrablevieja.ToString, mivieja) = 0 Then
+                    If InStr(1, "," & mifrablevieja.ToString, "," & mivieja & ",") = 0 Then
                         ' Only entry lines whose field 8 is numeric are considered.
                         If IsNumeric(oExt.KField(8, 0)) Then
                             mifrablevieja.Append(mivieja + ",")
@@ -316,7 +316,7 @@ Partial Module LgVarios
                                     End If
                                     lineas.Append(tdoc)
                                     lineas.Append(carasig)
-                                    lineas.Append(Microsoft.VisualBasic.Left(pais, 2))
+                                    lineas.Append(UCase(Microsoft.VisualBasic.Left(pais, 2)))
                                     lineas.Append(carasig)
                                     lineas.Append(nif)
                                     lineas.Append(carasig)
@@ -398,7 +398,7 @@ Partial Module LgVarios
                                 ' The register rows were filtered by date and entry number only.
                                 ' This check, keyed on the entry number, stops them from being
                                 ' written again for each account line of the same entry.
-                                If InStr(1, mifraanual.ToString, miasi) = 0 Then
+                                If InStr(1, "," & mifraanual.ToString, "," & miasi & ",") = 0 Then
                                     mifraanual.Append(miasi + ",")
                                     Dim estasifec As Boolean = False
                                     Do While Not oFic.Eof
@@ -577,7 +577,7 @@ Partial Module LgVarios
                                             If Trim(oFic.KField(3, 0)) <> "" Then
                                                 If InStr(UCase(mirecepcion.ToString), UCase(Trim(oFic.KField(3, 0)))) = 0 Then
                                                     Call CompruebaEnDatosGLOBALES(Trim(oFic.KField(3, 0)), "", "", "", pais, Globaldatadir, ofd, "", "", "", 0, "", tdoc, False)
-                                                    mirecepcion.Append(Trim(oFic.KField(3, 0)) + "-" + pais + "-" + tdoc + "~")
+                                                    mirecepcion.Append(Trim(oFic.KField(3, 0)) + "-" + Microsoft.VisualBasic.Left(pais, 2) + "-" + tdoc + "~")
                                                 Else
                                                     recepci = Mid(mirecepcion.ToString, InStr(UCase(mirecepcion.ToString), UCase(Trim(oFic.KField(3, 0)))))
                                                     recepci = Mid(recepci, 1, InStr(1, recepci, "~") - 1)
@@ -598,7 +598,7 @@ Partial Module LgVarios
 
                                             lineas.Append(tdoc)
                                             lineas.Append(carasig)
-                                            lineas.Append(Microsoft.VisualBasic.Left(pais, 2))
+                                            lineas.Append(UCase(Microsoft.VisualBasic.Left(pais, 2)))
                                             lineas.Append(carasig)
                                             If tipodenif = "F2" Then
                                                 lineas.Append("")
@@ -721,6 +721,7 @@ Partial Module LgVarios
                                             ' Received invoices get a second row when they are in
                                             ' the simplified regime with VAT, or when they have a
                                             ' deductible quota and a type in STAGLVX.
+                                            estasifec = False
                                             If esrecsimplificada And AADMIN = 1 And impbases <> 0 Then
                                                 estasifec = True
                                             ElseIf CDbl(oFic.KField(23, 0)) <> 0 And InStr(1, "STAGLVX", UCase(oFic.KField(10, 0))) <> 0 And AADMIN = 1 Then
@@ -798,7 +799,7 @@ Partial Module LgVarios
                                                     End If
                                                     lineas.Append(tdoc)
                                                     lineas.Append(carasig)
-                                                    lineas.Append(Microsoft.VisualBasic.Left(pais, 2))
+                                                    lineas.Append(UCase(Microsoft.VisualBasic.Left(pais, 2)))
                                                     lineas.Append(carasig)
                                                     lineas.Append(Microsoft.VisualBasic.Left(Trim(oFic.KField(3, 0)), 20))
                                                     lineas.Append(carasig)
@@ -915,6 +916,7 @@ Partial Module LgVarios
             ods.CloseDB()
             oExt.CloseDB()
             oMov.CloseDB()
+            osii.CloseDB()
 
         End Try
         ' This line is reached only after an exception, because both other paths leave through
