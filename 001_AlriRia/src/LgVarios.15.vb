@@ -25,7 +25,7 @@ Partial Module LgVarios
     ''' Loads the activity headings for the NIF and year from DATCG00.nsd into Epigrafesemp, indexed
     ''' by field 45.
     ''' </summary>
-    Sub LeerEpigrafesdelaEmpresa(ByVal elactivo As String, ByVal CantidadEp As Integer, ByVal Datosdir As String, ByVal Empresacn As String, ByVal Nifactivo As String, ByVal Globaldatadir As String, ByVal Epigrafesemp() As String, ByVal Elaño As String)
+    Sub LeerEpigrafesdelaEmpresa(ByRef elactivo As String, ByRef CantidadEp As Integer, ByVal Datosdir As String, ByVal Empresacn As String, ByVal Nifactivo As String, ByVal Globaldatadir As String, ByRef Epigrafesemp() As String, ByVal Elaño As String)
 
         Dim DatCg00File As New NSFileControl4.NSFile("", "", False)
         Dim DatGl00File As New NSFileControl4.NSFile("", "", False)
