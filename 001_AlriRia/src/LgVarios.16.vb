@@ -53,10 +53,9 @@ Partial Module LgVarios
                 Case "D"
                     ElResul = "R" & Mid(Trim(ClaveOperacion), 2)
                     If Len(Trim(ElResul)) = 1 Then ElResul = "R4"
-                    ' InStr does a substring search on the account list, so account "43" also
-                    ' matches inside "4300001". An empty cuentacliente makes InStr return 1, so it
-                    ' always counts as cash-sale and gives "R5".
-                    If InStr(1, CuentasClientesContado, cuentacliente) <> 0 Then ElResul = "R5"
+                    ' The account only counts as cash-sale when it appears in the list as a whole
+                    ' account, not inside a longer one. An empty cuentacliente never matches.
+                    If CuentaEnLista(CuentasClientesContado, cuentacliente) Then ElResul = "R5"
                 Case "E"
                     ElResul = "F1"
                 Case "ED", "RD"
@@ -79,12 +78,10 @@ Partial Module LgVarios
                     ElResul = "F2"
                 Case "K"
                     ElResul = "R4"
-                    ' K and KS trim the account before the search. D and S1-S4 search with the
-                    ' account as passed.
-                    If InStr(1, CuentasClientesContado, Trim(cuentacliente)) <> 0 Then ElResul = "R5"
+                    If CuentaEnLista(CuentasClientesContado, cuentacliente) Then ElResul = "R5"
                 Case "KS"
                     ElResul = "R4"
-                    If InStr(1, CuentasClientesContado, Trim(cuentacliente)) <> 0 Then ElResul = "R5"
+                    If CuentaEnLista(CuentasClientesContado, cuentacliente) Then ElResul = "R5"
                 Case "L"
                     ElResul = "F1"
                 Case "LP"
@@ -111,16 +108,16 @@ Partial Module LgVarios
                     ElResul = "F1"
                 Case "S1"
                     ElResul = "R1"
-                    If InStr(1, CuentasClientesContado, cuentacliente) <> 0 Then ElResul = "R5"
+                    If CuentaEnLista(CuentasClientesContado, cuentacliente) Then ElResul = "R5"
                 Case "S2"
                     ElResul = "R2"
-                    If InStr(1, CuentasClientesContado, cuentacliente) <> 0 Then ElResul = "R5"
+                    If CuentaEnLista(CuentasClientesContado, cuentacliente) Then ElResul = "R5"
                 Case "S3"
                     ElResul = "R3"
-                    If InStr(1, CuentasClientesContado, cuentacliente) <> 0 Then ElResul = "R5"
+                    If CuentaEnLista(CuentasClientesContado, cuentacliente) Then ElResul = "R5"
                 Case "S4"
                     ElResul = "R4"
-                    If InStr(1, CuentasClientesContado, cuentacliente) <> 0 Then ElResul = "R5"
+                    If CuentaEnLista(CuentasClientesContado, cuentacliente) Then ElResul = "R5"
                 Case "S5"
                     ElResul = "R5"
                 Case "T"
@@ -149,13 +146,27 @@ Partial Module LgVarios
 
     End Function
 
+    Function CuentaEnLista(Lista As String, Cuenta As String) As Boolean
+        Dim c As String = Trim(Cuenta)
+        If c = "" Then Return False
+        Dim p As Integer = InStr(1, Lista, c)
+        Do While p <> 0
+            Dim fin As Integer = p + Len(c)
+            Dim antes As Boolean = (p = 1) OrElse Not Char.IsDigit(Lista(p - 2))
+            Dim despues As Boolean = (fin > Len(Lista)) OrElse Not Char.IsDigit(Lista(fin - 1))
+            If antes AndAlso despues Then Return True
+            p = InStr(p + 1, Lista, c)
+        Loop
+        Return False
+    End Function
+
     ''' <summary>
     ''' Reads the tax ID, name and three flag fields of one account from the chart of accounts table
     ''' "Planc". When nothing matches or anything fails, every output is blanked or zeroed.
     ''' </summary>
     Public Sub GetDatosCuentaPlan(ByVal cuenta As String,
                                   ByRef elnif As String,
-                                  ByRef Elnombre As String, DatosDir As String, empresacn As String, Optional CRITERIOCAJA As Integer = 0, Optional marcadoanalitica As Integer = 0, Optional Escontado As Integer = 0)
+                                  ByRef Elnombre As String, DatosDir As String, empresacn As String, Optional ByRef CRITERIOCAJA As Integer = 0, Optional ByRef marcadoanalitica As Integer = 0, Optional ByRef Escontado As Integer = 0)
         Dim midbreader As New NSFileControl4.NSFile
         Dim Vcanal As String = ""
 
@@ -218,11 +229,11 @@ Partial Module LgVarios
     ''' filtered by NIF. When the NIF is not found there, or no global data directory is given,
     ''' country and ID type are guessed from the NIF itself.
     ''' </summary>
-    Public Sub CompruebaEnDatosGLOBALES(ByVal NIF As String, ByVal Ladireccion As String, ByVal LaPoblacion As String,
-                                        ByVal ElCp As String, ByVal ElPais As String, Globaldatadir As String,
-                                        Datgl2 As NSFileControl4.NSFile, Optional NombreCliente As String = "", Optional ElTelefono As String = "",
-                                        Optional ReferenciaCatastral As String = "", Optional SituacionInmueble As Integer = 0, Optional Cuentacontable As String = "", Optional Tipoidentif As String = "",
-                                        Optional TieneCriterioCaja As Boolean = False)
+    Public Sub CompruebaEnDatosGLOBALES(ByVal NIF As String, ByRef Ladireccion As String, ByRef LaPoblacion As String,
+                                        ByRef ElCp As String, ByRef ElPais As String, Globaldatadir As String,
+                                        Datgl2 As NSFileControl4.NSFile, Optional ByRef NombreCliente As String = "", Optional ByRef ElTelefono As String = "",
+                                        Optional ByRef ReferenciaCatastral As String = "", Optional ByRef SituacionInmueble As Integer = 0, Optional Cuentacontable As String = "", Optional ByRef Tipoidentif As String = "",
+                                        Optional ByRef TieneCriterioCaja As Boolean = False)
 
         Dim campos(20) As String
 
@@ -264,6 +275,8 @@ Partial Module LgVarios
                     End If
                 Else
 
+                    NombreCliente = ""
+                    ElTelefono = ""
                     Ladireccion = ""
                     LaPoblacion = ""
                     ElCp = ""
@@ -293,8 +306,6 @@ Partial Module LgVarios
                         End If
                     End If
                 End If
-                NombreCliente = ""
-                ElTelefono = ""
                 ReferenciaCatastral = ""
                 SituacionInmueble = 0
             Else
