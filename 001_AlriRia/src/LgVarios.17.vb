@@ -1,6 +1,6 @@
 Partial Module LgVarios
     
-    Private Sub DatosCliente(ByVal Asiento As String, ByVal TipoFra As String, ByVal TITULOCUENTA As String, ByVal NifCl As String, ByVal CodigoPais As String, ByVal Tipoidentificacion As String, ByVal Datgl2 As NSFileControl4.NSFile, ByVal Extra01 As NSFileControl4.NSFile, ByVal Ctaiva(,) As String, ByVal DAtosdir As String, ByVal EmpresaCn As String, Globaldatadir As String)
+    Private Sub DatosCliente(ByVal Asiento As String, ByRef TipoFra As String, ByRef TITULOCUENTA As String, ByRef NifCl As String, ByRef CodigoPais As String, ByRef Tipoidentificacion As String, ByVal Datgl2 As NSFileControl4.NSFile, ByVal Extra01 As NSFileControl4.NSFile, ByVal Ctaiva(,) As String, ByVal DAtosdir As String, ByVal EmpresaCn As String, Globaldatadir As String)
         Dim Esfactura As Integer
         Dim Linea(10) As String
         Dim k As Integer
@@ -48,6 +48,8 @@ buscafradat:
             End If
             'comprobamos si es factura de cliente
             GetDatosCuentaPlan(Trim(cuenta), NifCl, TITULOCUENTA, DAtosdir, EmpresaCn, 0, 0, Esfactura)
+            CodigoPais = "ES"
+            Tipoidentificacion = ""
             If Trim(NifCl) <> "" Then
                 CompruebaEnDatosGLOBALES(NifCl, "", "", "", CodigoPais, Globaldatadir, Datgl2, TITULOCUENTA, "", "", 0, "", Tipoidentificacion, False)
             End If
@@ -414,7 +416,7 @@ buscafradat:
                         numregis = tabla.RecordCount
 
                         While Not tabla.EOF
-                            For i = 0 To UBound(jcol)
+                            For i = 1 To UBound(jcol)
                                 text = tabla.Fields(jcol(i))
                                 ' Ranges are compared as strings, character by character, not as
                                 ' numbers.
@@ -524,7 +526,8 @@ buscafradat:
                             referencia = Str(numrenum)
                         Else
                             descoriginal = tabla.KField(22, 0)
-                            If Len(Trim(descoriginal)) = 0 Or Asc(descoriginal) < 32 Then
+                            referencia = descoriginal
+                            If Len(Trim(descoriginal)) = 0 OrElse Asc(descoriginal) < 32 Then
                                 referencia = GetRef(tabla.KField(4, 0), facdes)
                                 If Trim(referencia) = "" Then referencia = descoriginal
                             End If
@@ -538,7 +541,8 @@ buscafradat:
                             referencia = Trim(tabla.KField(3, 0))
                         Else
                             descoriginal = tabla.KField(22, 0)
-                            If Len(Trim(descoriginal)) = 0 Or Asc(descoriginal) < 32 Then
+                            referencia = descoriginal
+                            If Len(Trim(descoriginal)) = 0 OrElse Asc(descoriginal) < 32 Then
                                 referencia = tabla.KField(3, 0)
                             End If
                         End If
