@@ -63,11 +63,11 @@ Partial Module LgVarios
             ' only the leading run of matching rows is summed.
             If Nsfi.KField(21, 0) <> fech Or Nsfi.KField(8, 0) <> Doc Then Exit Do
             If Nsfi.KField(10, 0) = "R" Then
-                BaseD += Extr.KField(6, 0)
-                BasePre = Extr.KField(15, 0)
-                CuotaPre = CDbl(Extr.KField(17, 0)) + CDbl(Extr.KField(18, 0))
+                BaseD += Nsfi.KField(6, 0)
+                BasePre = Nsfi.KField(15, 0)
+                CuotaPre = CDbl(Nsfi.KField(17, 0)) + CDbl(Nsfi.KField(18, 0))
 
-                Dim aux As Double = Extr.KField(16, 0)
+                Dim aux As Double = Nsfi.KField(16, 0)
 
                 ' Field 16 is a percentage, e.g. 50 becomes 0.5; zero leaves base and tax
                 ' unchanged.
@@ -81,11 +81,11 @@ Partial Module LgVarios
 
                 IVAH += BasePre
                 CuotaD += CuotaPre
-            ElseIf Extr.KField(10, 0) = "S" Then
-                TIVAH += Extr.KField(6, 0)
-                aa += Extr.KField(15, 0)
+            ElseIf Nsfi.KField(10, 0) = "S" Then
+                TIVAH += Nsfi.KField(6, 0)
+                aa += Nsfi.KField(15, 0)
 
-                bb = bb + Extr.KField(17, 0) + Extr.KField(18, 0)
+                bb = bb + Nsfi.KField(17, 0) + Nsfi.KField(18, 0)
             End If
 
             Nsfi.MoveNext(True)
@@ -93,7 +93,7 @@ Partial Module LgVarios
 
         ' Returns 2 only when all four rounded comparisons hold, otherwise 6; rounding to 2
         ' decimals ignores differences below a cent.
-        If RoundD(aa, 2) = RoundD(IVAH, 2) And RoundD(CuotaPre, 2) = RoundD(bb, 2) And RoundD(CuotaPre, 2) = RoundD(BaseH, 2) And RoundD(bb, 2) = RoundD(BaseH, 2) Then
+        If RoundD(aa, 2) = RoundD(IVAH, 2) And RoundD(CuotaD, 2) = RoundD(bb, 2) And RoundD(CuotaD, 2) = RoundD(BaseH, 2) And RoundD(bb, 2) = RoundD(BaseH, 2) Then
             Return 2
         Else
             Return 6
@@ -406,7 +406,7 @@ Partial Module LgVarios
 
                 End If
 
-                Extra.Filter("ASIENTO (DOC) CONTABLE = " & Asiento & " and TIPO IVA/IGIC = " & MensajeIva & " AND S/R/T/C = " & MesajeDiario & " or S/R/T/C = " & Campo19, 0, 2000000000, "", "")
+                Extra.Filter("S/R/T/C = " & MesajeDiario & " or S/R/T/C = " & Campo19 & " and ASIENTO (DOC) CONTABLE = " & Asiento & " and TIPO IVA/IGIC = " & MensajeIva, 0, 2000000000, "", "")
 
                 Extra.MoveFirst()
                 SeHaHalladoCoincidencia = False
@@ -416,8 +416,6 @@ Partial Module LgVarios
                 If Extra.RecordCount = 0 Then
 
                     Mensaje.Append(IvaDeExtra.KField(2, 0) & vbTab & IvaDeExtra.KField(1, 0) & vbTab & IvaDeExtra.KField(3, 0) & vbTab & IvaDeExtra.KField(6, 0) & vbTab & "No tiene equivalencia en el libro de IVA/IGIC" & vbNewLine)
-                    ' Set to True so that an entry missing from the register still leaves report
-                    ' text to return.
                     SeHaHalladoCoincidencia = True
 
                 ElseIf Extra.RecordCount >= 1 Then
@@ -445,7 +443,7 @@ Partial Module LgVarios
                 IvaDeExtra.MoveNext(True)
             Loop
 
-            Extra.Filter("TIPO IVA/IGIC = " & MensajeIva & " AND S/R/T/C = " & MesajeDiario & " or S/R/T/C =" & Campo19, 0, 2000000000, "", "")
+            Extra.Filter("S/R/T/C = " & MesajeDiario & " or S/R/T/C =" & Campo19 & " AND TIPO IVA/IGIC = " & MensajeIva, 0, 2000000000, "", "")
             Extra.MoveFirst()
             Do Until Extra.EOF
 
@@ -469,7 +467,7 @@ Partial Module LgVarios
 
                     Do Until IvaDeExtra.EOF
 
-                        If RoundD(ImporteIVAEncontrado, 2) = IvaDeExtra.KField(6, 0) Then
+                        If RoundD(If(TipoIvaIncluido, -ImporteIVAEncontrado, ImporteIVAEncontrado), 2) = IvaDeExtra.KField(6, 0) Then
 
                             SeHaHalladoCoincidencia = True
                             Exit Do
@@ -490,9 +488,8 @@ Siguiente_extraRecord:
 
             Loop
             Extra.CloseDB()
-            ' The report is returned only when the flag left by the last register row is True;
-            ' otherwise "OK".
-            If SeHaHalladoCoincidencia = True Then Return Mensaje.ToString Else Return "OK"
+            ' The report is returned when any text was collected; otherwise "OK".
+            If Mensaje.Length > 0 Then Return Mensaje.ToString Else Return "OK"
         Catch ex As Exception
             Return "Error"
         Finally
@@ -668,8 +665,7 @@ Siguiente_extraRecord:
 
                     .Update()
                 End With
-                ' Only the first line of the list is written; the loop exits after one insert.
-                Exit For
+                ' Each line of the list is written as one row.
             Next
 
 
