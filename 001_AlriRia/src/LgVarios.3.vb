@@ -42,6 +42,7 @@ Partial Module LgVarios
                         NsfExtra.MoveFirst()
                         Dim Debe As Boolean = False
                         Cuenta1 = ""
+                        ESNI = ""
                         'Como debe hay dos preguntar por cual !!!!!
                         If NsfExtra.RecordCount = 2 Then
                             Do While Not NsfExtra.Eof
@@ -105,7 +106,7 @@ Partial Module LgVarios
                                 End If
                                 ' Both halves reduce to Cuenta1 being non-empty, whatever Debe
                                 ' holds.
-                                If Debe And Trim(Cuenta1) <> "" OrElse Not Debe And Trim(Cuenta1) <> "" Then Exit Do
+                                If (Debe And Trim(Cuenta1) <> "" OrElse Not Debe And Trim(Cuenta1) <> "") AndAlso Trim(ESNI) <> "" Then Exit Do
                                 NsfExtra.MoveNext()
                             Loop
                             If Trim(Cuenta1) <> "" Then
@@ -149,8 +150,8 @@ Partial Module LgVarios
     ''' <summary>
     ''' Reports only entries whose VAT total rounds to zero while the ledger total for the prefix
     ''' does not. Example: ledger 120.004 against VAT 0 rounds to 120.00 ≠ 0, so a line starting
-    ''' with "S" is returned. When Esiva is "1", R becomes C and S becomes T. Any exception returns
-    ''' "", which reads as matched.
+    ''' with "S" is returned. When Esiva is "1", R becomes C and S becomes T. Any exception is
+    ''' passed on to the caller.
     ''' </summary>
     Public Function ComprobarApuntesCero(IVA As NSFile, Fecha As String, Asiento As String, cuenta As String, Negate As Boolean, Cuenta1 As String, Nsfdd As NSFile, Esiva As String) As String
         Try
@@ -180,6 +181,7 @@ Partial Module LgVarios
                     ' The sign is kept when the payment code is F, G, K or L. An empty code also
                     ' keeps it, because InStr returns the start position for an empty search
                     ' string.
+                    IVA.MoveFirst()
                     If InStr(1, ViasPago, UCase(IVA.KField(10))) = 0 Then ImportePlanC = -ImportePlanC
                 End If
                 Apunt = "R"
@@ -202,7 +204,7 @@ Partial Module LgVarios
             End If
 
         Catch ex As Exception
-            Return ""
+            Throw
 
         End Try
 
@@ -247,14 +249,14 @@ Partial Module LgVarios
                     ' Only the first line of each entry is tested against prefixes 1 and 4.
                     ' Asiento is set either way, so the later lines of the same entry are skipped.
                     If Asiento <> NsfExtra.KField(3) Then
-                        If Left(NsfExtra.KField(2), Len(IvasExentos(1))) = IvasExentos(1) Then
+                        If IvasExentos(1) <> "" AndAlso Left(NsfExtra.KField(2), Len(IvasExentos(1))) = IvasExentos(1) Then
                             If NsfExtra.KField(8) < "A" Then
                                 EsIvaA = ComprobarGI(IVA, NsfExtra.KField(1), NsfExtra.KField(3), IvasExentos(3), False, NsfExtra2, NSFDiarioFact)
                                 If Trim(EsIvaA) <> "" Then Res.Append(EsIvaA)
                             End If
                             Asiento = NsfExtra.KField(3)
                         Else
-                            If Left(NsfExtra.KField(2), Len(IvasExentos(4))) = IvasExentos(4) Then
+                            If IvasExentos(4) <> "" AndAlso Left(NsfExtra.KField(2), Len(IvasExentos(4))) = IvasExentos(4) Then
                                 If NsfExtra.KField(8) < "A" Then
                                     EsIvaA = ComprobarGI(IVA, NsfExtra.KField(1), NsfExtra.KField(3), IvasExentos(6), True, NsfExtra2, NSFDiarioFact)
                                     If Trim(EsIvaA) <> "" Then Res.Append(EsIvaA)
@@ -287,7 +289,7 @@ Partial Module LgVarios
     End Function
 
     ''' <summary>
-    ''' Any exception returns "", so a failing entry is not reported.
+    ''' Any exception is passed on to the caller.
     ''' </summary>
     Private Function ComprobarGI(IVA As NSFile, Fecha As String, Asiento As String, cuenta As String, Negate As Boolean, Nsfdd As NSFile, NsfI As NSFile) As String
         Dim Cuentas() As String = Split(cuenta, ",")
@@ -339,7 +341,7 @@ Partial Module LgVarios
             End If
 
         Catch ex As Exception
-            Return ""
+            Throw
 
         End Try
 
@@ -527,7 +529,7 @@ Partial Module LgVarios
         SbIva.Append(vbTab & vbTab & vbTab & x1 & vbTab & Tr & vbCrLf)
         ' Totals that cancel out, such as +50 and -50, also land here. Their listed lines are then
         ' dropped, and the account reads as OK or is left out.
-        If ImporteIva = 0 And Impte = 0 Then
+        If Main1.RoundD(ImporteIva, 2) = 0 And Main1.RoundD(Impte, 2) = 0 Then
             If SoloErroneas Then
             Else
                 TextoImp = "Cuenta: " & cuenta & " " & Titulo & " " & cp
