@@ -245,6 +245,7 @@ Partial Module LgVarios
                     DB1.MoveFirst()
 
                     Dim conta1 As Long
+                    Dim TipoIncorrecto As Boolean = False
 
                     'Por APUNTE.
                     While DB1.Eof = False
@@ -267,26 +268,33 @@ Partial Module LgVarios
 
                         Select Case tot_registro
                             Case 4
-                                strInvalido.Append((DB4.KField(2).Trim & vbTab & FECHA_ANT & vbTab & ASIENTO_ANT & DB4.KField(4).Trim & vbTab & CDbl(DB4.KField(6)) & vbTab & CDbl(DB1.KField(17)) & vbTab & "Tipo no correcto" + vbCrLf))
+                                strInvalido.Append((DB1.KField(1).Trim & vbTab & DB1.KField(21) & vbTab & DB1.KField(8) & vbTab & "" & vbTab & "0" & vbTab & CDbl(DB1.KField(17)) & vbTab & "Tipo no correcto" + vbCrLf))
                             Case 99
-                                strInvalido.Append((DB4.KField(2).Trim & vbTab & FECHA_ANT & vbTab & ASIENTO_ANT & DB4.KField(4).Trim & vbTab & CDbl(DB4.KField(6)) & vbTab & CDbl(DB1.KField(17)) & vbTab & "% mayor que 100" + vbCrLf))
+                                strInvalido.Append((DB1.KField(1).Trim & vbTab & DB1.KField(21) & vbTab & DB1.KField(8) & vbTab & "" & vbTab & "0" & vbTab & CDbl(DB1.KField(17)) & vbTab & "% mayor que 100" + vbCrLf))
                             Case Else
                         End Select
+                        If tot_registro <> 0 Then
+                            TipoIncorrecto = True
+                        End If
                         DB1.MoveNext(True)
                     End While
 
 
-                    If tot_registro = 0 Then
+                    If Not TipoIncorrecto Then
                         'Iremos por IVA consultando los importes  
                         DB1.MoveFirst()
                         'Por APUNTE.
                         While DB1.Eof = False
                             'Ahora comprobamos los no contabílizados que estén bien.
                             If DB1.KField(19) <> "X" Then
+                                tot_registro = 0
+                                ImpIVATOT = 0
+                                CONCEPTO_IVA = ""
 
 
                                 ' DBSBA is moved to DB1's current record before DoubleCheck,
                                 ' because the helper gets DBSBA rather than DB1.
+                                DBSBA.Filter("")
                                 DBSBA.BookMark = DB1.BookMark
                                 If DoubleCheck(DB1.KField(21), DB1.KField(8), DB1.KField(10), IvaXY(1), IvaXY(4), DBSBA2, DBSBA, Trim(DB1.KField(5))) = False Then
                                     tot_registro = 3
@@ -333,7 +341,9 @@ Partial Module LgVarios
                                         DB4.MoveNext(True)
                                     End While
 
-                                    strInvalido.Append(DB1.KField(1).Trim & vbTab & DB1.KField(21) & vbTab & DB1.KField(8) & vbTab & CONCEPTO_IVA.Trim & vbTab & CDbl(ImpIVATOT) & vbTab & CDbl(DB1.KField(17)) & vbTab & "Importes no coinciden" + vbCrLf)
+                                    If RoundD(ImpIVATOT, 2) <> RoundD(DB1.KField(17), 2) Then
+                                        strInvalido.Append(DB1.KField(1).Trim & vbTab & DB1.KField(21) & vbTab & DB1.KField(8) & vbTab & CONCEPTO_IVA.Trim & vbTab & CDbl(ImpIVATOT) & vbTab & CDbl(DB1.KField(17)) & vbTab & "Importes no coinciden" + vbCrLf)
+                                    End If
                                 End If
                             End If
                             DB1.MoveNext(True)
