@@ -218,9 +218,9 @@ Partial Module LgVarios
                         End If
                         Select Case ContaIt
                             Case 4
-                                TextoFinal.Append(nsfiAllX.KField(2, 0).Trim & Chr(9) & LFecha & Chr(9) & LAsiento & nsfiAllX.KField(4, 0).Trim & Chr(9) & CDbl(nsfiAllX.KField(6, 0)) & Chr(9) & CDbl(nsfDiario.KField(17, 0)) & Chr(9) & "Tipo no correcto" & vbCrLf)
+                                TextoFinal.Append(nsfDiario.KField(1, 0).Trim & Chr(9) & nsfDiario.KField(21, 0) & Chr(9) & nsfDiario.KField(8, 0) & Chr(9) & Chr(9) & Chr(9) & CDbl(nsfDiario.KField(17, 0)) & Chr(9) & "Tipo no correcto" & vbCrLf)
                             Case 99
-                                TextoFinal.Append(nsfiAllX.KField(2, 0).Trim & Chr(9) & LFecha & Chr(9) & LAsiento & nsfiAllX.KField(4, 0).Trim & Chr(9) & CDbl(nsfiAllX.KField(6, 0)) & Chr(9) & CDbl(nsfDiario.KField(17, 0)) & Chr(9) & "% mayor que 100" & vbCrLf)
+                                TextoFinal.Append(nsfDiario.KField(1, 0).Trim & Chr(9) & nsfDiario.KField(21, 0) & Chr(9) & nsfDiario.KField(8, 0) & Chr(9) & Chr(9) & Chr(9) & CDbl(nsfDiario.KField(17, 0)) & Chr(9) & "% mayor que 100" & vbCrLf)
                             Case 0
                         End Select
                         ' SI TODO ESTÁ BIEN, PASE A LOS SIGUIENTES PASOS
@@ -228,6 +228,8 @@ Partial Module LgVarios
                             If nsfDiario.KField(19, 0) <> "X" Then
                                 ' The arguments are the date (field 21), the entry (field 8),
                                 ' the type letter (field 10) and the invoice number (field 5).
+                                nsfIva.Filter("")
+                                nsfIva.BookMark = nsfDiario.BookMark
                                 Leer = DoubleCheck(nsfDiario.KField(21, 0), nsfDiario.KField(8, 0), nsfDiario.KField(10, 0), vCtasIva(1), vCtasIva(4), nsfiAll2, nsfIva, Trim(nsfDiario.KField(5, 0)))
                                 If Not Leer Then
                                     ContaIt = 3
@@ -238,7 +240,7 @@ Partial Module LgVarios
                                 End If
                                 Select Case ContaIt
                                     Case 3
-                                        TextoFinal.Append(nsfiAllX.KField(2, 0).Trim & Chr(9) & LFecha & Chr(9) & LAsiento & nsfiAllX.KField(4, 0).Trim & Chr(9) & CDbl(nsfiAllX.KField(6, 0)) & Chr(9) & CDbl(nsfDiario.KField(17, 0)) & Chr(9) & "esTO ES NUEVO" & vbCrLf)
+                                        TextoFinal.Append(nsfDiario.KField(1, 0).Trim & Chr(9) & nsfDiario.KField(21, 0) & Chr(9) & nsfDiario.KField(8, 0) & Chr(9) & Chr(9) & Chr(9) & CDbl(nsfDiario.KField(17, 0)) & Chr(9) & "esTO ES NUEVO" & vbCrLf)
                                     Case 1
                                     Case 2
                                 End Select
@@ -270,7 +272,9 @@ Partial Module LgVarios
                                         nsfiAllX.MoveNext()
                                     End While
 
-                                    TextoFinal.Append(nsfDiario.KField(1, 0).Trim & Chr(9) & nsfDiario.KField(21, 0) & Chr(9) & nsfDiario.KField(8, 0) & Chr(9) & bgRara.Trim & Chr(9) & LImportePase & Chr(9) & CDbl(nsfDiario.KField(17, 0)) & Chr(9) & "Importes no coinciden" & vbCrLf)
+                                    If RoundD(LImportePase, 2) <> RoundD(nsfDiario.KField(17, 0), 2) Then
+                                        TextoFinal.Append(nsfDiario.KField(1, 0).Trim & Chr(9) & nsfDiario.KField(21, 0) & Chr(9) & nsfDiario.KField(8, 0) & Chr(9) & bgRara.Trim & Chr(9) & LImportePase & Chr(9) & CDbl(nsfDiario.KField(17, 0)) & Chr(9) & "Importes no coinciden" & vbCrLf)
+                                    End If
 
                                 End If
                             End If
@@ -433,7 +437,7 @@ Partial Module LgVarios
                     SumD = SumD + SUMDEBE16 + SUMDEBE18
                 End If : nsfI.MoveNext()
             Loop
-            If SumE = SumD Then
+            If RoundD(SumE, 2) = RoundD(SumD, 2) Then
                 DoubleCheck = True
             Else
                 DoubleCheck = False
