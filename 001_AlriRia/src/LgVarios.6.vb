@@ -32,7 +32,7 @@ Partial Module LgVarios
                 If Left(.KField(2), Len(Busca2)) = Busca2 Then
                     Df = Df + .KField(6)
                 End If
-                If Left(.KField(2), Len(Busca2)) = Busca3 Then
+                If Left(.KField(2), Len(Busca3)) = Busca3 Then
                     DH = DH + .KField(6)
                 End If
                 .MoveNext(True)
@@ -61,7 +61,7 @@ Partial Module LgVarios
                             IVa = IVa - RoundD(ITlinea, 2)
                         Case "A", "I"
                             ConcepReal = .KField(1).Trim
-                            If Mid(ConcepReal, Len(Busca2)) = Busca2 Or Mid(ConcepReal, Len(Busca3)) = Busca3 Then
+                            If Left(ConcepReal, Len(Busca2)) = Busca2 Or Left(ConcepReal, Len(Busca3)) = Busca3 Then
                             Else
                                 Exit Select
                             End If
@@ -114,6 +114,7 @@ Partial Module LgVarios
                     If Left(.KField(2), Len(Busca2)) = Busca2 Then
                         cDconi = .KField(4)
                         Df = .KField(6)
+                        If Left(Busca2, 3) = "477" Then Df = Df * -1
 
                         nsfI.Filter(String.Concat("FECHA CONTABLE =", LFecha, " AND ASIENTO (DOC) CONTABLE =", LAsiento), 0, 2000000000, "", "")
                         nsfI.MoveFirst()
@@ -125,7 +126,6 @@ Partial Module LgVarios
                                 Base2 = nsfI.KField(18)
                                 IVa = IVa + base1 + Base2
 
-                                If Left(Busca2, 3) = "477" Then Df = Df * -1
                                 If RoundD(Df, 2) = RoundD(IVa, 2) Then
                                     nsfI.Edit()
                                     nsfI.KField(19) = "X"
@@ -456,6 +456,8 @@ Partial Module LgVarios
                         auxnecesitado = 0
                         auximporte = 0
                         importeperiodifica = 0
+                        totalacremes = 0
+                        totalacredetallado = 0
                         .MoveNext(True)
                     End While
                 End With
