@@ -116,6 +116,8 @@ Partial Module LgVarios
         End While
         ' Slot 0 is never filled. Groups 1 to 5 always appear in this order, each ended by vbLf,
         ' so an empty group still leaves a blank line.
+        R.CloseDB()
+        Ext.CloseDB()
         Return SBerr(1).ToString & vbLf & SBerr(2).ToString & vbLf & SBerr(3).ToString & vbLf & SBerr(4).ToString & vbLf & SBerr(5).ToString & vbLf
     End Function
     ''' <summary>
