@@ -180,7 +180,7 @@ Partial Module LgVarios
                                     peldaria2(Fila, 7) = COM(0)
                                     peldaria2(Fila, 4) = COM(1)
                                     peldaria2(Fila, 5) = "0"
-                                    If Trim(EmpAnt) <> "" Then
+                                    If Trim(EmpAnt) <> "" AndAlso Peldaria <= UBound(CADfIL) Then
                                         ' Prior-year detail is paired with current-year detail by
                                         ' position, not by account name.
                                         COM = Split(CADfIL(Peldaria), "=")
@@ -216,6 +216,7 @@ Partial Module LgVarios
                 TotalCta = 0
                 TotalCtaAnt = 0
                 Balance.Clear()
+                BalanceAnt.Clear()
 
             Next
             '/-------------------------------
@@ -343,6 +344,7 @@ Partial Module LgVarios
             Return ""
         Finally
             Pl.CloseDB()
+            Dbl.CloseDB()
         End Try
 
     End Function
