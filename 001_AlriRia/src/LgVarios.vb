@@ -90,7 +90,7 @@ Partial Module LgVarios
 
         If Tipos(1) <> "TITULO" Then
             If Len(Tipos(2)) > 3 Then
-                Tipos(2) = Mid(Tipos(2), 1, InStr(Tipos(2), " "))
+                If InStr(Tipos(2), " ") > 0 Then Tipos(2) = Mid(Tipos(2), 1, InStr(Tipos(2), " "))
                 If Mid(Tipos(2), 2, 1) = "-" Then
                     Tipos(2) = Mid(Tipos(2), 1, 1)
                 End If
@@ -222,6 +222,7 @@ Partial Module LgVarios
                     Totales = Totales + .KField(6)
                     .MoveNext()
                 End While
+                Totales = RoundD(Totales, 2)
                 If Totales <> 0 Then
                     exist = True
                     Linea.Append(CodOld + vbTab + NSFormat(Totales, "###,###,##0.00") + vbCrLf)
@@ -271,6 +272,7 @@ Partial Module LgVarios
         Dim Totales() As String = New String(6) {}
         Dim Tipo As String = GET_TOTAL("IVA", Datosdir + EmpresaConta)
         Dim CuantosTipos As Integer = 0
+        Dim TipoLibro As Integer = -1
 
         Try
 
@@ -301,6 +303,13 @@ Partial Module LgVarios
                         Total = 0
                         Base = 0
                         Cuota = 0
+                        Cuota2 = 0
+                        Factura = "00"
+                        Nif21 = ""
+                        Nif = False
+                        Contrap = ""
+                        FechaOp = ""
+                        TipoLibro = -1
 
                         While Not .Eof
 
@@ -320,13 +329,14 @@ Partial Module LgVarios
                                 Case 0, 3 'Es una cuenta de IVA soportado. Soportado Reg Gen o Soportado Inv
 
                                     Base = Base + Indice
+                                    TipoLibro = CuantosTipos
                                     FechaOp = .KField(2).Trim
 
                                     For j = 1 To Len(.KField(4).Trim)
 
                                         Select Case Asc(Mid(.KField(4).Trim, j, 1))
 
-                                            Case 47 To 58 'Extrae el numero del codigo de cuenta si existe
+                                            Case 48 To 57 'Extrae el numero del codigo de cuenta si existe
                                                 Nif21 = Nif21 & Mid(.KField(4).Trim, j, 1)
                                                 Nif = True
 
@@ -348,6 +358,7 @@ salir:
                                 Case 1, 4 ' Es una cuenta de IVA Repercutido
 
                                     Contrap = .KField(2).Trim
+                                    TipoLibro = CuantosTipos
                                     If .KField(5).Trim = "1" Then Cuota = Cuota + Indice
                                     If .KField(5) = "2" Then Cuota = Cuota + Indice * -1
 
@@ -361,7 +372,9 @@ salir:
 
                         End While
 
-                        Select Case CuantosTipos
+                        If TipoLibro = -1 Then TipoLibro = CuantosTipos
+
+                        Select Case TipoLibro
 
                             Case 0, 1, 2
 
@@ -391,7 +404,7 @@ salir:
                         DFIVA.KField(2) = GetTitulo(Contrap, Datosdir, EmpresaConta)
                         DFIVA.KField(3) = GetNif(Contrap, Datosdir, EmpresaConta)
 
-                        If CuantosTipos > 2 Then
+                        If TipoLibro > 2 Then
 
                             Base = -Base
                             Total = -Total
@@ -682,6 +695,7 @@ salir:
 
             End With
 
+            Linea.Append(Orden.ToString)
             If Linea.ToString <> "" Then Return Linea.ToString Else Return "OK"
 
         Catch ex As Exception
