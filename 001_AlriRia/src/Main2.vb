@@ -51,8 +51,8 @@ Module Main2
             Dim Count As Integer = 0
             Dim Tot As Integer = 0
             FileCopy(Fichero, TempDir & Emp & ".nst")
-            ' Errors while copying data files or images are swallowed; the zip is still built from
-            ' whatever reached Temp.
+            ' Errors while copying data files or images are passed on to the outer handler, so no
+            ' zip is built from partial data.
             Try
                 Dim Di As New DirectoryInfo(DatosDir)
                 Tot = Di.GetFiles("?????" & Ext & ".*").Length
@@ -67,6 +67,7 @@ Module Main2
                 End If
                 WriteProgress(50, 100, "Comprimiendo en zip", ConfigDir)
             Catch ex As Exception
+                Throw
             End Try
             ' Dots and commas become spaces, so "A.B,C" gives "A B C.zip".
             ZipName = Emp.Replace(",", " ").Replace(".", " ") & ".zip"
