@@ -63,8 +63,8 @@ Module Main3
         ReDim b(25)    ' como byte  
         Dim SIva As Single
         Dim SRIva As Single
-        ' FileMode.Open requires iva03.nsf to exist; records overwrite it from byte 0 and bytes
-        ' past the last record keep their old contents.
+        ' FileMode.Open requires iva03.nsf to exist; records overwrite it from byte 0 and, once
+        ' all are written, the file is cut after the last one.
         Dim fs As New IO.FileStream(iva03, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
         Dim bw As New IO.BinaryWriter(fs)
         J = 0
@@ -85,6 +85,7 @@ Module Main3
                 Return Err.Description
             End Try
         Next
+        fs.SetLength(fs.Position)
         fs.Close()
         Return ""
     End Function
