@@ -243,6 +243,7 @@ Namespace MainMenu
             Dim FX = New FileStream(Empresa, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite)
             Dim BR = New BinaryReader(FX)
             Dim BW = New BinaryWriter(FX)
+            Try
             ' Skipping Offset - 1 bytes puts the reader on the field, because offsets are 1-based.
             BR.ReadBytes([Of].Offset - 1)
 
@@ -265,8 +266,9 @@ Namespace MainMenu
                     BW.Seek([Of].Offset - 1, SeekOrigin.Begin)
                     BW.Write(B)
             End Select
-
-            FX.Close()
+            Finally
+                FX.Close()
+            End Try
             Return R
         End Function
         ''' <summary>
@@ -299,7 +301,7 @@ Namespace MainMenu
             FileGet(FX, NumEmpresa, 1)
             FileGet(FX, ExtraestatusEmpresa, 31)
             FileClose(FX)
-            If NumEmpresa = "" Then
+            If NumEmpresa.Trim = "" Then
                 Err.Raise(50501, , "La empresa " & Active & " no tiene numero de empresa")
             End If
             ' Tables always live in DatosDir: table "IVA01" for company "03" opens IVA0103.nsd.
@@ -326,6 +328,7 @@ Namespace MainMenu
                 Else
                     Dim FX = New FileStream(EmpName, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite)
                     Dim BW = New BinaryWriter(FX)
+                    Try
                     ' Offsets are 1-based, while BinaryWriter positions are 0-based.
                     BW.Seek([Of].Offset - 1, SeekOrigin.Begin)
 
@@ -356,7 +359,8 @@ Namespace MainMenu
                         Case 3  'double
                             BW.Write(CDbl(Valor))
                         Case 4 'Tipo Entero)
-                            BW.Write(CInt(Valor))
+                            ' A 2-byte field takes a Short; the 4-byte counters keep the whole Integer.
+                            If [Of].Length = 2 Then BW.Write(CShort(Valor)) Else BW.Write(CInt(Valor))
                         Case 1 'Numeros
                             BW.Write(CShort(Valor))
 
@@ -364,7 +368,9 @@ Namespace MainMenu
                         Case 6
                         Case 7
                     End Select
-                    FX.Close()
+                    Finally
+                        FX.Close()
+                    End Try
                 End If
             Catch ex As Exception
 
@@ -407,8 +413,9 @@ Namespace MainMenu
                 TemStr = LineInput(MiFX)
                 If Len(TemStr) = 0 Then Continue While
 
-                ' Lines starting with a control character, such as the Chr(26) end marker, are
-                ' skipped and not copied back.
+                ' The Chr(26) end marker ends the read, so text left after it is not copied
+                ' back. Lines starting with another control character are skipped.
+                If Asc(TemStr) = 26 Then Exit While
                 If Asc(TemStr) < 32 Then
                     Continue While
                 End If
@@ -447,7 +454,7 @@ Namespace MainMenu
             Next i
             FilePut(MiFX, ChrW(26))
             Unlock(MiFX)
-            If MiFX <> 31 Then FileClose(MiFX)
+            FileClose(MiFX)
         End Sub
         ''' <summary>
         ''' Settings live in ConfigDir &amp; "GLOBAL" &amp; User &amp; ".NSF". User "00" or blank
@@ -729,6 +736,7 @@ Namespace MainMenu
             Dim RegKey = Registry.LocalMachine.OpenSubKey(KeyPath, True)
             If RegKey Is Nothing Then RegKey = Registry.LocalMachine.CreateSubKey(KeyPath)
             RegKey.SetValue(Key, KeyVal)
+            RegKey.Close()
         End Sub
 
         ''' <summary>
@@ -872,8 +880,8 @@ Namespace MainMenu
             ElseIf UCase(Concepto) = "SUMINISTROS" Then
                 T = "00 " 'FORMAT
                 Largo = 75 + 15 + 4 + 5
-                If Not File.Exists(ConfigDir & Concepto & ".NSG") Or FileSystem.FileLen(ConfigDir & Concepto & ".NSG") = 0 Then
-                    Stop 'Pienso que ya no es necesario porque tenemos una conf. dinámica
+                If Not File.Exists(ConfigDir & Concepto & ".NSG") OrElse FileSystem.FileLen(ConfigDir & Concepto & ".NSG") = 0 Then
+                    If System.Diagnostics.Debugger.IsAttached Then Stop 'Pienso que ya no es necesario porque tenemos una conf. dinámica
                     FileCopy(RootdirOriginal & Concepto & ".NSG", ConfigDir & "\" & Concepto & ".NSG")
                 End If
             Else
