@@ -392,6 +392,7 @@ Module NoStrict
             End Select
             If MES = 13 Then MES = 1
             If MES = 0 Then MES = 1
+            MES1 = MES
             MES2 = MES.ToString
             If MES2.Length = 1 Then MES2 = "0" & MES2
             DIA1 = DIA.ToString
@@ -467,13 +468,14 @@ Module NoStrict
                 For j = 1 To 3
                     ' Due dates fall on the same day in each of the next three months, rolling
                     ' into the next year after December. In February the day is capped at 28,
-                    ' and the cap stays for the later months.
+                    ' in 30-day months at 30, and the cap stays for the later months.
                     MES6 = MES6 + 1
                     If MES6 = 13 Then
                         MES6 = 1
                         A3 += 1
                     End If
                     If MES6 = 2 And ANO2 > 28 Then ANO2 = 28
+                    If (MES6 = 4 Or MES6 = 6 Or MES6 = 9 Or MES6 = 11) And ANO2 > 30 Then ANO2 = 30
                     Dim DIA6 As String = Format(ANO2, "00") & "/" & Format(MES6, "00") & "/" & Format(A3, "00")
                     FactSb.Append("@EFECT" & vbTab & DIA6 & vbTab & CUENTAEFE & vbTab & cc.Titulo & vbTab & "01" & vbTab & vbTab & Arr(j - 1) & vbTab & "0" & vbTab & FECHA & vbTab & CONTADOR & vbCrLf)
                 Next
@@ -715,7 +717,7 @@ Module NoStrict
                     ' FileClose without arguments closes every file opened with FileOpen,
                     ' including the header.
                     FileClose()
-                    Return "Error: Al crear nueva empresa: " & ex.ToString
+                    Return "ERROR: Al crear nueva empresa: " & ex.ToString
                 End Try
             End If
         Else
