@@ -370,7 +370,7 @@ Partial Class ObviNor
     End Function
     Private Function UrlDecode(ByVal Text As String) As String
         Text = WebUtility.UrlDecode(Text)
-        Return Text.Replace("'", "&apos;")
+        Return Text
     End Function
 
     Private Function SvrMapPath() As String
@@ -385,6 +385,7 @@ Partial Class ObviNor
         Name4 = Mid(TemDir, InStrRev(TemDir, "\") + 1)
         For Each UnDir In Dirs
             sTemp = CleanSpacesFromFiles(UnDir, Position + 1)
+            If sTemp <> "" Then Return sTemp
         Next
         Dim d1 As New DirectoryInfo(TemDir)
         Dim FI As FileInfo() = d1.GetFiles()
@@ -396,6 +397,8 @@ Partial Class ObviNor
                     End If
                 Next
                 For Each fitemp As FileInfo In FI
+                    fitemp.Refresh()
+                    If Not fitemp.Exists Then Continue For
                     FixFileName(fitemp, "  ", " ")
                     FixFileName(fitemp, " .NSM", ".NSM")
                     FixFileName(fitemp, "'", "_")
@@ -415,7 +418,7 @@ Partial Class ObviNor
                 Contador += 1
                 Str2 = Left(Str2, Len(Str2) - 4) & Contador & ".NSM"
             End While
-            Rename(fitemp.DirectoryName & "\" & fitemp.Name, fitemp.DirectoryName & "\" & Str2)
+            fitemp.MoveTo(fitemp.DirectoryName & "\" & Str2)
         End If
     End Sub
     Private Function LeerModelo(ByVal RDR As XmlTextReader) As String
@@ -458,6 +461,7 @@ Partial Class ObviNor
 
         OpenTable(DB, Empresa, "Datos")
         OpenTable(DBPLANC, Empresa, "PLANC")
+        Try
         For Each oNode In xmlDoc.SelectNodes("/LEERMODELOVARS/VARS/VAR")
             Variable = oNode.Item("VARIABLE").InnerText
             ValorDefecto = oNode.Item("VALOR").InnerText
@@ -479,8 +483,10 @@ Partial Class ObviNor
             End If
             oNode.Item("VALOR").InnerText = ValorDefecto
         Next
+        Finally
         DB.CloseDB()
         DBPLANC.CloseDB()
+        End Try
         Return xmlDoc.InnerXml
     End Function
 End Class
