@@ -144,6 +144,8 @@ Partial Class ObviNor
                                     End While
                                     ListaApuntes.Add(ApunteClass)
                                 Catch Ex As Exception
+                                    GrabarAsiento = "ERROR: " & Ex.Message
+                                    Exit Function
                                 End Try
                             End If
                         Case "IVA"
@@ -217,6 +219,8 @@ Partial Class ObviNor
                                     End If
 
                                 Catch Ex As Exception
+                                    GrabarAsiento = "ERROR: " & Ex.Message
+                                    Exit Function
                                 End Try
                             End If
                         Case "CARTERA"
@@ -515,7 +519,7 @@ Partial Class ObviNor
                                         Dim EmpresaAnterior As String
                                         EmpresaAnterior = Main1.GET_TOTAL("Empresa anterior", Me.EmpName)
                                         OpenTable(TTpagosCobros, DatosDir("") & EmpresaAnterior, "IVA01")
-                                        OpenTable(NFIvaCriterioCaja, EmpresaAnterior, "iva01")
+                                        OpenTable(NFIvaCriterioCaja, DatosDir("") & EmpresaAnterior, "iva01")
                                         TTpagosCobros.Filter("CLIENTE/PROVEEDOR = " & CuentaCobroPago & " And factura No. = " & FacturaCobroPago & " And FECHA FACTURA = " & FechaCobro, 0, 2000000000, "", "")
                                         TTpagosCobros.MoveFirst()
                                     End If
@@ -706,7 +710,7 @@ Partial Class ObviNor
 
                     End Select
                 Else
-                    If RDR.NodeType = XmlNodeType.EndElement AndAlso RDR.Name = "ASIENTO" Then
+                    If RDR.NodeType = XmlNodeType.EndElement AndAlso UCase(RDR.Name) = "ASIENTO" Then
                         Me.AuditFile("Grabar Asiento enter")
                         EndOfAsiento = Me.GrabaAsiento(EmpresaName, FechaAsiento, CadenaRetorno, ListaApuntes, ListaIvas, ListaVencimientos, ListaAnaliticas, ListaRetenciones)
                         Me.AuditFile("Grabar Asiento leave")
