@@ -344,11 +344,11 @@ Partial Class ObviNor
 
         Recalculo(m.Empresa, "", "")
 
-        ' PlanC2 and PlanC1 are two handles on the same source PLANC. PlanC2 is walked under a
+        ' PlanC2 is the source PLANC and PlanC1 the target PLANC. PlanC2 is walked under a
         ' filter while PlanC1 is used to seek and add, so the walk keeps its position.
         OpenTable(PlanC2, m.Empresa, "PLANC")
         OpenTable(Extra, Empresa, "EXTRA")
-        OpenTable(PlanC1, m.Empresa, "PLANC")
+        OpenTable(PlanC1, Empresa, "PLANC")
 
         '      CreaCta para regul. Pyg
         If Lhcp Then
