@@ -541,7 +541,7 @@ Partial Friend Class ObviNor
 
             NumEmp = CheckAvailable(m.Empresa, DirDest)
 
-            If NumEmp.StartsWith("ERROR") Then
+            If NumEmp.StartsWith("ERROR", StringComparison.OrdinalIgnoreCase) OrElse Not IsNumeric(NumEmp) Then
                 Return NumEmp
             End If
 
