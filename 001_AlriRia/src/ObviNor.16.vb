@@ -213,13 +213,13 @@ Partial Friend Class ObviNor
                     Next
                     If Plan = "" Or Clase = "" Then
                         Using DAT As New NSFile(GetDBPath(Empresa, "Datos"), System.Reflection.Assembly.GetExecutingAssembly())
-                            ' And does not short-circuit, so SeekKey always runs here even when
-                            ' Plan is already known. The Clase read below takes field 16 from
-                            ' wherever that seek left DAT.
-                            If DAT.SeekKey(Cuenta) <> 0 And Plan = "" AndAlso DAT.KField(1).Trim = Cuenta Then
+                            ' SeekKey always runs here even when Plan is already known. Plan
+                            ' and Clase are read only when that seek lands on this account.
+                            Dim Hallada As Boolean = DAT.SeekKey(Cuenta) <> 0 AndAlso DAT.KField(1).Trim = Cuenta
+                            If Hallada And Plan = "" Then
                                 Plan = DAT.KField(3).Trim
                             End If
-                            If Clase = "" Then
+                            If Clase = "" AndAlso Hallada Then
                                 Clase = DAT.KField(16)
                             End If
                         End Using
@@ -357,6 +357,7 @@ Partial Friend Class ObviNor
             End Select
         Loop
         OpenTable(A, Empresa, Tabla)
+        Try
         ' A trailing "*" or "?" asks for the next free code under the prefix rather than a list of
         ' matches. "?" is treated as "*".
         If Cuenta.EndsWith("*") Or Cuenta.EndsWith("?") Then
@@ -391,7 +392,9 @@ Partial Friend Class ObviNor
             Titulos.Append(A.KField(1).Trim & " " & CleanSemicolons(A.KField(2).Trim) & ";")
             A.MoveNext(True)
         Loop
-        A.CloseDB()
+        Finally
+            A.CloseDB()
+        End Try
         Return Titulos.ToString
     End Function
 
@@ -614,7 +617,7 @@ Partial Friend Class ObviNor
             AFile = Dir(BalDir() & "*.nsb")
             Do While Len(AFile) > 0
                 Result.Append("<C1><C2>")
-                Result.Append(Left(AFile, Len(AFile) - 4))
+                Result.Append(System.Security.SecurityElement.Escape(Left(AFile, Len(AFile) - 4)))
                 Result.Append("</C2></C1>" & vbCrLf)
                 AFile = Dir()
             Loop
