@@ -311,9 +311,6 @@ Partial Friend Class ObviNor
             End If
 
             If Resp.Length > 10000000 Then Exit Do
-            If ConClase Then
-                Resp.Append(O.BookMark & vbTab & vbTab)
-            End If
 
             Di = CDate(O.KField(1))
             If Di > HastaFecha Then 'Comparación de fechas
@@ -334,6 +331,9 @@ Partial Friend Class ObviNor
             End If
 
             If Not NoImpAsiento Then
+                If ConClase Then
+                    Resp.Append(O.BookMark & vbTab & vbTab)
+                End If
                 Nctab = ""
                 TotFra = TotFra + 1
                 Apte = Apte + 1
@@ -375,7 +375,7 @@ Partial Friend Class ObviNor
                 If IncluirRef Then pRef = vbTab & O.KField(22)
                 If IncluirDiario Then pFecha = vbTab & O.KField(8)
 
-                LinPDF = O.KField(4).Trim.Replace(" ", "&nbsp;")
+                LinPDF = HttpUtility.HtmlEncode(O.KField(4).Trim).Replace(" ", "&nbsp;")
 
                 If ordenalf Then
                     If File.Exists(DirPDF & Empresa & "\" & CFECHA(O.KField(1)) & O.KField(3) & O.KField(2) & ".pdf") Then
