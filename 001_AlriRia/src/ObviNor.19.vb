@@ -117,6 +117,7 @@ Partial Friend Class ObviNor
 
         Dim Marcas As New System.Text.StringBuilder
         Marcas.Append(Index & "|")
+        Try
         For Each Reg As Integer In Regs
             DB.BookMark = Reg
             If DB.BookMark > 0 Then
@@ -179,7 +180,7 @@ Partial Friend Class ObviNor
                         Anali &= vbTab
                     Else
                         If ConClase Then
-                            Anali = DBPlanC.KField(2, 0)
+                            Anali = DBPlanC.KField(2, 0) & vbTab & vbTab
                         Else
                             Anali = ""
                         End If
@@ -241,6 +242,15 @@ Partial Friend Class ObviNor
                 MTabla.Append(vbCrLf)
             End If
         Next
+        Catch
+            DB.CloseDB()
+            DBPlanC.CloseDB()
+            DBAnali.CloseDB()
+            If ModuloElectricas Then
+                DBElectric.CloseDB()
+            End If
+            Throw
+        End Try
 
         If Regs.Count = 0 Then Regs.Add(0)
         Dim Referencias(1) As String
