@@ -456,6 +456,7 @@ VuelveAEmpezar:
                                     ig += 1
                                     Empresaarelacionar = GetTotal("EmpRelW" & ig)
                                     If Empresaarelacionar = "" Then Exit Do
+                                    If Empresaarelacionar.Contains("no existe") Then Continue Do
                                     Dim empbase = Empresaarelacionar.Substring(0, Empresaarelacionar.IndexOf(vbTab))
                                     If Not IO.File.Exists(String.Concat(DatosDir, empbase, ".nst")) Then
                                         PutTotal("EmpRelW" & ig, "no existe")
@@ -584,6 +585,7 @@ VuelveAEmpezar:
                             Try
 
                                 Dim FicheroNST As String = String.Concat(DatosDir(), XR.Value)
+                                If Not EstaDentroDeCarpeta(DatosDir(), FicheroNST) Then Return "NO"
                                 If FicheroNST.Length <> FicheroNST.Trim.Length Then
                                     If File.Exists(String.Concat(FicheroNST, ".nst")) Then
                                         Rename(String.Concat(FicheroNST, ".nst"), String.Concat(FicheroNST.Trim, ".nst"))
@@ -656,6 +658,10 @@ VuelveAEmpezar:
                             Try
                                 Dim archivoMio As String = XR.Value
                                 Dim empmia As String = GetEmpresa(XR)
+                                If Not EstaDentroDeCarpeta(UpLoadDir, String.Concat(UpLoadDir, archivoMio)) OrElse
+                                   Not EstaDentroDeCarpeta(String.Concat(DatosDir(), empmia, "\"), String.Concat(DatosDir(), empmia, "\", archivoMio)) Then
+                                    Return "ERROR: Nombre de archivo no válido"
+                                End If
                                 If File.Exists(String.Concat(UpLoadDir, archivoMio)) Then
                                     If Not Directory.Exists(String.Concat(DatosDir(), empmia)) Then
                                         Directory.CreateDirectory(String.Concat(DatosDir(), empmia))
@@ -673,6 +679,10 @@ VuelveAEmpezar:
                                 Dim archivos As String() = XR.Value().Split(",")
                                 Dim PdfDir As String = String.Concat(DatosDir, GetEmpresa(XR), "\")
                                 If (IO.File.Exists((String.Concat(PdfDir, archivos(0))))) Then
+                                    If Not EstaDentroDeCarpeta(PdfDir, String.Concat(PdfDir, archivos(0))) OrElse
+                                       Not EstaDentroDeCarpeta(PdfDir, String.Concat(PdfDir, archivos(1))) Then
+                                        Return "ERROR: Nombre de archivo no válido"
+                                    End If
                                     If archivos(0) <> archivos(1) Then
                                         FileCopy(String.Concat(PdfDir, archivos(0)), String.Concat(PdfDir, archivos(1)))
                                     End If
@@ -687,6 +697,10 @@ VuelveAEmpezar:
                                 Dim archivoMio As String = XR.Value
                                 Dim empmia As String = GetEmpresa(XR)
                                 Dim dirdest As String = String.Concat(DatosDir, empmia, "\Images\", Format(Now, "yyMMdd"))
+                                If Not EstaDentroDeCarpeta(UpLoadDir, String.Concat(UpLoadDir, archivoMio)) OrElse
+                                   Not EstaDentroDeCarpeta(String.Concat(dirdest, "\"), String.Concat(dirdest, "\", archivoMio)) Then
+                                    Return "ERROR: Nombre de archivo no válido"
+                                End If
                                 If File.Exists(String.Concat(UpLoadDir, archivoMio)) Then
                                     If Not Directory.Exists(dirdest) Then
                                         Directory.CreateDirectory(dirdest)
@@ -828,7 +842,8 @@ VuelveAEmpezar:
                         Case "LEERMODELOTREE"
                             Dim devOriginal As String = ReadDirs(ModeloDir, 0)
                             While devOriginal = "X"
-                                CleanSpacesFromFiles(ModeloDir, 0)
+                                Dim Limpieza As String = CleanSpacesFromFiles(ModeloDir, 0)
+                                If Limpieza <> "" Then Return Limpieza
                                 devOriginal = ReadDirs(ModeloDir, 0)
                             End While
                             Return devOriginal
