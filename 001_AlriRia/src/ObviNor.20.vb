@@ -127,6 +127,7 @@ Partial Class ObviNor
                 End If
                 MyAnaliF.MoveNext()
             Loop
+            If maxE > maxL Then maxL = maxE
             ' The loop runs 0 To maxL inclusive, so maxL + 1 Centro/Importe pairs are added.
             ' For example, maxL = 2 gives three pairs.
             For X As Integer = 0 To maxL
@@ -169,7 +170,7 @@ Partial Class ObviNor
                             ' The continuation link restarts from the current record's date
                             ' and entry number with the same options and running totals, so
                             ' the next page carries on where this one stops.
-                            CuentaPres = MyExtraF.KField(1) & ";" & HastaFecha1 & ";" & MyExtraF.KField(3) & ";" & HastaAsiento & ";" & FechaDiario & ";" & DesdeDiario & ";" & HastaDiario & ";" & IncluirDiario & ";" & IncluirRef & ";" & IncluirCanal & ";" & Apte & ";" & TDebe & ";" & THaber & ";" & IncluirFechaModificacion & ":" & SaltoAsiento
+                            CuentaPres = MyExtraF.KField(1) & ";" & HastaFecha1 & ";" & MyExtraF.KField(3) & ";" & HastaAsiento & ";" & FechaDiario & ";" & DesdeDiario & ";" & HastaDiario & ";" & IncluirDiario & ";" & IncluirRef & ";" & IncluirCanal & ";" & Apte & ";" & TDebe & ";" & THaber & ";" & SaltoAsiento
                             CuentaPres = HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(CuentaPres).Replace("%", "\u0025"))
                             CuentaPres = "<a href=""javascript:NS.AceptarAjax(701,'" & CuentaPres & "')"">MAS</a>"
                         Else
@@ -184,9 +185,9 @@ Partial Class ObviNor
                         TDebeAsiento = 0
                         THaberAsiento = 0
                     End If
-
-                    ks(0) = MyExtraF.KField(3)
                 End If
+
+                ks(0) = MyExtraF.KField(3)
 
                 ' The line limit is only checked when the entry number changes, so one entry
                 ' is never split across pages. A page can therefore run past MaxLineas1 by up
