@@ -156,6 +156,7 @@ Partial Friend Class ObviNor
                     Dim Asiento As String = Extact.KField(3)
                     With Extact
                         .Filter("Fecha = " & Fecha & " and Asiento=" & Asiento)
+                        .MoveFirst()
                         While Not .Eof
                             If .KField(2).StartsWith("43") Then
                                 Array(1) = .KField(2)
@@ -260,7 +261,7 @@ Partial Friend Class ObviNor
 
 
         Catch ex As Exception
-
+            Throw
         Finally
             Articulos.CloseDB()
         End Try
@@ -295,7 +296,7 @@ Partial Friend Class ObviNor
                 If Trim(filtro) <> "" Then
                     filtro = filtro & " AND "
                 End If
-                filtro = filtro & "FECHA FACTURA >=" & Fecha1 & " AND FECHA FACTURA <=" & Fecha2
+                filtro = filtro & "FECHA CONTABLE >=" & Fecha1 & " AND FECHA CONTABLE <=" & Fecha2
 
             End If
             If OrdenDe <> "0000000000" Or OrdenHasta <> "9999999999" Then
@@ -333,6 +334,7 @@ Partial Friend Class ObviNor
             Return cadena.ToString().Replace(vbNullChar, "")
 
         Catch ex As Exception
+            Return "MSG:" & ex.Message
 
         Finally
             Lfich1.CloseDB()
@@ -351,6 +353,7 @@ Partial Friend Class ObviNor
         Fecha2 = m.GetValue(1)
         Dim Lfich1 As New NSFileControl4.NSFile("")
         OpenTable(Lfich1, m.Empresa, "Iva01")
+        Try
         Dim Filtro1, ElTipo, Ls_Periodo As String
         IndiceIva = 0
         ElTipo = SRTC
@@ -444,8 +447,6 @@ Partial Friend Class ObviNor
         cadena.Append("*" & vbTab & "Totales" & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & TotIva(0, 0) & vbTab &
                       vbTab & vbTab & TotIva(0, 5) & vbTab & TotIva(0, 1) & vbTab & TotIva(0, 2) & vbTab & TotIva(0, 3) & vbTab & vbCr)
 
-        Lfich1.CloseDB()
-
         If sumar = 0 Then Return "MSG:No se encontraron datos"
 
         Ls_Periodo = "0"
@@ -457,6 +458,9 @@ Partial Friend Class ObviNor
             Return Present(m.Caption, m.Empresa, m.GetValue(4) & " Periodo: " & Fecha1 & " a " & Fecha2 & " al " &
                              Now.ToShortDateString, "FALSE", cadena.ToString, "20,0,0,0,76,0,0,3,0,3,3,3,3,3", Ls_Periodo, "00")
         End If
+        Finally
+            Lfich1.CloseDB()
+        End Try
 
     End Function
 
