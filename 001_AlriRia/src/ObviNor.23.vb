@@ -262,6 +262,8 @@ Partial Friend Class ObviNor
             Filtro = "*"
         ElseIf PresuDeudor = "" Then
             Filtro = PresuAcreedor
+        ElseIf PresuAcreedor = "" Then
+            Filtro = PresuDeudor
         Else
             Filtro = PresuDeudor & "," & PresuAcreedor
         End If
@@ -288,12 +290,14 @@ Partial Friend Class ObviNor
 
 #Region "Modificar Plan de Cuentas"
     Function ModificarPlan(rdr As Xml.XmlTextReader, Tabla As String) As String
+        Dim DC As New NSFile
+        Dim Abierto As Boolean = False
         Try
             rdr.Read()
             Dim Registros(,) As String = Tab2Array(rdr.Value, vbTab)
             Dim Empresa As String = GetEmpresa(rdr)
-            Dim DC As New NSFile
             OpenTable(DC, Empresa, Tabla)
+            Abierto = True
             For i As Integer = 1 To UBound(Registros)
                 DC.SeekKey(Registros(i, 3))
                 If DC.BookMark > 0 Then
@@ -304,8 +308,10 @@ Partial Friend Class ObviNor
                     End If
                 End If
             Next
+            Abierto = False
             DC.CloseDB()
         Catch ex As Exception
+            If Abierto Then DC.CloseDB()
             Return "ERROR " & ex.Message
         End Try
         Return "OK"
@@ -338,6 +344,7 @@ Partial Friend Class ObviNor
             FileClose(NumFichero)
         Catch ex As Exception
             CerrarLista = CerrarLista & EMPRESA & "<BR>"
+            NOPERMISO = True
         End Try
         For Each TABLA In SQL
             Select Case CheckIfOpen(EMPRESA, TABLA)
