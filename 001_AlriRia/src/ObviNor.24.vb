@@ -165,6 +165,7 @@ Partial Friend Class ObviNor
                         Str.Append(vbCrLf)
 
                     Case 10 'Presupuestado acumulado
+                        Acreedor = 0
                         For i As Integer = 0 To 14
                             Acreedor = Acreedor + Main1.RoundD(CDbl(.KField(12, i)) + CDbl(.KField(13, i)), 2)
                             Str.Append(CStr(Acreedor) & vbTab)
@@ -346,7 +347,7 @@ Partial Friend Class ObviNor
             Next i
         Else
             For i = 0 To UBound(RsOrd)
-                RsOrd(i) = OrderTmp(vrd.XRegs(i) + 1)
+                RsOrd(i) = OrderTmp(vrd.XRegs(i))
             Next
         End If
         For i = 0 To Max - 1
