@@ -125,7 +125,7 @@ Partial Class ObviNor
             Return Doc.ToString
 
         Catch ex As Exception
-            Return ex.Message
+            Throw
         Finally
             Tabla1.CloseDB()
             TablaA.CloseDB()
