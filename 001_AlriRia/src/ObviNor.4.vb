@@ -525,10 +525,11 @@ Partial Class ObviNor
                         h.VBADir = VBADir(True)
                         If LocalIp Then
                             Dim url As String
-                            Dim d = New System.Net.WebClient()
+                            Using d As New System.Net.WebClient()
                             Dim v As String = m.GetValue(1)
                             url = "https://updates.example/VBA/" & v
                             d.DownloadFile(url, h.VBADir & v)
+                            End Using
                         End If
 
                     End If
@@ -784,6 +785,10 @@ Partial Class ObviNor
 
                 Case "3844A"
 
+                    If Not IsSafeFileName(m.GetValue(1)) Then
+                        mResult = ""
+                        Exit Select
+                    End If
                     Dim mb As String = VBADir(False) & m.GetValue(1)
 
                     If File.Exists(mb) Then
