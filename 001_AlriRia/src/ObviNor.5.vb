@@ -288,9 +288,13 @@ Partial Friend Class ObviNor
                             Else
                                 NFL.KField(4, 0) = VALOR
                             End If
-                            ' In this branch FECHA is written as passed, with no fallback to
+                            ' In this branch an empty or invalid FECHA falls back to
                             ' today's date.
-                            NFL.KField(5, 0) = FECHA
+                            If IsDate(FECHA) Then
+                                NFL.KField(5, 0) = FECHA
+                            Else
+                                NFL.KField(5, 0) = Format(Now(), "dd/MM/yyyy")
+                            End If
                             NFL.Update()
                         End If
                         NFL.MoveNext()
@@ -298,6 +302,7 @@ Partial Friend Class ObviNor
                 End If
             End If
         Catch ex As Exception
+            Throw
         Finally
             NFL.CloseDB()
         End Try
