@@ -323,6 +323,7 @@ Partial Friend Class ObviNor
             File.CloseDB()
             Return Salida.ToString()
         Else
+            File.CloseDB()
             Return ""
         End If
     End Function
@@ -408,7 +409,7 @@ Partial Friend Class ObviNor
         MaxAnali = CInt(Right("00" & GetTotal("NivelesCosto"), 2))
 
         If Q.Contains(".") Then
-            t = "0000000000".Substring(0, MaxAnali + 1 - Q.Length)
+            t = "0000000000".Substring(0, Math.Max(0, MaxAnali + 1 - Q.Length))
             Q = Q.Replace(".", t)
         End If
         Dim Empresa As String = GetEmpresa(rdr)
@@ -468,10 +469,11 @@ Partial Friend Class ObviNor
                 a = cuenta.Replace("*", "").Trim & "??????????".Substring(0, MaxAnali - cuenta.Replace("*", "").Trim.Length)
                 .Filter("CUENTA LIKE " + a)
                 If .RecordCount = 0 Then
+                    .CloseDB()
                     Return (cuenta.Replace("*", "").Trim + "0000000000").Substring(0, MaxAnali)
                 End If
                 .MoveLast()
-                Anali = CStr(CInt(.KField(1)) + 1)
+                Anali = CStr(CLng(.KField(1)) + 1).PadLeft(.KField(1).Trim.Length, "0"c)
                 .CloseDB()
                 If Anali Like a Then
                     Return Anali
