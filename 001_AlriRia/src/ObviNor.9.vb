@@ -23,9 +23,9 @@ Partial Class ObviNor
         Dim Analitica As Boolean = False
         Dim sTipoGs As String = ""
         Dim CompruebaBalances As String = ""
+        Dim Ent As New NSFile("", "", False)
         Try
 
-            Dim Ent As New NSFile("", "", False)
             Me.OpenTable(Ent, m.Empresa, PlanCosto)
 
             Dim TotalNiveles As String = ""
@@ -108,6 +108,7 @@ Partial Class ObviNor
             End With
 
         Catch ex As Exception
+            Ent.CloseDB()
             Return "Error:  " & ex.Message
         End Try
         Dim ultimo As String = System.Text.Json.JsonSerializer.Serialize(New Cuentas() With {.Cuenta = Cta, .Titulo = Tit, .Compruebabalances = CompruebaBalances, .Nif = Nif})
@@ -186,13 +187,13 @@ Partial Class ObviNor
         Return GetDatosDiario3("6", Vista, Lista, Indice, True, True, False, 0, 0, 0, True, "Filtro", True)
     End Function
     Private Function CleanAbs(ByVal Params As String) As String
-        Dim i As Integer = InStr(Params.ToUpper, "ABS")
+        Dim i As Integer = InStr(Params.ToUpper, "ABS(")
         If i > 0 Then
             Dim j As Integer = InStr(i, Params.ToUpper, ")")
             Params = Params.Substring(0, i - 1) & Replace(Params, ")", "", i, 1)
             Params = Params.ToUpper.Replace("ABS(", "")
         End If
-        If InStr(Params.ToUpper, "ABS") > 0 Then
+        If InStr(Params.ToUpper, "ABS(") > 0 Then
             Params = CleanAbs(Params)
         End If
         Return Params
