@@ -290,6 +290,7 @@ Partial Friend Class ObviNor
             Dim Mc() As String = Split(Campos, vbTab)
             Dim NSF As New NSFileControl4.NSFile("", "", False)
             Call OpenTable(NSF, Empresa, RealTableName)
+            Try
             Dim cd() As String = Split(Mc(0), "=")
             If cd(0) = "1" Then
                 NSF.SeekKey(cd(1))
@@ -314,7 +315,9 @@ Partial Friend Class ObviNor
                 NSF.Update()
                 Actualizo = True
             End If
-            NSF.CloseDB()
+            Finally
+                NSF.CloseDB()
+            End Try
             If Actualizo Then
                 Return "OK"
             Else
@@ -467,13 +470,13 @@ Partial Friend Class ObviNor
         If UBound(A) > 0 Then
             Mes = A(1)
             sMes = Format(Mes, "00")
-            If A(2).Length >= 3 AndAlso A(2).Trim <> "" Then
+            If UBound(A) > 1 AndAlso A(2).Length >= 3 AndAlso A(2).Trim <> "" Then
                 If Empresa.Trim <> A(2).Trim Then
                     cambioEmpresa = True
                 End If
                 Empresa = A(2).Trim
             End If
-            If A(3).Trim <> "" Then
+            If UBound(A) > 2 AndAlso A(3).Trim <> "" Then
                 Select Case A(3).Trim.ToUpper
                     Case "COSTO"
                         Diario = "ANALI"
