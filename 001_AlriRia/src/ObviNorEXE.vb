@@ -157,7 +157,7 @@ Partial Friend Class ObviNor
         Año = GetTotal("año", "")
         MaxAnali = CInt(Right("00" & GetTotal("NivelesCosto", ""), 2))
         FileClose(numero)
-        If anyo = "" Then
+        If Trim(Replace(anyo, Chr(0), "")) = "" Then
             'No se ha definido el ejercicio de la empresa
             Err.Raise(50501, , "La empresa no tiene numero de empresa")
         End If
@@ -344,6 +344,7 @@ Partial Friend Class ObviNor
             Sdo.Append("</NSMENU>" & vbCrLf)
         End If
         DBDATOS.CloseDB()
+        DBPlanc.CloseDB()
         If Sdo.Length > 119 Then
             Return Sdo.ToString
         Else
@@ -409,6 +410,7 @@ Partial Friend Class ObviNor
             End If
         Else
             DBDATOS.CloseDB()
+            DBPlanc.CloseDB()
             Return ""
         End If
         Sdo.Append("</TABLE>" & vbCrLf)
@@ -418,6 +420,7 @@ Partial Friend Class ObviNor
             Sdo.Append("<title>Datos Supletorios</title>")
         End If
         DBDATOS.CloseDB()
+        DBPlanc.CloseDB()
         If Sdo.Length > 119 Then
             Return Sdo.ToString
         Else
@@ -466,7 +469,7 @@ Partial Friend Class ObviNor
             Next
             sdo.Append("</REGISTRO>" & vbCrLf)
             Linea = Linea + 1
-            If Linea > Maximo Then Exit While
+            If Linea >= Maximo Then Exit While
             DBDATOS.MoveNext(True)
         End While
         sdo.Append("</DATOS>" & vbCrLf)
