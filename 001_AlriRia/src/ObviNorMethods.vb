@@ -574,6 +574,12 @@ Siguiente:
 
             rstcta.CloseDB()
         Catch ex As Exception
+            If rstcta IsNot Nothing Then
+                Try
+                    rstcta.CloseDB()
+                Catch
+                End Try
+            End If
             Return "ERROR " & ex.Message
         End Try
         Return "OK"
@@ -607,6 +613,10 @@ Siguiente:
             End If
 
         Loop
+
+        If UseDir.Length < 6 OrElse Left(UseDir, 6).Contains("..") Then
+            Return "ERROR: directorio de usuario no válido"
+        End If
 
         If Not Directory.Exists(RootDir() & UseDir.Substring(0, 2)) Then
 
