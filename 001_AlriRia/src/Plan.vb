@@ -4,8 +4,10 @@ Module Plan
         Dim CT As Integer
         Dim Cteño As Boolean = False
 
-        ' An empty or all-blank code never enters the loop, so it passes as valid.
-        For CT = 1 To Len(Trim(Cuenta))
+        ' Trailing blanks of a fixed-width field are dropped; an empty code is rejected here.
+        Cuenta = RTrim(Cuenta)
+        If Len(Cuenta) = 0 Then Cteño = True
+        For CT = 1 To Len(Cuenta)
             Select Case Asc(Mid(Cuenta, CT, 1))
                 ' 48 to 57 are ASCII digits 0 through 9; anything else rejects the code.
                 Case 48 To 57
