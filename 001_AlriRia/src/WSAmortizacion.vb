@@ -126,12 +126,11 @@ Public Class WSAmortizacion
             ' A zero or negative percentage stores 0 years and 0 months and still computes the end
             ' date from them.
             If Val(Porcent) > 0 AndAlso Val(Porcent) > 0 Then
-                Dim m As Double = 100.0 / Porcent
-                ' The life is 100 divided by the percentage. For 8%, 100/8 = 12.5 gives 12 years,
-                ' and (0.5 * 12) + 0.5 = 6.5 gives 6 months. Both conversions round halves to
-                ' even.
-                Ano = CInt(m)
-                Meses = ((m - CInt(m)) * 12) + 0.5
+                ' The life is 100 divided by the percentage. For 8%, 100 \ 8 gives 12 years, and the
+                ' remaining 4 of 8 give (4 * 12 / 8) + 0.5 = 6.5, so 6 months. The months round
+                ' halves to even.
+                Ano = 100 \ Porcent
+                Meses = ((100 Mod Porcent) * 12 / Porcent) + 0.5
             End If
 
 
@@ -316,6 +315,8 @@ Public Class WSAmortizacion
                 End If
             Next
 
+            .CloseDB()
+            FileRead.CloseDB()
             Return s
         End With
     End Function
@@ -680,6 +681,7 @@ Public Class WSAmortizacion
                     .Update()
                     .MoveNext(True)
                 End While
+                Return "OK"
             Catch ex As Exception
                 Return "ERROR: No se han podido renumerar los elementos"
             Finally
