@@ -75,6 +75,8 @@ Public Function Comparativo2() As String
                             Else
                                 sESTotales.Append(oFile1.KField(1, 0) & vbTab & oFile1.KField(2, 0).Trim & vbTab)
                                 If nDMes > 0 Then
+                                    nDebe1 = 0
+                                    nHaber1 = 0
                                     For nMesD As Integer = nDMes To nMes1 - 1
                                         nDebe1 = nDebe1 + oFile1.KField(12, nMesD)
                                         nHaber1 = nHaber1 + oFile1.KField(13, nMesD)
