@@ -93,7 +93,6 @@ Public Class WSChart
 			Case "LIST"
 				s = GraficoList()
 			Case Else
-				Stop
 				s = ""
 		End Select
 
@@ -395,10 +394,10 @@ Public Class WSChart
 
 					If J > 0 And J Mod 3 = 0 Then
 						If AlReves Then
-							Total = -Total
+							Data.Add(-Total)
+						Else
+							Data.Add(Total)
 						End If
-
-						Data.Add(Total)
 
 						If Acumulado <> "1" Then Total = 0
 					End If
@@ -421,7 +420,11 @@ Public Class WSChart
 						Data.Add(0.0)
 					Case "1"
 						If J Mod 3 = 0 Then
-							Data.Add(0.0)
+							If J - NumMeses < 3 Or J = 3 Then
+								Data.Add(If(AlReves, -Total, Total))
+							Else
+								Data.Add(0.0)
+							End If
 						End If
 				End Select
 			Next
