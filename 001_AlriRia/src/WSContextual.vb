@@ -69,7 +69,7 @@ Partial Public Class WSContextual
             Case "NOTASGRABAR"
                 Return NotasGrabar()
             Case "TEST"
-                Test()
+                Return "ERROR OPCION NO VALIDA"
 
 
             Case "CORTAR"
@@ -154,7 +154,7 @@ Partial Public Class WSContextual
                 Return LeerFactura()
 
             Case Else
-                Stop
+                Return "ERROR OPCION NO VALIDA"
         End Select
         Return ""
     End Function
@@ -318,6 +318,7 @@ Partial Public Class WSContextual
                     End If
                 Next
             Catch ex As Exception
+                Return "ERROR " & ex.Message
             Finally
                 .CloseDB()
             End Try
@@ -581,13 +582,14 @@ Partial Public Class WSContextual
             Try
 
                 nc.OpenFile(Extra1, System.Reflection.Assembly.GetExecutingAssembly)
+                ne.OpenFile(Costo1, System.Reflection.Assembly.GetExecutingAssembly)
 
                 .OpenFile(Melec1, System.Reflection.Assembly.GetExecutingAssembly)
                 If ebook = 0 Then
                     .AddNew()
                 Else
                     .BookMark = ebook
-                    nf.UpdatePlan(np, nc, False)
+                    nf.UpdatePlan(np, ne, False)
                     .Edit()
                 End If
                 For n As Integer = 0 To Campos.GetUpperBound(0)
@@ -615,12 +617,12 @@ Partial Public Class WSContextual
                     .KField(18) = Cp
                     .Update()
 
-                    nf.UpdatePlan(np, nc, True)
+                    nf.UpdatePlan(np, ne, True)
 
                 Else
 
                     .Update()
-                    nf.UpdatePlan(np, nc, True)
+                    nf.UpdatePlan(np, ne, True)
                 End If
 
             Catch ex As Exception
@@ -628,6 +630,7 @@ Partial Public Class WSContextual
             Finally
                 .CloseDB()
                 nc.CloseDB()
+                ne.CloseDB()
             End Try
         End With
         np = Nothing
