@@ -37,7 +37,11 @@ Public Class WSGetInfo
             For Each T In QBE.GetTotals
                 AuditFile(">>GetTotal: Key = " + T.Key + vbCrLf)
                 AuditFile(">>GetTotal: Empresa = " + GetEmpresa(T.Empresa) + vbCrLf)
-                T.Value = GetTotal(T.Key, DatosDir, GetEmpresa(T.Empresa))
+                Try
+                    T.Value = GetTotal(T.Key, DatosDir, GetEmpresa(T.Empresa))
+                Catch ex As Exception
+                    QBE.ErrorMsg += ex.Message & " "
+                End Try
                 AuditFile(">>GetTotal: Value = " + T.Value + vbCrLf)
             Next
             AuditFile(">> After GetTotal " + vbCrLf)
@@ -52,7 +56,7 @@ Public Class WSGetInfo
                         FileName = DatosDir + UCase(GI.Tabla) + Comun + ".NSD"
                     End If
 
-                    If IO.File.Exists(FileName) Then
+                    If IO.File.Exists(FileName) AndAlso (EnDirectorio(FileName, DatosRaiz) OrElse EnDirectorio(FileName, DatosDir)) Then
                         NS.OpenFile(FileName, Reflection.Assembly.GetExecutingAssembly)
 
                         If GI.Filter.Length > 0 Then
@@ -66,7 +70,7 @@ Public Class WSGetInfo
                         QBE.ErrorMsg += "No existe el archivo: " & FileName & " "
                     End If
                 Catch ex As Exception
-                    QBE.ErrorMsg = ex.Message
+                    QBE.ErrorMsg += ex.Message & " "
                 Finally
                     NS.CloseDB()
                 End Try
@@ -85,6 +89,11 @@ Public Class WSGetInfo
 
         Return DatosDir + EmpName + ".nst"
 
+    End Function
+
+    Private Function EnDirectorio(Ruta As String, Dir As String) As Boolean
+        If String.IsNullOrEmpty(Ruta) OrElse String.IsNullOrEmpty(Dir) Then Return False
+        Return IO.Path.GetFullPath(Ruta).StartsWith(IO.Path.GetFullPath(Dir), StringComparison.OrdinalIgnoreCase)
     End Function
 
     Private Function GetFileName(Empresa As String, Tabla As String) As String
@@ -121,18 +130,22 @@ Public Class WSGetInfo
                 If IO.File.Exists(filename) Then
                     GI.NSInfo.File = filename
                 Else
-                    Return filename
+                    QBE.ErrorMsg += filename & " "
+                    Continue For
                 End If
             End If
             Dim NS As New NSFile("", "", False)
             Try
+                If Not (EnDirectorio(GI.NSInfo.File, DatosRaiz) OrElse EnDirectorio(GI.NSInfo.File, DatosDir)) Then
+                    Throw New Exception("Archivo no permitido: " & GI.NSInfo.File)
+                End If
                 NS.OpenFile(GI.NSInfo.File, Reflection.Assembly.GetExecutingAssembly)
                 Dim msg As String = NS.PutNSFJson(GI.NSInfo)
                 If Not String.Equals(msg, "OK", StringComparison.OrdinalIgnoreCase) Then
-                    QBE.ErrorMsg = msg
+                    QBE.ErrorMsg += msg & " "
                 End If
             Catch ex As Exception
-                QBE.ErrorMsg = ex.Message
+                QBE.ErrorMsg += ex.Message & " "
             Finally
                 NS.CloseDB()
             End Try
