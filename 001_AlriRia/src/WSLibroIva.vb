@@ -63,7 +63,7 @@ Public Class WSLibroIva
                     End If
                 Next
                 If Not Existe Then sb.Append(o1.FieldName(i) & "-" & o1.FieldType(i) & "-" & o1.FieldLength(i))
-                If i < o1.FieldCount Then sb.Append(Chr(9))
+                If i < o1.FieldCount - 1 Then sb.Append(Chr(9))
             Next
             sb.Append(Chr(10))
             If losfiltros.StartsWith("#") Then
@@ -167,6 +167,7 @@ Public Class WSLibroIva
                                 End If
                             Next
                         Catch ex2 As Exception
+                            Return "ERROR" & ex2.Message
                         Finally
                             oExtra.CloseDB()
                         End Try
@@ -250,6 +251,8 @@ Public Class WSLibroIva
                                 End If
                         End Select
                     Next
+                Else
+                    Return "ERROR Registro no encontrado"
                 End If
                 campos = Split(s, "~")
                 o1.Edit()
@@ -357,8 +360,8 @@ Public Class WSLibroIva
             End If
             If Mid(FCO2, 1, 5) <> "01/01" Or Mid(FF1, 1, 5) <> "31/12" Then
                 If Trim(s) <> "" Then s = s & " AND "
-                s = s & "FECHA FACTURA >=" & FCO2 &
-                " AND FECHA FACTURA <=" & FF1
+                s = s & "FECHA CONTABLE >=" & FCO2 &
+                " AND FECHA CONTABLE <=" & FF1
             End If
             o1.OpenFile(IVA1, System.Reflection.Assembly.GetExecutingAssembly())
             If Trim(s) <> "" Then o1.Filter(s, 0, 2000000000, "", "")
@@ -376,6 +379,7 @@ Public Class WSLibroIva
             End While
             Return sb.ToString.Replace(Chr(0), "")
         Catch ex As Exception
+            Return "ERROR " & ex.Message
         Finally
             o1.CloseDB()
         End Try
