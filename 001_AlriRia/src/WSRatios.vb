@@ -76,7 +76,7 @@ Public Class WSRatios
             Case Opcion.StartsWith("READ")
                 Return System.IO.File.ReadAllText(RatioPath(Opcion.Substring(5), ".json"))
             Case Opcion.StartsWith("WRITE")
-                Dim data() = Opcion.Split("|")
+                Dim data() = Opcion.Split(New Char() {"|"c}, 3)
                 IO.File.WriteAllText(RatioPath(data(1), ".json"), data(2))
                 Return LeerRatios()
             Case Opcion.StartsWith("BORRAR")
@@ -135,21 +135,25 @@ Public Class WSRatios
     End Function
     Public Function Show() As String
         Plan.OpenFile(Planc, System.Reflection.Assembly.GetExecutingAssembly())
-        DesdeMes = Menu.GetValue(0)
-        HastaMes = Menu.GetValue(1)
-        ' recorremos los ratios seleccionados
         Dim SR As New StringBuilder
-        For I = 3 To Menu.Count - 1
-            If Menu.GetValue(I) = "1" Then
-                Dim Archivo = RatioPath(Menu.GetDescripcion(I), ".json")
-                Dim RiN = ProcessRatio(Archivo)
-                SR.Append(RiN.Nombre & vbTab & RiN.Importe & vbTab & RiN.Minimo & vbTab & RiN.Maximo & vbTab & RiN.Ratio & vbTab & RiN.Calculo & vbCrLf)
-            End If
-        Next
-        Plan.CloseDB()
+        Try
+            DesdeMes = Menu.GetValue(0)
+            HastaMes = Menu.GetValue(1)
+            ' recorremos los ratios seleccionados
+            For I = 3 To Menu.Count - 1
+                If Menu.GetValue(I) = "1" Then
+                    Dim Archivo = RatioPath(Menu.GetDescripcion(I), ".json")
+                    Dim RiN = ProcessRatio(Archivo)
+                    SR.Append(RiN.Nombre & vbTab & RiN.Importe & vbTab & RiN.Minimo & vbTab & RiN.Maximo & vbTab & RiN.Ratio & vbTab & RiN.Calculo & vbCrLf)
+                End If
+            Next
+        Finally
+            Plan.CloseDB()
+        End Try
         For Each Ex In ExcelOpen
             File.Delete(Ex.Ruta)
         Next
+        ExcelOpen.Clear()
         Return SR.ToString
     End Function
     Private Class RatioInfo
