@@ -37,13 +37,14 @@ Public Class WSTest
             Case "TEST"
 
 
-                Dim dr As String = RootDir.Substring(0, RootDir.IndexOf("\wwwroot"))
+                Dim p As Integer = RootDir.IndexOf("\wwwroot")
+                Dim dr As String = If(p >= 0, RootDir.Substring(0, p), "")
 
                 EXE = ""
                 EXE &= "DatosRaiz " & vbTab & RootDir & vbNewLine
                 EXE &= "DatosDir " & vbTab & DatosDir & vbNewLine
                 EXE &= "ConfigDir " & vbTab & ConfigDir & vbNewLine
-                EXE &= GetAllFolders(dr & "\wwwroot")
+                If p >= 0 Then EXE &= GetAllFolders(dr & "\wwwroot")
 
                 Return EXE
 
