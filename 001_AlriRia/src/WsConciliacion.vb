@@ -390,6 +390,7 @@ Public Class WsConciliacion
             Next
             Return Resultado.ToString
         Catch ex2 As Exception
+            Return "ERROR:" & ex2.Message
         Finally
             NewExtra.CloseDB()
         End Try
@@ -597,12 +598,14 @@ Public Class WsConciliacion
         'Cargamos el 2º Array con datos del fichero: Q43 Bancario
         archivo = New FileStream(Fich1, FileMode.Open)
         objReader = New StreamReader(archivo)
+        Try
         Itm = objReader.ReadLine
         While Itm <> Nothing
             'Cabecera Cuenta de Banco
             If i = 1 Then
                 If Left(Itm, 2) = "11" Then
                     Saldo_Inicial_Bancos = Format(CDbl(Mid(Itm, 34, 12) & "," & Mid(Itm, 46, 2)), "##,##0.00")
+                    If Mid(Itm, 33, 1) = "1" Then Saldo_Inicial_Bancos = -Saldo_Inicial_Bancos
                     Fecha_Inicial_Bancos = Mid(Itm, 25, 2) & "/" & Mid(Itm, 23, 2) & "/" & Mid(Itm, 21, 2) 'Fecha Inicio
                     Fecha_Final_Bancos = Mid(Itm, 31, 2) & "/" & Mid(Itm, 29, 2) & "/" & Mid(Itm, 27, 2) 'Fecha Fin
                 End If
@@ -669,7 +672,9 @@ Public Class WsConciliacion
             Itm = objReader.ReadLine
             i += 1
         End While
+        Finally
         archivo.Close() : objReader.Close()
+        End Try
 
         If OpcImp = "0" And File.Exists(UpLoadDir & Qfich) Then
             Kill(UpLoadDir & Qfich)
@@ -1390,7 +1395,7 @@ Public Class WsConciliacion
                         Fecha3Inicial = C(0)
                     End If
                 Else
-                    Fecha3Inicial = C(0)
+                    Fecha3Inicial = C(Nfecha1)
                 End If
                 If IsDate(Fecha3Inicial) Then
                     If Not IsDate(C(Nfecha1)) Then
@@ -2155,7 +2160,7 @@ Public Class WsConciliacion
                 Call NewPlanc.CloseDB()
                 Return Total
             Else
-                SqlQuery = "Cuenta = " & Cuenta & " and   Fecha <= " & Dfecha
+                SqlQuery = "Cuenta = " & Cuenta & " and   Fecha < " & Dfecha
             End If
         End If
 
