@@ -90,8 +90,9 @@ Public Class WsCopiaSeguridad
                             FileCopy(file.FullName, txconta & "Conceptos\" & file.Name)
                             filecount += 1
                         Next
-                        ' Every "Config" in the path is replaced, not only the last folder name.
-                        Dim ConfigGlobal As String = ConfigDir.Replace("Config", "Global")
+                        ' Only the last "Config" in the path is replaced, the folder name itself.
+                        Dim posConfig As Integer = ConfigDir.LastIndexOf("Config", StringComparison.Ordinal)
+                        Dim ConfigGlobal As String = If(posConfig >= 0, ConfigDir.Remove(posConfig, 6).Insert(posConfig, "Global"), ConfigDir)
                         dirInfo = New DirectoryInfo(ConfigGlobal)
                         ' The names are matched regardless of case: NSFile writes DATGL00.NSD in capitals.
                         Dim Globales As FileInfo() = Array.FindAll(dirInfo.GetFiles(), Function(F) LCase(F.Name) Like "?????00.ns*")
