@@ -1,6 +1,7 @@
 Imports System
 Imports System.Web
 Imports System.Web.Services
+Imports System.Globalization
 
 Public Class WsDatosBancarios
 
@@ -22,8 +23,12 @@ Public Class WsDatosBancarios
     Next
 
     ' A 24-character IBAN becomes 26 digits here, which fits in a Decimal. Any other character
-    ' left makes CDec throw.
-    If (CDec(iban) Mod 97) = 1 Then
+    ' left makes the IBAN invalid.
+    Dim ibanValue As Decimal
+    If Not Decimal.TryParse(iban, NumberStyles.None, CultureInfo.InvariantCulture, ibanValue) Then
+      Return False
+    End If
+    If (ibanValue Mod 97) = 1 Then
       Return True
     End If
 
@@ -38,6 +43,9 @@ Public Class WsDatosBancarios
     ' "1428" is "ES" under the letter mapping A=10 … Z=35, appended with "00" in place of the
     ' check digits.
     Dim checkDigits As String = GetIbanCheckDigits("1428", bankAccountNumber)
+    If checkDigits.StartsWith("ERROR") Then
+      Return checkDigits
+    End If
     Return "ES" & checkDigits & bankAccountNumber
   End Function
 
