@@ -112,7 +112,6 @@ Public Class WsEnlace
     Public Function PutTotalWS(ByVal Parametros As String) As String
 
         Try
-            Stop
             Dim campos() As String = Split(Parametros, "~")
             Main1.PUT_TOTAL(campos(0), campos(1), Empresa)
             Return "OK"
@@ -145,6 +144,7 @@ Public Class WsEnlace
                     .MoveNext()
                 Loop
             End With
+            SB.Clear()
             For i = 0 To 5
                 SB.Append("Tipo " & i & ": " & Chr(9) & Total(i).ToString)
                 SB.Append(vbLf)
@@ -162,6 +162,8 @@ Public Class WsEnlace
         Dim Campos() As String = Parametros.Split(Chr(127))
         Dim File As New NSFileControl4.NSFile()
 
+        SB.Clear()
+        Try
         File.OpenFile(RutaTabla(Campos(0)), System.Reflection.Assembly.GetExecutingAssembly())
 
         File.Filter(Campos(1), 0, 2000000000)
@@ -174,7 +176,9 @@ Public Class WsEnlace
             SB.Append(Chr(13) & Chr(10))
             File.MoveNext()
         Loop
-        File.CloseDB()
+        Finally
+            File.CloseDB()
+        End Try
         File = Nothing
         Return SB.ToString.Replace(Chr(0), " ")
 
@@ -270,7 +274,7 @@ Public Class WsEnlace
             If File4.RecordCount <> 0 Then
 
                 Do While File4.Eof = False
-                    If InStr(SB.ToString(), File4.KField(3)) = 0 Then
+                    If InStr("#" & SB.ToString(), "#" & File4.KField(3) & "#") = 0 Then
                         SB.Append(File4.KField(3) & "#")
                     End If
                     File4.MoveNext()
