@@ -67,7 +67,7 @@ Public Class WsNaturalezaCuentas
         Dim cadena As String = ""
         Dim cadena1 As String
         Dim cadena2() As String
-        Dim Pertenece As Boolean = True
+        Dim Pertenece As Boolean = False
         Dim CuentaConcepto As Integer = 0
         Dim PosicionNaturaleza(10) As String
         Dim ii As Integer
