@@ -202,7 +202,7 @@ Public Class WsPartidasVivas
 
             Return strreg.ToString
         Catch ex As Exception
-            Stop
+            If System.Diagnostics.Debugger.IsAttached Then Stop
             Return ""
 
         End Try
@@ -264,7 +264,9 @@ Public Class WsPartidasVivas
         Dim ladebestr As String = ""
         Dim lahaberstr As String = ""
 
-        Getextracto(Lacuenta, ladebestr, lahaberstr)
+        If Getextracto(Lacuenta, ladebestr, lahaberstr) = "ERROR" Then
+            Return "ERROR"
+        End If
         Try
 
             lasfilash = Split(ladebestr, vbCrLf)
@@ -348,7 +350,7 @@ Public Class WsPartidasVivas
 
 
         Catch ex As Exception
-
+            Throw
         Finally
             nsf.CloseDB()
 
@@ -398,6 +400,8 @@ Public Class WsPartidasVivas
                             elemh(13) = "1"
                             avanza2(i) = True
                             Importerestante = 0
+                            Byinstr = False
+                            Nextref = Cambiada
                         Else
 
                             If elemh(11).StartsWith("RF-") Then
@@ -414,7 +418,7 @@ Public Class WsPartidasVivas
                             For lafila = UBound(Darray) To 0 Step -1
                                 If Darray(lafila).Trim <> "" Then
                                     elemd = Split(Darray(lafila), vbTab)
-                                    If InStr(elemd(11), Trim(Cambiada)) Then
+                                    If InStr(elemd(11) & " ", Cambiada) Then
                                         avanza(lafila) = True
                                         Importerestante += CDbl(elemd(Pos1))
                                     End If
@@ -423,7 +427,7 @@ Public Class WsPartidasVivas
                             For lafila = i - 1 To 0 Step -1
                                 lasfilash = Split(Harray(lafila), vbTab)
                                 If lasfilash(13) <> "1" Then
-                                    If InStr(lasfilash(11), Cambiada) Then
+                                    If InStr(lasfilash(11) & " ", Cambiada) Then
                                         avanza2(lafila) = True
                                         Importerestante += CDbl(lasfilash(Pos2))
                                     End If
@@ -773,6 +777,7 @@ Public Class WsPartidasVivas
 
             While Not Nsf.Eof
 
+                Escuenta = Not Puntear
                 If Puntear Then
                     importeCuenta = 0
                     For Fila = 0 To 12
@@ -842,7 +847,7 @@ Public Class WsPartidasVivas
             If DirT.Trim = "" Then
                 Exit While
             End If
-            If InStr(DirT, "\") <> 0 Or InStr(DirT, "/") = 0 Then
+            If InStr(DirT, "\") = 0 And InStr(DirT, "/") = 0 Then
                 DirT = DatosDir & DirT & ".nst"
             End If
             If Not IO.File.Exists(DirT) Then Exit While
