@@ -242,7 +242,7 @@ Public Class WsPresupuestos
                 Next
                 Array.Sort(DeudorA)
 
-                AcreedorA = Trim(TotalAcreedor).Split(" "c, ","c, "."c, ":"c)
+                AcreedorA = Trim(TotalAcreedor).Split(New Char() {" "c, ","c, "."c, ":"c}, StringSplitOptions.RemoveEmptyEntries)
                 For Each nix In AcreedorA
                     If nix.Trim = "" Then
                         'Ignoramos
@@ -302,8 +302,8 @@ Public Class WsPresupuestos
                     End If
 
                     'Aquí obtenemos la posición donde debe cortar cada grupo tipo incial de cada conjunto de cuentas de la máscara
-                    Dim Clases() As String = Split(schar, ",")
-                    Array.Sort(Clases)
+                    Dim Clases() As String = schar.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
+                    Array.Sort(Clases, Function(a As String, b As String) CInt(a).CompareTo(CInt(b)))
                     Longitud = CInt(Clases(0))
                 End If
 
@@ -426,15 +426,17 @@ Public Class WsPresupuestos
                                 UltimoGrupo = Trim(Cuenta)
                             ElseIf Left(UltimoGrupo, Longitud) <> Left(Trim(Cuenta), Longitud) Then
                                 If UltimoGrupo <> ChrW(160) & ChrW(160) Then
-                                    Porcentaje = Totalrp / Totalcp * 100 - 100
+                                    If Totalcp <> 0 Then Porcentaje = Totalrp / Totalcp * 100 - 100 Else Porcentaje = 0
                                     If Porcentaje < 0 Then
                                         Porcentaje *= -1
                                     End If
                                     If Planc = "PLANC" Then
                                         Dim Grupo As String = Left(UltimoGrupo, Longitud)
+                                        Dim GrupoEsAcreedor As Boolean = False
                                         For j = 0 To UBound(AcreedorA)
                                             keyword = AcreedorA(j)
                                             If Left(UltimoGrupo, Len(keyword)) = keyword Then
+                                                GrupoEsAcreedor = True
                                                 Exit For
                                             End If
                                         Next
@@ -443,7 +445,7 @@ Public Class WsPresupuestos
                                         Salida.Append("Total Grupo" & ChrW(160) & keyword & vbTab)
                                         Salida.Append(Totalcp & vbTab)
                                         Salida.Append(Totalrp & vbTab)
-                                        If EsAcreedor Then
+                                        If GrupoEsAcreedor Then
                                             Resta = Totalcp - Totalrp
                                             If Resta < 0 Then
                                                 Resta *= -1
@@ -607,7 +609,7 @@ Public Class WsPresupuestos
                     TotalCuentasR += Totalrp
                     Salida.Append(Totalcp & vbTab)
                     Salida.Append(Totalrp & vbTab)
-                    Porcentaje = Totalrp / Totalcp * 100 - 100
+                    If Totalcp <> 0 Then Porcentaje = Totalrp / Totalcp * 100 - 100 Else Porcentaje = 0
                     If Porcentaje < 0 Then
                         Porcentaje = -Porcentaje
                     End If
@@ -661,8 +663,10 @@ Public Class WsPresupuestos
                         Salida.Append(vbTab)
                         Salida.Append(TotalCuentasR - TotalCuentasP & vbCr)
                     Else
-                        Salida.Append("3" & ChrW(160) & vbTab)
-                        Salida.Append(TotalCuentasP - TotalCuentasR & vbCr)
+                        Salida.Append(ChrW(160) & vbTab)
+                        Salida.Append(TotalCuentasP - TotalCuentasR & vbTab)
+                        Salida.Append(ChrW(160) & vbTab)
+                        Salida.Append(ChrW(160) & vbCr)
                     End If
                 End If
                 Plan1.CloseDB()
@@ -718,6 +722,7 @@ Public Class WsPresupuestos
                     End If
                 End If
                 Dim elreturn As String = strBuilder.ToString
+                Return elreturn
             Catch ex As Exception
                 Return ("Error" & ex.ToString)
             Finally
