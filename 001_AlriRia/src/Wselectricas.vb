@@ -133,7 +133,6 @@ Public Class WsElectricas
                 Return DoInformeC5()
 
             Case Else
-                Stop
                 Return ""
         End Select
     End Function
@@ -151,9 +150,6 @@ Public Class WsElectricas
         Dim Nueva As Boolean = False
         If aDatos.Length > 9 Then Nueva = True
 
-        Dim NsElect As New NSFile(Elect, Reflection.Assembly.GetExecutingAssembly)
-        Dim NsCecos As New NSFile(Cecos, Reflection.Assembly.GetExecutingAssembly)
-        Dim NsCocos As New NSFile(Cocos, Reflection.Assembly.GetExecutingAssembly)
         Dim Sb As New Text.StringBuilder
 
         Dim CecoActual As String = ""
@@ -214,6 +210,9 @@ Public Class WsElectricas
         Dim aCampos As String
         Dim FiltroCeco As String = ""
 
+        Dim NsElect As New NSFile(Elect, Reflection.Assembly.GetExecutingAssembly)
+        Dim NsCecos As New NSFile(Cecos, Reflection.Assembly.GetExecutingAssembly)
+        Dim NsCocos As New NSFile(Cocos, Reflection.Assembly.GetExecutingAssembly)
         Try
             With NsElect
 
@@ -367,7 +366,7 @@ Public Class WsElectricas
 
                     Dim Asiento As String = .KField(2, 0).Trim
                     Dim ImporteS As String = .KField(13, 0).Trim
-                    Dim fecha As String = .KField(22, 0).Trim
+                    Dim fecha As String = .KField(1, 0).Trim
 
                     Sb.Append(Asiento)
                     Sb.Append(vbTab)
@@ -427,7 +426,7 @@ Public Class WsElectricas
         Dim NsDatos As New NSFile(DatosDir & "DATOS" & GetComun(Empresa, DatosDir) & ".NSD", Reflection.Assembly.GetExecutingAssembly)
         Dim NsExtra As New NSFile(Extra1, Reflection.Assembly.GetExecutingAssembly)
         Dim NsPlan As New NSFile(Plan1, Reflection.Assembly.GetExecutingAssembly)
-        Dim NsCPnsn As New NSFile(DatoscomunesDir & "cpnsn00.nsd", Reflection.Assembly.GetExecutingAssembly)
+        Dim NsCPnsn As New NSFile(System.IO.Path.Combine(DatoscomunesDir, "cpnsn00.nsd"), Reflection.Assembly.GetExecutingAssembly)
         Dim Sb As New Text.StringBuilder
 
         Try
@@ -1578,14 +1577,7 @@ Public Class WsElectricas
 
                     Sb.Append(AMontar(i + 1, 4) & vbTab)
 
-                    If i > 0 Then
-                        If AMontar(i + 1, 4) = 0 Then
-                            'Nada
-                        Else
-                            AMontar(i + 1, 5) = AMontar(i, 5) + AMontar(i + 1, 4)
-                        End If
-
-                    End If
+                    AMontar(i + 1, 5) = AMontar(i, 5) + AMontar(i + 1, 4)
 
                     Sb.Append(AMontar(i + 1, 5) & vbTab)
                     Sb.Append(vbCrLf)
