@@ -108,6 +108,8 @@ Partial Public Class CNSII
                 COLEMDET.DETEM01FACTURATIPODESGLOSE = 5
               Case "Y", "Y1"
                 COLEMDET.DETEM01FACTURATIPODESGLOSE = 8
+              Case Else
+                COLEMDET.DETEM01FACTURATIPODESGLOSE = 6
             End Select
           End If
         ' This follows the same pattern as OA/DA, with 10, 9 and 12 in place of 6, 5 and 8.
@@ -124,6 +126,8 @@ Partial Public Class CNSII
                 COLEMDET.DETEM01FACTURATIPODESGLOSE = 9
               Case "Y", "Y1"
                 COLEMDET.DETEM01FACTURATIPODESGLOSE = 12
+              Case Else
+                COLEMDET.DETEM01FACTURATIPODESGLOSE = 10
             End Select
           End If
         ' This differs from OA/DA only in that D and S second keys give 6 rather than 2.
@@ -140,6 +144,8 @@ Partial Public Class CNSII
                 COLEMDET.DETEM01FACTURATIPODESGLOSE = 5
               Case "Y", "Y1"
                 COLEMDET.DETEM01FACTURATIPODESGLOSE = 8
+              Case Else
+                COLEMDET.DETEM01FACTURATIPODESGLOSE = 6
             End Select
           End If
         ' The results are the same as for OB/DB.
@@ -156,6 +162,8 @@ Partial Public Class CNSII
                 COLEMDET.DETEM01FACTURATIPODESGLOSE = 9
               Case "Y", "Y1"
                 COLEMDET.DETEM01FACTURATIPODESGLOSE = 12
+              Case Else
+                COLEMDET.DETEM01FACTURATIPODESGLOSE = 10
             End Select
           End If
         Case "P", "PI", "PS" 'ENSANCHE
