@@ -152,7 +152,7 @@ Partial Friend Class ObviNor
             Dim pdftabel As String = "pdf" & CStr(nsf.BookMark)
             NombreFichero = "<a href=""javascript:ShowPDF('" & CFECHA(nsf.KField(1, 0)) & nsf.KField(3, 0) & nsf.KField(2, 0) & ".pdf&empresa=" & Empresa & "', '" & Encode(nsf.KField(4, 0)).Trim & "','" & pdftabel & "')"" id='" & pdftabel & "'>" & Encode(nsf.KField(4, 0)).Trim & "</a>"
           Else
-            NombreFichero = nsf.KField(4, 0)
+            NombreFichero = Encode(nsf.KField(4, 0))
           End If
           If nsf.KField(16, 0).Trim.Length > 0 Then
             NombreFichero &= "&nbsp&nbsp<a href=""javascript:ShowNotas('" & CStr(nsf.BookMark) & "')""><b>*</b></a>"
@@ -392,7 +392,7 @@ Partial Friend Class ObviNor
           If Carpetas(Carpetas.GetUpperBound(0)) <> "" Then
             ReDim Preserve Carpetas(Carpetas.GetUpperBound(0) + 1)
           End If
-          Carpetas(Carpetas.GetUpperBound(0)) = Folder.Substring(InStrRev(Folder, "\"))
+          Carpetas(Carpetas.GetUpperBound(0)) = BaseDir & "\" & Folder.Substring(InStrRev(Folder, "\"))
         End If
       Next
     End If
