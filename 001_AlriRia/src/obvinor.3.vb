@@ -23,7 +23,7 @@ Partial Friend Class ObviNor
 
         Dim Ind1 As Integer = XML.IndexOf("<" & Name & ">")
         Dim Ind2 As Integer = XML.IndexOf("</" & Name & ">")
-        If Ind1 < 1 Or Ind2 < 1 Then Return XML
+        If Ind1 < 0 Or Ind2 < 1 Then Return XML
         Return XML.Substring(0, Ind1 + 1) & Name & ">" + NewValue + XML.Substring(Ind2)
     End Function
 
@@ -267,8 +267,8 @@ Partial Friend Class ObviNor
     Private Function SaveContrapartida(ByVal Valores As String, ByVal Empresa As String) As String
         Dim p() As String = Split(Valores, ",")
         Dim Cuenta As String = p(0)
-        Dim Concepto As String = p(1).ToUpper
-        Dim Contrapartida As String = p(2)
+        Dim Concepto As String = If(UBound(p) > 1, p(1).ToUpper, "")
+        Dim Contrapartida As String = If(UBound(p) > 1, p(2), p(1))
         Dim fp As New NSFile("", "", False)
         Dim Extra As String
         If Concepto = "" Then
