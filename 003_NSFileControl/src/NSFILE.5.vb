@@ -584,7 +584,7 @@ Error_H:
             Else
                 InsertKey = True
             End If
-            If CheckBottomRec Then
+            If (CheckBottomRec) And (Pcounter > 0) Then
                 InsertKey = False
             End If
         End With
