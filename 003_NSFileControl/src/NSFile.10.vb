@@ -138,7 +138,7 @@ sin:
         i = i + 1
         ' Unlike PutImage, the 2000th failed attempt raises 60000 instead of retrying.
         If i Mod 2000 = 0 Then
-            Err.Raise(60000, Err.Description & ": UpdateImage")
+            Err.Raise(60000, , Err.Description & ": UpdateImage")
         End If
         If i < ClNum Then
             Thread.Sleep(ClNum - i)
@@ -417,19 +417,24 @@ Sin:
         Select Case D(FieldNo)
             Case 1
                 PutShort(NREG, FieldNo, CShort(GetShort(NREG, FieldNo) + CShort(AddValue)))
+                AddToField = GetShort(NREG, FieldNo)
 
             Case 4
                 PutInteger(NREG, FieldNo, GetInteger(NREG, FieldNo) + CInt(AddValue))
+                AddToField = GetInteger(NREG, FieldNo)
             Case 2, 6
                 PutSingle(NREG, FieldNo, GetSingle(NREG, FieldNo) + CSng(AddValue))
+                AddToField = GetSingle(NREG, FieldNo)
 
             Case 3, 7, 80 To 85
                 PutDouble(NREG, FieldNo, CDbl(GetDouble(NREG, FieldNo) + AddValue))
+                AddToField = GetDouble(NREG, FieldNo)
             Case Else
 
                 ' Text fields take the result through Str, which adds a leading space for
                 ' non-negative numbers: "12" plus 3 is stored as " 15".
                 PutField(NREG, FieldNo, Str(Val(GetField(NREG, FieldNo, False)) + AddValue))
+                AddToField = Val(GetField(NREG, FieldNo, False))
         End Select
 
         Unlock(FI, Ini)
@@ -468,17 +473,22 @@ L5:
 
             Case 3, 7, 80 To 85
                 PutDouble(NREG, fn, CDbl(GetDouble(NREG, fn) + AddValue))
+                AddToKField = GetDouble(NREG, fn)
 
             Case 1
 
                 PutShort(NREG, fn, CShort(GetShort(NREG, fn) + CShort(AddValue)))
+                AddToKField = GetShort(NREG, fn)
             Case 4
                 PutInteger(NREG, fn, GetInteger(NREG, fn) + CInt(AddValue))
+                AddToKField = GetInteger(NREG, fn)
 
             Case 2, 6
                 PutSingle(NREG, fn, GetSingle(NREG, fn) + CSng(AddValue))
+                AddToKField = GetSingle(NREG, fn)
             Case Else
                 PutField(NREG, fn, Str(Val(GetField(NREG, fn, False)) + AddValue))
+                AddToKField = Val(GetField(NREG, fn, False))
         End Select
 L2:
         Exit Function
@@ -736,6 +746,7 @@ L1:
                     ' The limit allows up to E(k)/2 trimmed characters, for example 5 when E(k) is
                     ' 10.
                     If Len(Trim(M_Fields(k))) * 2 > E(k) Then
+                        On Error GoTo 0
                         Call Err.Raise(55555, , "Password demasiado grande")
                     End If
 
@@ -750,9 +761,9 @@ L1:
 
                 Case 65
                     If IsDate(M_Fields(k)) Then
-                        PutDateTime(NREG, k, CDate(M_Fields(k)))
+                        PutDateTime(NNreg, k, CDate(M_Fields(k)))
                     Else
-                        PutDateTime(NREG, k, CDate("01/01/01"))
+                        PutDateTime(NNreg, k, CDate("01/01/01"))
                     End If
 
                 Case Else
