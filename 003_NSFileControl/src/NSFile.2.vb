@@ -523,8 +523,13 @@ Partial Public Class NSFile
 
                 Do While cPos <= maxx
                     a = False
-                    ' Only double-type fields can match; for any other type nothing is added.
                     Select Case D(Field)
+                        Case 1 ' short
+                            If GetShort(cPos, Field) = CVal Then a = True
+                        Case 2, 6 ' single, currency
+                            If GetSingle(cPos, Field) = Fvalue Then a = True
+                        Case 4    ' Integer
+                            If GetInteger(cPos, Field) = IVal Then a = True
                         Case 3, 7, 80 To 85 ' double
                             If GetDouble(cPos, Field) = MyDouble Then a = True
                     End Select
@@ -684,17 +689,17 @@ Partial Public Class NSFile
 
                     If co = 0 Then Exit Do
 
-                    NBlock = CType(cPos + co, Integer) \ REGLEN + 1
+                    NBlock = CType(cPos + co - 2, Integer) \ REGLEN + 1
 
                     ' The offset passed is the match position within its record, counted from 1.
                     ' Example: REGLEN 100, match at file byte 250 gives record 3, offset 50.
-                    If InBounds(CType(cPos + co - CType(cPos + co, Integer) \ REGLEN * REGLEN - 1, Long), Len(SearchTxt)) = True Then
+                    If InBounds(CType(cPos + co - 1 - (NBlock - 1) * REGLEN, Long), Len(SearchTxt)) = True Then
                         ' Se almacena sólo el número de registro
                         NNregs.Add(NBlock)
                     End If
-                    ' Whether or not the hit was added, the search resumes at the second-to-last
-                    ' byte of record NBlock.
-                    co = NBlock * REGLEN - cPos
+                    ' Whether or not the hit was added, the search resumes at the first byte of
+                    ' the record after NBlock.
+                    co = NBlock * REGLEN - cPos + 2
                 Loop
                 cPos += CM
             Loop
@@ -907,7 +912,7 @@ Partial Public Class NSFile
                 ' When the next full read would pass end of file, the buffer is shrunk to the
                 ' remaining length and fv marks it as the last pass.
                 If cPos + Len(BUFFER) > LOF(Y) Then
-                    BUFFER = Space(CType(LOF(Y), Integer) - cPos)
+                    BUFFER = Space(CType(LOF(Y), Integer) - cPos + 1)
                     fv = True
                 End If
             End If
