@@ -301,7 +301,7 @@ Partial Public Class NSFile
     ''' of records.
     ''' </summary>
     Private Sub cladepur2(ByVal finum As Integer, ByVal FileName As String)
-        ' Until On Error GoTo 0 below, Resume retries a failing statement. Error 75 is passed on
+        ' Until the main loop below, Resume retries a failing statement. Error 75 is passed on
         ' at once, and the eleventh failure raises 50227. faill is not reset between statements,
         ' so the limit covers the whole setup.
         On Error GoTo reintenta
@@ -364,6 +364,7 @@ Partial Public Class NSFile
         ' A table file under 100 bytes is rejected with 50225 before anything is read.
         If LOF(indtab) < 100 Then
             FileClose(indtab)
+            On Error GoTo 0
             Err.Raise(50225, , "Table not found: " & btr)
             Exit Sub
         End If
@@ -374,6 +375,7 @@ Partial Public Class NSFile
         If NumClu < 1 Then
             FileClose(indtab)
             Kill(btr)
+            On Error GoTo 0
             Err.Raise(50226, , "Invalid table: " & btr)
             Exit Sub
         End If
@@ -454,7 +456,8 @@ Partial Public Class NSFile
 
         NReg = CInt(LOF(finum)) \ renclv_key_ln '    Obtenemos la cantidad de registros vigentes para calcular cantidad de claves
         ' Indexes must be numbered from 1 without gaps, because the first index with no parts ends
-        ' the list. Clfin counts the indexes before it.
+        ' the list. Clfin counts the indexes before it, or is ClNum when every index has parts.
+        Clfin = ClNum
         For FilePos = 1 To ClNum
             clsize(FilePos) = 0
             For n = 1 To clcont(FilePos)
@@ -507,7 +510,7 @@ Partial Public Class NSFile
         ' Chunk size is the largest multiple of the record length that fits in 32768 bytes, so no
         ' record is split across reads. For a 26-byte record, 32768 \ 26 = 1260 records, or 32760
         ' bytes. It is nonzero only while the record length is at most 32768.
-        size_indexs = 32768 \ renclv_key_ln * renclv_key_ln
+        size_indexs = (32768 \ renclv_key_ln) * renclv_key_ln
         FileClose(finum)
         SR(finum)
         FileOpen(finum, FileName & ".NSd", OpenMode.Binary, OpenAccess.Default, OpenShare.Default)
@@ -521,8 +524,8 @@ Partial Public Class NSFile
         Dim aux_t1000 As String
 
         aux_t1000 = Space(4)
-        ' From here on, errors are not retried and go straight to the caller.
-        On Error GoTo 0
+        ' From here on, errors are not retried; the data file is closed and they go to the caller.
+        On Error GoTo cierra
         Do While rd > 0   'VAMOS A RECORRER CADA RENGLON DE LAS CLAVES INDEXADAS
             ' The last read shrinks to what is left, so bytes after the last whole record are
             ' never read as a record.
@@ -573,10 +576,14 @@ Partial Public Class NSFile
 
         FileClose(finum)
         Exit Sub
+cierra:
+        FileClose(finum)
+        Err.Raise(Err.Number, , Err.Description)
 reintenta:
         If Err.Number = 75 Then Err.Raise(Err.Number, , Err.Description)
         faill += 1
         If faill > ClNum Then
+            FileClose(indtab)
             Err.Raise(50227, , Err.Description)
         End If
         Resume
