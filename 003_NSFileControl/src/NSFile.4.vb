@@ -192,7 +192,7 @@ Partial Public Class NSFile
         Mid(IdxData, 4, 4) = CVDMKD.MKL(mh.nreg_counter)
         Mid(IdxData, 8, 4) = CVDMKD.MKL(mh.del_nreg_counter)
         Mid(IdxData, 12, 4) = CVDMKD.MKL(mh.del_page_offset)
-        Dim BlkStopPos As Integer = NextPagePos - 1
+        Dim BlkStopPos As Integer = NextPagePos
         Dim BlockSize As Integer = 32767
         Dim BlkStartPos As Integer = 1
         ' Written in blocks of at most 32767 characters.
@@ -209,6 +209,7 @@ Partial Public Class NSFile
     Private Sub fabs_emulate(ByVal TextXX As String, ByRef NregXX As Integer, ByRef ErroXX As Integer)
         On Error GoTo errhandler
         Dim msg As Integer
+        Dim KeyLocked As Boolean
         Dim idxnum As Integer
         Dim CmdArray() As String
         Dim idxnumstr As String
@@ -286,7 +287,7 @@ Partial Public Class NSFile
                 'c) Registers the id <record> as deleted and links it to
                 '   the rest of deleted <record> id's
                 Dim cmd() As String
-                cmd = Split(TextXX, "\")
+                cmd = Split(TextXX, CkeyText)
                 Dim ThisRecNo As Integer = Val(cmd(1))
                 ThisKeyNr = Val(cmd(3))
                 ' Keys start at cmd(4) and fill KeysStr(1) on; a key's position selects its index.
@@ -301,7 +302,9 @@ Partial Public Class NSFile
                 ' When the last key is deleted, delete_key unlocks, reopens and relocks the file
                 ' itself.
                 Lock(Key_File)
+                KeyLocked = True
                 delete_key(KeysStr, ThisRecNo)
+                KeyLocked = False
                 Unlock(Key_File)
             Case Asc("E")
                 'E\<cNumNum>\<Value>\<KeyNr>\<cKey>
@@ -338,7 +341,7 @@ Partial Public Class NSFile
                 'I\<KeyNr>\<cKeyValue>...
                 'Inserts the given keys in the index.
                 Dim cmd() As String
-                cmd = Split(TextXX, "\")
+                cmd = Split(TextXX, CkeyText)
                 'cmd(0)=i
                 ThisKeyNr = Val(cmd(1))
                 ' Keys start at cmd(2); KeysStr(0) stays empty and key i goes to index i.
@@ -349,7 +352,9 @@ Partial Public Class NSFile
                 Next
 
                 Lock(Key_File)
+                KeyLocked = True
                 insert_keys(KeysStr)
+                KeyLocked = False
                 Unlock(Key_File)
             Case Asc("K")
                 'Closes the index file.
@@ -402,7 +407,9 @@ Partial Public Class NSFile
                 key_str = Mid(TextXX, str_pos4, str_pos5 - str_pos4 - 1)
                 newtext = Mid(TextXX, str_pos5)
                 Lock(Key_File)
+                KeyLocked = True
                 replace_key(idxnum, val1, key_str, newtext)
+                KeyLocked = False
                 Unlock(Key_File)
             Case Asc("S")
                 'S\<cNumNum>\<KeyNr>\<cKey>
@@ -422,6 +429,7 @@ Partial Public Class NSFile
                 IdxTableDir = Mid(TextXX, str_pos1)
         End Select
 salir:
+        If KeyLocked Then KeyLocked = False : Unlock(Key_File)
         ErroXX = ErroIdx
         Exit Sub
 errhandler:
