@@ -429,10 +429,11 @@ Partial Public Class NSFile
                     Else
                         low = (pos - 4) \ (KEY_SIZE + 4)
                         ' Accepts the InStr hit only when it starts on an entry boundary, that is
-                        ' when (pos - 4) is a whole multiple of KEY_SIZE + 4. With KEY_SIZE 8, a
+                        ' when (pos - 4) is a whole multiple of KEY_SIZE + 4, and lies within the
+                        ' live entry count. With KEY_SIZE 8, a
                         ' hit at 28 is entry 2. A hit at 30 lies inside a key or pointer, so it
                         ' falls through to the binary search.
-                        If low = ((pos - 4) / (KEY_SIZE + 4)) Then
+                        If low = ((pos - 4) / (KEY_SIZE + 4)) AndAlso low < CVI(Mid(page_data(curr_node), 2, 2)) Then
                             ' This exception is due to possible replicated records in the page
                             ' A record can "move" within the page but its position is found using
                             ' a hardcoded formula. Note that the divisor depends upon the index length
@@ -551,9 +552,10 @@ Partial Public Class NSFile
         Dim retvalue As Integer
 
         retvalue = search_EXACT_KEY(Key, dato, RecNo)
-        ' Only an exact hit steps back. Any other result returns the entry reached and clears
-        ' every code except 16.
-        If ErroIdx = 0 Then
+        ' An exact hit, or a position on the next higher key (13), steps back. Any other result
+        ' returns the entry reached and clears every code except 16.
+        If ErroIdx = 0 Or ErroIdx = 13 Then
+            ErroIdx = 0
             search_previous_before = GET_previous()
         Else
             If ErroIdx <> 16 Then ErroIdx = 0
