@@ -113,7 +113,7 @@ Partial Public Class NSFile
                 C3(K, nn) = CAS(Mid(F, cadl + 6, 2))
                 If K > NuCla Then NuCla = K
                 'Sumamos la longitud total del campo a la clave :
-                KeyLen(K) = KeyLen(K) + (C3(K, CMCLAVEN(K)) - C2(K, CMCLAVEN(K)) + 1)
+                KeyLen(K) = KeyLen(K) + C3(K, CMCLAVEN(K))
             End If
         Next I
         ' Cerramos el archivo FIb:
@@ -135,8 +135,8 @@ Partial Public Class NSFile
                 ' Any exception in this block, including the 50102 raised inside it, ends with
                 ' MustCreateKeys set. A missing or empty key file is also rebuilt.
                 Try
-                    If My.Computer.FileSystem.FileExists(FiName + Comun + ExtensionClaves) Then
-                        If FileLen(FiName + Comun + ExtensionClaves) = 0 Then
+                    If My.Computer.FileSystem.FileExists(Direc + FiName + Comun + ExtensionClaves) Then
+                        If FileLen(Direc + FiName + Comun + ExtensionClaves) = 0 Then
                             MustCreateKeys = True
                         Else
                             Err.Raise(50102, "Error indexados " & Erro & "  " & text)
@@ -446,6 +446,11 @@ L0:
             ' Deleted records start with "ANULADO". Returning here keeps memos, images and index
             ' entries from being cleared twice.
             If cad = "ANULADO" Then Exit Sub
+            ' The keys are read before the record is overwritten, because the index delete needs
+            ' the old values.
+            text = "D\" & DNreg & "\Y\" & Str(FI) & GetJustKeys(DNreg)
+            Fabsp()
+            If Not Erro = 0 Then Err.Raise(50220, , "Error indexados anulando registro: " & m_TableName)
             For I = 1 To TP
                 Select Case D(I)
                     Case 62, 69
@@ -454,16 +459,11 @@ L0:
                         UpdateImage(DNreg, I, "")
                 End Select
             Next
-            ' The keys are read before the record is overwritten, because the index delete needs
-            ' the old values.
-            text = "D\" & DNreg & "\Y\" & Str(FI) & GetJustKeys(DNreg)
-            Fabsp()
             ' The whole record becomes zeros, with the marker in its first 7 bytes.
             cad = New String(Chr(0), REGLEN)
             Mid(cad, 1, 7) = "ANULADO"
             Pos = (DNreg - 1) * REGLEN + 1
             FilePut(FI, cad, Pos)
-            If Not Erro = 0 Then Err.Raise(50220, , "Error indexados anulando registro: " & m_TableName)
         End If
     End Sub
     Private Function GetDouble(ByRef NNreg As Integer, ByRef Field As Integer) As Double
