@@ -73,7 +73,7 @@ Partial Public Class NSFile
         text = "I\" & FI & GetInsKeys(0)
         Fabsp()
         ' PutIns runs only when Fabsp reports no error.
-        If Erro <> 0 Then Err.Raise(50221, "Error indexados: " & Str(Erro) & " insertando registro " & text) : Exit Sub
+        If Erro <> 0 Then Err.Raise(50221, , "Error indexados: " & Str(Erro) & " insertando registro " & text) : Exit Sub
         PutIns(NREG)
     End Sub
     Private Sub PutDouble(ByRef NNreg As Integer, ByRef Field As Integer, ByRef DCANT As Double)
@@ -224,6 +224,7 @@ Vuelta:
         Dim KPI(10) As Integer
         Const MaxIndexes = 10
         Dim IJ As Integer, J As Integer
+        GetNumberOfIndexes = MaxIndexes
         For IJ = 1 To MaxIndexes
             KPI(IJ) = 0
             For J = 1 To CMCLAVEN(IJ)
