@@ -33,7 +33,10 @@ Partial Public Class NSFile
         Lock(FI)
         ' If the lock fails, another user holds the file, so the rebuild stops.
         If Err.Number <> 0 Then
-          Err.Raise(Err.Number, , "No se puede Rebuild si el archivo está en uso por otro usuario")
+          Dim nErrLock As Integer = Err.Number
+          FileClose(FI)
+          On Error GoTo 0
+          Err.Raise(nErrLock, , "No se puede Rebuild si el archivo está en uso por otro usuario")
           Exit Function
         End If
         ' Comun is held in AuxComun and set to "ZZ" while the ZZ.NSd copy is built, after any
@@ -129,7 +132,7 @@ Partial Public Class NSFile
             End If
           Next j2
           Rebuilded = Rebuilded + NNreg
-          RaiseEvent Progress(Rebuilded \ (ctregs * 100))
+          RaiseEvent Progress((Rebuilded * 100) \ ctregs)
           BufEntrada = "" 'Liberar buffer
           ' Only the records kept from this chunk are written.
           BufSalida = Left$(BufSalida, outk2 * REGLEN)
@@ -170,11 +173,11 @@ Partial Public Class NSFile
         ct = GetMemo(j, CampoMemo)
         ' With NoSpace True, memos are written without the 100-space reserve, so the .zzz holds
         ' one block per nonempty memo. Empty memos get pointer 0.
-        If Len(ct) > 0 Then PutMemo(j, CampoMemo, ct, True, ".zzz", 0) Else PutInteger(j, CampoMemo, 0)
+        If Len(ct) > 0 Then PutMemo(j, CampoMemo, ct, True, ".zzz", xNN) Else PutInteger(j, CampoMemo, 0)
       Next j
       FileClose(xNN)
-      Kill(Direc & File_Name & AuxComun & ".NSw")
-      Rename(Direc & File_Name & AuxComun & ".zzz", Direc & File_Name & AuxComun & ".NSW")
+      Kill(Direc & File_Name & Comun & ".NSw")
+      Rename(Direc & File_Name & Comun & ".zzz", Direc & File_Name & Comun & ".NSW")
     End If
     Return Erro
 errores:
@@ -455,15 +458,19 @@ refer:
     ' Errors 52 and 63 set ErroIdx and leave without updating the field pointer. Any other error
     ' is retried: the first nine retries sleep from 9 down to 1 ms, later ones retry at once, and
     ' after 1000 retries ErroIdx becomes 100.
-    If Err.Number = 52 Then ErroIdx = 100 : Resume salir
-    If Err.Number = 63 Then ErroIdx = 101 : Resume salir
+    If Err.Number = 52 Then ErroIdx = 100 : Resume liberar
+    If Err.Number = 63 Then ErroIdx = 101 : Resume liberar
     reintentos = reintentos + 1
     If reintentos < ClNum Then
       Thread.Sleep(ClNum - reintentos)
     Else
-      If reintentos > 1000 Then ErroIdx = 100 : Resume salir
+      If reintentos > 1000 Then ErroIdx = 100 : Resume liberar
     End If
     Resume
+liberar:
+    On Error Resume Next
+    If Fimem = 0 AndAlso j <> 0 Then FileClose(j)
+    Exit Sub
   End Sub
 
   Private Function CChr(value As Byte) As String
