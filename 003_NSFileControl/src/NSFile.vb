@@ -328,7 +328,7 @@ Partial Public Class NSFile
             End If
         Loop
         If Len(Trim(Parametros)) > 0 Then
-            Return FilterProcess(Filtro, NNREGS, Condition)
+            Return FilterProcess(Trim(Mid(Parametros, InStr(Parametros, " ") + 1)), NNREGS, Condition)
         Else
             Return NNREGS
         End If
