@@ -35,7 +35,7 @@ Module VariosIdx
     End Function
 
     Public Function FirstPos(ByRef StrVal As String, ByRef Str1 As String, ByRef Str2 As String) As Integer
-        FirstPos = CInt(IIf(InStr(StrVal, Str1) > InStr(StrVal, Str2), InStr(StrVal, Str2), InStr(StrVal, Str1)))
+        FirstPos = CInt(IIf(InStr(StrVal, Str1) = 0 OrElse (InStr(StrVal, Str2) > 0 And InStr(StrVal, Str1) > InStr(StrVal, Str2)), InStr(StrVal, Str2), InStr(StrVal, Str1)))
     End Function
 
     Public Sub Swap(ByRef Var1 As Integer, ByRef Var2 As Integer)
@@ -58,7 +58,7 @@ Module VariosIdx
             Exit Function
         End If
 
-        If Double.IsNaN(Valor) Then
+        If Not IsNumeric(Valor) OrElse Double.IsNaN(CDbl(Valor)) Then
             cCSng = 0
             Exit Function
         End If
