@@ -52,6 +52,7 @@ Partial Public Class NSFile
             FilterCount = 1
             NREG = Nregs(1)
             Erro = 0
+            Filter = True
         Else
             Erro = 15
             NREG = 0
@@ -66,9 +67,14 @@ Partial Public Class NSFile
         i = InStr(Params.ToUpper, "ABS")
         If i > 0 Then
             Dim J As Integer
-            J = InStr(i, Params.ToUpper, ")")
-            Params = Replace(Params, ")", "", i, 1)
-            Params = Params.ToUpper.Replace("ABS(", "")
+            Dim D As Integer = 0
+            For J = i + 3 To Len(Params)
+                If Mid(Params, J, 1) = "(" Then D += 1
+                If Mid(Params, J, 1) = ")" Then D -= 1
+                If D = 0 Then Exit For
+            Next
+            Params = Left(Params, J - 1) & Mid(Params, J + 1)
+            Params = UCase(Left(Params, i - 1) & Mid(Params, i + 4))
         End If
         If InStr(Params.ToUpper, "ABS") > 0 Then
             Params = CleanAbs(Params)
