@@ -238,13 +238,26 @@ Partial Public Class NSFile
                 Select Case D(FieldNo)
                     ' CShort and CInt round AddValue before adding, to even on .5: adding 2.5 adds
                     ' 2, adding 3.5 adds 4. Overflow raises instead of wrapping.
-                    Case 1 : PutShort(NREG, FieldNo, CShort(GetShort(NREG, FieldNo) + CShort(AddValue)))
-                    Case 4 : PutInteger(NREG, FieldNo, GetInteger(NREG, FieldNo) + CInt(AddValue))
-                    Case 2, 6 : PutSingle(NREG, FieldNo, CSng(GetSingle(NREG, FieldNo) + CSng(AddValue)))
-                    Case 3, 7, 80 To 85 : PutDouble(NREG, FieldNo, GetDouble(NREG, FieldNo) + AddValue)
+                    Case 1
+                        Dim NewShort As Short = CShort(GetShort(NREG, FieldNo) + CShort(AddValue))
+                        PutShort(NREG, FieldNo, NewShort)
+                        AddToField = NewShort
+                    Case 4
+                        Dim NewInt As Integer = GetInteger(NREG, FieldNo) + CInt(AddValue)
+                        PutInteger(NREG, FieldNo, NewInt)
+                        AddToField = NewInt
+                    Case 2, 6
+                        Dim NewSng As Single = CSng(GetSingle(NREG, FieldNo) + CSng(AddValue))
+                        PutSingle(NREG, FieldNo, NewSng)
+                        AddToField = NewSng
+                    Case 3, 7, 80 To 85
+                        AddToField = GetDouble(NREG, FieldNo) + AddValue
+                        PutDouble(NREG, FieldNo, AddToField)
                     ' Text fields go through Val and Str, so "12" plus 3 is stored as " 15", with
                     ' Str's leading sign space.
-                    Case Else : PutField(NREG, FieldNo, Str(Val(GetField(NREG, FieldNo, False)) + AddValue))
+                    Case Else
+                        AddToField = Val(GetField(NREG, FieldNo, False)) + AddValue
+                        PutField(NREG, FieldNo, Str(AddToField))
                 End Select
             Finally
                 If Locked = False Then UnlockStream(DataFStream, pos, CC(FieldNo))
@@ -621,8 +634,8 @@ Partial Public Class NSFile
                         Select Case D(J)
                             Case 1
 
-                                ' Values above 32768 or below -32768 are stored as 0.
-                                If Val(M_Fields(J)) > 32768 OrElse Val(M_Fields(J)) < -32768 Then
+                                ' Values above 32767 or below -32768 are stored as 0.
+                                If Val(M_Fields(J)) > 32767 OrElse Val(M_Fields(J)) < -32768 Then
                                     DataBWrite.Write(CShort(0))
                                 Else
                                     DataBWrite.Write(CShort(Val(M_Fields(J))))
@@ -705,7 +718,7 @@ Partial Public Class NSFile
         If NNreg < 1 Then Return
         Do
             Try
-                Dim ScanPos As Integer = (NNreg - 1) * REGLEN
+                Dim ScanPos As Long = CLng(NNreg - 1) * REGLEN
                 ' Only indexed fields are read into c(), but ScanPos advances by CC(J) for every
                 ' field.
                 For J As Integer = 1 To TP
