@@ -393,7 +393,7 @@ Partial Public Class NSFile
                             ' "LinkData-" is 9 characters, so the link number starts at index 9.
                             Dim LD As Integer = CInt(V.Substring(9))
                             If IsMulti(Rec.LinkData, LD) Then
-                                R(.EnlaceData(n2).Enlace.TableName) = Rec.LinkData(LD).Record
+                                R(.EnlaceData(n2).Enlace.TableName) = Rec.LinkData.First(Function(x) x.Number = LD).Record
                                 For n3 As Integer = 0 To Rec.LinkData.Count - 1
                                     If Rec.LinkData(n3).Number = LD Then
                                         ' Each linked record becomes one child row even when
@@ -409,7 +409,7 @@ Partial Public Class NSFile
                                             For n4 As Integer = 0 To Rec.LinkData(n3).Values.Count - 1
                                                 V = Rec.LinkData(n3).Values(n4)
                                                 Select Case .EnlaceData(n2).Enlace.RemoteReturnFieldTypes(n4)
-                                                    Case 1, 2, 3, 4, 80 To 85
+                                                    Case 1, 2, 3, 4, 6, 7, 80 To 85
                                                         If IsNumeric(V) Then
                                                             LR(.EnlaceData(n2).Enlace.RemoteReturnFieldNames(n4)) = V
                                                         End If
@@ -431,13 +431,13 @@ Partial Public Class NSFile
                                     End If
                                 Next
                             Else
-                                V = Rec.LinkData(LD).Values(0)
+                                V = Rec.LinkData.First(Function(x) x.Number = LD).Values(0)
                             End If
                             N += 1
                         End If
                         If Not Cont Then
                             Select Case .Types(n2)
-                                Case 1, 2, 3, 4, 80 To 85
+                                Case 1, 2, 3, 4, 6, 7, 80 To 85
                                     ' A numeric or date column whose value does not parse is left
                                     ' DBNull rather than failing the row.
                                     If IsNumeric(V) Then
