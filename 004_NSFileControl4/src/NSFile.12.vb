@@ -313,11 +313,11 @@ Partial Public Class NSFile : Implements IDisposable
                 Dim PageRecords As Integer = Reader.ReadInt32()
                 Dim Total As Integer = Reader.ReadInt32()
                 ' Maps 0 to 100 percent onto a page end position. Total 100, PageRecords 20 and 50
-                ' percent give 40 + 20 = 60, so records 40 to 59 are read from offset 168. CInt
+                ' percent give 40 + 20 + 1 = 61, so records 41 to 60 are read from offset 172. CInt
                 ' rounds halves to even.
-                Position = CInt((Total - PageRecords) * (Percentage * 0.01)) + PageRecords
-                ' At 0 percent the position would point one before the first page. Adding one
-                ' makes the offset exactly 12.
+                Position = CInt((Total - PageRecords) * (Percentage * 0.01)) + PageRecords + 1
+                ' A position equal to PageRecords would point one before the first page. Adding
+                ' one makes the offset exactly 12.
                 If Position = PageRecords Then Position = PageRecords + 1
                 Dim Offset As Integer = 12 + (Position - (PageRecords + 1)) * 4
                 If Offset < 12 Then Debugger.Break()
@@ -583,6 +583,7 @@ Partial Public Class NSFile : Implements IDisposable
                 End Try
             Catch ex As Exception
                 Debugger.Break()
+                Throw
             End Try
         End Sub
     End Class
@@ -702,8 +703,9 @@ Partial Public Class NSFile : Implements IDisposable
             ' values from 1 to 62.
             Dim Result(bytes) As Byte
             Dim Buffer(1000) As Byte
+            Using Rng As RandomNumberGenerator = RandomNumberGenerator.Create()
             Do
-                RandomNumberGenerator.Create().GetBytes(Buffer)
+                Rng.GetBytes(Buffer)
                 ' Buffer(0) is never used. Random bytes outside 1 to 62 are dropped, and new
                 ' buffers are drawn until enough are kept.
                 For I = 1 To 1000
@@ -716,6 +718,7 @@ Partial Public Class NSFile : Implements IDisposable
                 Next
                 If Count = bytes Then Exit Do
             Loop
+            End Using
             Return Result
         End Function
 
