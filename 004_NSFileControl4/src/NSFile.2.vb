@@ -518,6 +518,12 @@ Partial Public Class NSFile
                     For R As Integer = 1 To NrReg
                         Include = False
                         Select Case D(KeyField)
+                            Case 1
+                                If GetShort(R, KeyField) = ShortValue Then Include = True
+                            Case 2, 6
+                                If GetSingle(R, KeyField) = SingleValue Then Include = True
+                            Case 4
+                                If GetInteger(R, KeyField) = IntValue Then Include = True
                             Case 3, 7, 80 To 85
                                 If GetDouble(R, KeyField) = DoubleKey Then Include = True
                         End Select
