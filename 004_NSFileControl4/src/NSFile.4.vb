@@ -50,6 +50,7 @@ Partial Public Class NSFile
         ' Steps forward while record NREG would start at or past the end of the data file. With
         ' NREG 11 and REGLEN 100, the data file must be longer than 1000 bytes. The loop ends only
         ' through NREG or ErroIdx changing. Any error resets NREG to 0.
+        NREG = PageNum
         Do Until (NREG - 1) * REGLEN < DataFStream.Length
             MoveNext(True)
             If ErroIdx <> 0 Then
@@ -57,7 +58,7 @@ Partial Public Class NSFile
                 Exit Do
             End If
         Loop
-        Return PageNum
+        Return NREG
     End Function
     ''' <summary>
     ''' Mirror of get_first: follows the last entry of each page and leaves node_pointer on it at
@@ -149,10 +150,10 @@ Exit_Funtion:
         KeyBRead.BaseStream.Seek(3, SeekOrigin.Begin)
         ' read the last record number assigned
         NREG = KeyBRead.ReadInt32 + 1
-        ' "/" yields a Double, and CInt rounds to the nearest integer, ties to even. 5050 / 100 =
-        ' 50.5 becomes 50, while 5150 / 100 = 51.5 becomes 52.
-        If NREG < CInt(DataFStream.Length / REGLEN) + 1 Then
-            NREG = CInt((DataFStream.Length / REGLEN)) + 1
+        ' "\" divides as integers, and adding REGLEN - 1 counts a trailing partial record as a
+        ' whole one: 5050 bytes give 51 records and 5150 bytes give 52.
+        If NREG < CInt((DataFStream.Length + REGLEN - 1) \ REGLEN) + 1 Then
+            NREG = CInt((DataFStream.Length + REGLEN - 1) \ REGLEN) + 1
         End If
         KeyBWrite.BaseStream.Seek(3, SeekOrigin.Begin)
         KeyBWrite.Write(NREG)
@@ -651,7 +652,8 @@ Exit_Funtion:
 
     ''' <summary>
     ''' Places a key in a leaf in order. Equal keys are ordered by ascending record number. Returns
-    ''' False when the leaf is full or CheckBottomRec is still set, meaning new_page must run.
+    ''' False when the leaf is full or CheckBottomRec is still set below the root, meaning new_page
+    ''' must run.
     ''' </summary>
     Private Function InsertKey(ByVal Pcounter As Integer, ByVal MaxRecs As Integer, ByVal Data_Key_Lgth As Integer, ByVal Key_Offset As Integer, ByVal Dato() As Byte, ByVal nreg1 As Integer) As Boolean
         Dim INF As Integer
@@ -822,7 +824,7 @@ Exit_Funtion:
         Else
             InsertKey = True
         End If
-        If CheckBottomRec Then InsertKey = False
+        If CheckBottomRec And Pcounter > 0 Then InsertKey = False
     End Function
 
     ''' <summary>
