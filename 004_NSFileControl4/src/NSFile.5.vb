@@ -617,7 +617,7 @@ Partial Public Class NSFile
                 If dato.Length = KEY_SIZE Then
                     ' FindBAinBA matches letters in either case: a stored byte 32 above the dato
                     ' byte also counts. A '?' after the first byte of dato matches any byte. So
-                    ' this shortcut can accept an entry that is not byte-equal to dato.
+                    ' a hit is taken only for a counted entry that is byte-equal to dato.
                     xKeyPointer = FindBAinBA(PageData(xPoKeyData), dato, True) + 1
                     If xKeyPointer = 0 Then
                         ErroIdx = 12
@@ -629,7 +629,7 @@ Partial Public Class NSFile
                         ' which is entry 2.
                         loptr = (xKeyPointer - 4) \ (KEY_SIZE + 4)
 
-                        If loptr = ((xKeyPointer - 4) / (KEY_SIZE + 4)) Then
+                        If loptr = ((xKeyPointer - 4) / (KEY_SIZE + 4)) AndAlso loptr < GetNumRecs(xPoKeyData) AndAlso BCompareEqual(dato, PageData(xPoKeyData), 3 + Data_Key_Lgth * loptr) Then
                             'Good position found. Work finished. 
                             'All other code in this IF aren't necessary
                             Exit Do
@@ -738,7 +738,7 @@ Partial Public Class NSFile
     Private Function FindFirstIndex(Source() As Byte, Find As Byte, IsText As Boolean, Start As Long) As Int32
         Dim i, xFind As Int32
         i = Array.IndexOf(Source, Find, CInt(Start))
-        If IsText Then
+        If IsText AndAlso Find < 224 Then
             xFind = Array.IndexOf(Source, CByte(Find + 32), CInt(Start))
             If xFind > -1 AndAlso (xFind < i Or i = -1) Then
                 i = xFind
