@@ -501,8 +501,10 @@ Partial Public Class NSFile
             Next
         End If
         JustKeys = GetInsKeys(0)
+        Dim NregTaken As Boolean = False
         Try
             NREG = get_next_available_key()
+            NregTaken = True
             PutIns(NREG)
             If FlushEachRecord Then FlushWriteTransaction()
             insert_keys(JustKeys, NREG)
@@ -516,7 +518,7 @@ Partial Public Class NSFile
             ' Apart from exceptions with this HResult, any failure after a record number was taken
             ' marks that record deleted. Errors from that marking are swallowed so the original
             ' exception propagates.
-            If NREG > 0 AndAlso ex.HResult <> -2146233088 Then
+            If NregTaken AndAlso NREG > 0 AndAlso ex.HResult <> -2146233088 Then
                 Try
                     MarkAnulado(NREG)
                     FlushWriteTransaction()
@@ -684,6 +686,7 @@ Partial Public Class NSFile
         Dim sourceName As String = Source.Name
         Dim destName As String = Destination.Name
         Dim backupName As String = destName & ".bak"
+        Dim backedUp As Boolean = False
 
         Source.Flush(True)
         Destination.Flush(True)
@@ -692,7 +695,7 @@ Partial Public Class NSFile
 
         Try
             If IO.File.Exists(backupName) Then IO.File.Delete(backupName)
-            If IO.File.Exists(destName) Then IO.File.Move(destName, backupName)
+            If IO.File.Exists(destName) Then IO.File.Move(destName, backupName) : backedUp = True
             IO.File.Move(sourceName, destName)
 
             If Not IO.File.Exists(destName) OrElse New IO.FileInfo(destName).Length < 0 Then
@@ -702,8 +705,8 @@ Partial Public Class NSFile
             If IO.File.Exists(backupName) Then IO.File.Delete(backupName)
         Catch
             Try
-                If IO.File.Exists(destName) Then IO.File.Delete(destName)
-                If IO.File.Exists(backupName) Then IO.File.Move(backupName, destName)
+                If backedUp AndAlso IO.File.Exists(destName) Then IO.File.Delete(destName)
+                If backedUp AndAlso IO.File.Exists(backupName) Then IO.File.Move(backupName, destName)
             Catch
             End Try
             Throw
@@ -821,6 +824,7 @@ Partial Public Class NSFile
                 Return i - 1
             End If
         Next
+        Return 10
     End Function
 #End Region
 End Class
