@@ -774,7 +774,7 @@ Partial Public Class NSFile
         End If
         If Not IsNothing(Image) Then
 
-            If Not (IsOverWrite) Then PosR = PDF.FStream.Length
+            If Not (IsOverWrite) Then PosR = PDF.FStream.Length Else PosR = Dat.Offset - 1
 
             LockCount = 0
             PDF.Write(Image, PosR)
