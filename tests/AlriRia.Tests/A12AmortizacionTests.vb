@@ -64,6 +64,9 @@ Public Class A12AmortizacionTests
         Assert.Equal("2180000001", U.Pedir("DATOSAMORT", "2818000001" & vbTab & "2" & E).Split(CChar(vbTab))(1))
         Assert.Equal("NF", U.Pedir("DATOSAMORT", "2819999999" & vbTab & "2" & E))
         Assert.Equal("", U.Pedir("DATOSAMORT", "2999999999" & vbTab & "0" & E))
+        ' At 15 % the life is 100 / 15 = 6 years and 8 months.
+        Dim Fresa = Menu("AmortNuevo", "a" & vbTab & "b" & vbTab & "c" & vbTab & "d" & vbTab & "15", "Fresadora", "1", "", "Maquinaria, 213", "Nave 1", "6000")
+        Assert.Equal({"6", "8"}, {Datos(Fresa)(17), Datos(Fresa)(18)})
     End Sub
 
     <Fact> Public Sub CuotaAnualCalculadaAMano()

@@ -205,6 +205,8 @@ Public Class A9CarteraTests
         Asiento("12/02/25", "4300000002", "7000000001", "FRA 2001", "80")
         Assert.Equal("Taller" & vbCrLf, Pedir("LPARTIDASVIVAS", "CONSULTAEMPRESAS|"))
         Assert.Contains("4300000002" & vbTab & "4300000002", Pedir("LPARTIDASVIVAS", "LEERCUENTAS|43000~1"))
+        ' Without the balance flag every account of the prefix is listed.
+        Assert.Contains("4300000001" & vbTab & "4300000001", Pedir("LPARTIDASVIVAS", "LEERCUENTAS|43000~0"))
         ' The invoice and its collection share reference 1001: both are matched under RF-1.
         Dim Partidas = Filas(Pedir("LPARTIDASVIVAS", "PVPORIMPORTES|4300000001"))
         Assert.Equal({"FRA 1001|RF-1|1", "FRA 1002|1002|-1", "Cobro FRA 1001|RF-1|1"}, Partidas.Select(Function(F) F(4) & "|" & F(11) & "|" & F(13)))

@@ -38,6 +38,7 @@ Public Class ReglasTests
         Assert.True(W.IsValidSpanishIBAN("ES91 2100 0418 4502 0005 1332"))
         Assert.False(W.IsValidSpanishIBAN("ES9121000418450200051333"))
         Assert.StartsWith("ERROR", W.GenerateSpanishIBAN("2100041845"))
+        Assert.StartsWith("ERROR", W.GenerateSpanishIBAN("2100-0418-45-020005133X"))
     End Sub
 
     <Fact> Public Sub RespuestaSiiSinCsv()
