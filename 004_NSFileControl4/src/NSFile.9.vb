@@ -819,19 +819,20 @@ Partial Public Class NSFile
     End Function
 
     Private Function CleanAbs(ByVal Params As String) As String
-        Dim ab As Integer = InStr(Params.ToUpper, "ABS")
+        Dim ab As Integer = InStr(Params.ToUpper, "ABS(")
         If ab > 0 Then
-            Dim abp As Integer = InStr(ab, Params.ToUpper, ")")
-            ' Replace with a start position returns only the text from that position on, so
-            ' anything before ABS is dropped, and count 1 removes just the first ")" after it.
-            ' Example: "ABS(NAME=X)" becomes "ABS(NAME=X" and then "NAME=X".
-            Params = Replace(Params, ")", "", ab, 1)
-            Params = Params.ToUpper.Replace("ABS(", "")
+            ' The ")" that closes the group is found by counting parentheses, and it goes with
+            ' the "ABS(". Example: "ABS((NAME=X) OR (NAME=Y))" becomes "(NAME=X) OR (NAME=Y)".
+            Dim abp As Integer, Depth As Integer = 0
+            For abp = ab + 3 To Len(Params)
+                If Mid(Params, abp, 1) = "(" Then Depth += 1
+                If Mid(Params, abp, 1) = ")" Then Depth -= 1
+                If Depth = 0 Then Exit For
+            Next
+            Params = UCase(Left(Params, ab - 1) & Mid(Params, ab + 4, abp - ab - 4) & Mid(Params, abp + 1))
         End If
 
-        If InStr(Params.ToUpper, "ABS") > 0 Then Params = CleanAbs(Params)
-        ' Every remaining ")" is removed, not only those that closed an ABS group.
-        Params = Params.Replace(")", "")
+        If InStr(Params.ToUpper, "ABS(") > 0 Then Params = CleanAbs(Params)
         Return Params
     End Function
 
