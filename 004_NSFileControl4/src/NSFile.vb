@@ -654,7 +654,7 @@ Partial Public Class NSFile
 
 
         If Len(Trim(Parametros)) > 0 Then
-            Return FilterProcess(P, NNREGS1, OrderIdx)
+            Return FilterProcess(Trim(Mid(Parametros, InStr(Parametros, " ") + 1)), NNREGS1, OrderIdx)
         End If
 
         Return NNREGS1
