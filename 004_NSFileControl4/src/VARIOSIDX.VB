@@ -46,7 +46,7 @@ Module VariosIdx
     End Function
     Public Function cCSng(Valor As String) As Single
         If Valor = "" Then cCSng = 0 : Exit Function
-        If Double.IsNaN(Valor) Then cCSng = 0 : Exit Function
+        If Not IsNumeric(Valor) OrElse Double.IsNaN(CDbl(Valor)) Then cCSng = 0 : Exit Function
         If Valor.IndexOf("E") > -1 Then Return Math.Round(CDbl(Valor), 10)
 
         If InStr(Valor, ".") Then Mid(Valor, InStr(Valor, "."), 1) = DecimalSep()
