@@ -161,6 +161,21 @@ Public Class JobTests
             X.T.Update()
             Assert.Equal("Una nota bastante mas larga", X.T.Fields(4))
             Assert.Equal(New Byte() {9, 8}, X.T.FieldsB(6))
+            ' An image that fits is written over its own bytes, leaving the images around it.
+            For Each Codigo In {"C002", "C003"}
+                X.T.AddNew()
+                X.T.Fields(1) = Codigo
+                X.T.FieldsB(6) = {5, 6}
+                X.T.Update()
+            Next
+            X.T.SeekKey("C002")
+            X.T.Edit()
+            X.T.FieldsB(6) = {4, 3}
+            X.T.Update()
+            For Each Expected In {({"C001", New Byte() {9, 8}}), ({"C002", New Byte() {4, 3}}), ({"C003", New Byte() {5, 6}})}
+                X.T.SeekKey(Expected(0))
+                Assert.Equal(Expected(1), X.T.FieldsB(6))
+            Next
         End Using
     End Sub
 

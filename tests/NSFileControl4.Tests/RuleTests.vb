@@ -46,9 +46,11 @@ Public Class RuleTests
     <InlineData("SALDO > 100 OR CODIGO = C001", "C005,C001")>
     <InlineData("(SALDO = 10) OR (UNIDADES = 5)", "C001,C004")>
     <InlineData("CODIGO = C001 OR (SALDO > 20 AND UNIDADES < 3)", "C001,C002,C005")>
+    <InlineData("(SALDO > 20 AND UNIDADES < 3) OR CODIGO = C001", "C002,C005,C001")>
     <InlineData("NOTAS LIKE *DIAS*", "C005")>
     <InlineData("* LIKE MARTA", "C005")>
     <InlineData("ABS(SALDO = 3)", "C003")>
+    <InlineData("ABS(UNIDADES = 5)", "C001")>
     <InlineData("FROM (CODIGO = C002) TO (CODIGO = C004)", "C002,C003,C004")>
     <InlineData("CODIGO > C001 AND SUM{3,7} > 20", "C002,C005")>
     <InlineData("ALTA >= 01/03/2024", "C005,C003")>
