@@ -74,6 +74,10 @@ Public Class A11ConciliacionTests
         Assert.Equal(vbTab & "Saldo Final Banco..." & vbTab & vbTab & "1794,5" & vbTab & vbTab & vbTab & vbTab & "Saldo Final Contabilidad..." & vbTab & "1334,5" & vbTab, R(12))
         ' The same through menu 352 (the older Conciliacion).
         Assert.Equal(String.Join(vbCr, R), Menu("352", "x", "marzo.q43", "5720000001", "01/03/2025", "31/03/2025", "1", "0", "0", "0"))
+        ' From a start date inside the year its own entries are in the period, not in the opening balance.
+        Dim Desde5 = Conciliacion("CONCILIA|x~marzo.q43~5720000001~05/03/2025~31/03/2025~1")
+        Assert.EndsWith("Saldo Inicial Contabilidad..." & vbTab & "0" & vbTab, Filas(Desde5)(1))
+        Assert.Equal(Desde5, Menu("352", "x", "marzo.q43", "5720000001", "05/03/2025", "31/03/2025", "1", "0", "0", "0"))
         ' Only the differences, then the plain listing with its running balance (HTML).
         Dim D = Filas(Conciliacion("CONCILIA|x~marzo.q43~5720000001~01/03/2025~31/03/2025~2"))
         Assert.StartsWith("25/03/2025", D(2))
@@ -98,6 +102,12 @@ Public Class A11ConciliacionTests
         Assert.Equal({"20/03/2025", "21/03/2025", " "}, R.Skip(2).Take(3).Select(Function(F) F.Split(CChar(vbTab))(0)))
         Assert.Contains(vbTab & "000003" & vbTab & "Comision", R(4))
         Assert.EndsWith(vbTab & " " & vbTab & "-12,5", R(4))
+        ' An overdrawn account (key 1 at position 33 of record 11) opens below zero.
+        File.WriteAllText(Path.Combine(Subidas, "deudor.q43"), Norma43("250301", "250331", 1000, {"250305", "2", "1210", "TRANSF", "COBRO"}).Remove(32, 1).Insert(32, "1"))
+        Menu("351", "x", "deudor.q43")
+        Dim Deudor = Conciliacion("CONCILIA|x~deudor.q43~5720000001~01/03/2025~31/03/2025~1")
+        Assert.StartsWith(vbTab & "Saldo Inicial Banco..." & vbTab & "-1000" & vbTab, Filas(Deudor)(1))
+        Assert.Equal(Deudor, Menu("352", "x", "deudor.q43", "5720000001", "01/03/2025", "31/03/2025", "1", "0", "0", "0"))
 
         Assert.Equal("ERROR Por favor seleccione correctamnete las Fechas", Conciliacion("CONCILIA|x~marzo.q43~5720000001~31/03/2025~01/03/2025~1"))
         Assert.Equal("ERROR Cuenta Contable Sin Movimientos...", Conciliacion("CONCILIA|x~marzo.q43~5720000009~01/03/2025~31/03/2025~1"))
