@@ -161,10 +161,7 @@ Partial Public Class CNSII
                         End If
 
 
-                        ' InStr is a substring test on the whole CuentasClientesContado text, so
-                        ' part of an account number also matches. When that text is not empty, a
-                        ' blank account returns 1 and is treated as a cash customer.
-                        If InStr(1, CuentasClientesContado, Trim(DetIva.IVACLIENTEPROVEEDOR)) <> 0 Then
+                        If CuentaEnLista(CuentasClientesContado, DetIva.IVACLIENTEPROVEEDOR) Then
                             CambioTipoClave = True
                         Else
                             If Trim(UCase(ClavesOpTiposIVAIGIC(Val(ValTIVA(DetIva.IVATIPOIVAIGIC))))) = "J" Or (Trim(UCase(ClavesOpTiposIVAIGIC(Val(ValTIVA(DetIva.IVATIPOIVAIGIC))))) = "A") Then
