@@ -176,7 +176,7 @@ Public Class A7IvaTests
         Assert.Contains("11/05/25" & vbTab & "000006" & vbTab & vbTab & "10" & vbTab & "Asiento descuadrado", Busqueda)
         Assert.Equal("11/05/25" & vbTab & "000006" & vbTab & "10" & vbCrLf, Menu(Libro, "270", "", "01/01/25", "0", "0", "0", "0", "0"))
         Assert.Equal("MSG Fecha no válida", Menu(Libro, "270", "", "xx", "0", "0", "0", "0", "0"))
-        Assert.Equal("OK", Pedir(Libro, "DESCUADRESPORCUENTAIVAYTIPO", "4770000021#01#R"))
+        Assert.Contains("4770000021" & vbTab & "10/05/25" & vbTab & "000005" & vbTab & "-21" & vbTab & "No tiene equivalencia en el libro de IVA/IGIC", Pedir(Libro, "DESCUADRESPORCUENTAIVAYTIPO", "4770000021#01#R"))
     End Sub
 
     <Fact> Public Sub CrearRegistrosDeIvaQueFaltan()

@@ -29,6 +29,7 @@ Public Class ReglasTests
         Assert.True(LgVarios.m_ComprobarNif("B12345674"))
         Assert.False(LgVarios.m_ComprobarNif("B12345675"))
         Assert.True(LgVarios.m_ComprobarNif("FR12345678"))
+        Assert.True(LgVarios.m_ComprobarNif("SE556677889901"))
         Assert.False(LgVarios.m_ComprobarNif("1234"))
     End Sub
 
