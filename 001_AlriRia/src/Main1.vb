@@ -210,6 +210,7 @@ Module Main1
             Else
                 Dim FS As New FileStream(Empresa, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite)
                 Dim BW As New BinaryWriter(FS)
+                Try
                 BW.Seek(Offsets.Offset - 1, SeekOrigin.Begin)
                 Dim aA() As Byte
                 Select Case Offsets.Type
@@ -241,13 +242,16 @@ Module Main1
                         BW.Write(CDbl(Valor))
 
                     Case NSVars.NSInteger
-                        BW.Write(CInt(Valor))
+                        ' A 2-byte field takes a Short; the 4-byte counters keep the whole Integer.
+                        If Offsets.Length = 2 Then BW.Write(CShort(Valor)) Else BW.Write(CInt(Valor))
 
                     Case NSVars.NSShort
                         BW.Write(CShort(Valor))
 
                 End Select
-                FS.Close()
+                Finally
+                    FS.Close()
+                End Try
             End If
         Catch ex As Exception
             Return ex.ToString()
@@ -285,6 +289,8 @@ Module Main1
             While Not EOF(nFile)
                 Desc = LineInput(nFile)
                 If Len(Desc) = 0 Then Continue While
+                ' The Chr(26) end marker ends the read, so text left after it is not copied back.
+                If Asc(Desc) = 26 Then Exit While
                 If Asc(Desc) < 32 Then Continue While
                 ReDim Preserve Vector(nToLine)
 
@@ -315,9 +321,7 @@ Module Main1
             Next
             FilePut(nFile, Chr(26))
             Unlock(nFile)
-            If nFile <> 31 Then
-                FileClose(nFile)
-            End If
+            FileClose(nFile)
         End If
     End Sub
     Public Function CleanSemicolons(ByVal Texto As String) As String
