@@ -131,6 +131,7 @@ Public Class WsIvaIgic
                 Return "ERROR: " + Err.Description
             End Try
         Next
+        FS.SetLength(FS.Position)
         FS.Close()
         Return "OK"
     End Function
