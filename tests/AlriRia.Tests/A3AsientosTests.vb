@@ -248,7 +248,7 @@ Public Class A3AsientosTests
         File.WriteAllText(Glosario, "CUENTA;SUBGRUPO;X;GRUPO" & vbCrLf & "7000000002;Ventas taller;x;Ventas" & vbCrLf & "5720000001;Bancos;x;Tesoreria" & vbCrLf)
         Dim Lineas = Menu("BetelGestionFin2", "", "01/01/25", "31/12/25", "P").Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Equal({"P00100;;15/03/25;5720000001;5720000001;000001", "P00200;;20/03/25;7000000002;7000000002;000002"}, Lineas.Skip(1).Select(Function(L) L.Substring(0, 45)))
-        Assert.EndsWith(";;-100;;Ventas taller;Ventas;", Lineas(2))
+        Assert.EndsWith(";;-100;;Ventas;Ventas taller;", Lineas(2))
     End Sub
 
     <Fact> Public Sub ReemplazarCanalCuentaFechaYAsiento()

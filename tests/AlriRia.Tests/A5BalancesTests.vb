@@ -113,17 +113,18 @@ Public Class A5BalancesTests
 
     <Fact> Public Sub BalanceEspecial()
         ' A .nsb: title, two column headings, line count, then eight tab fields a line.
-        Dim Lineas = {"F|Tesoreria||57|F|Capital||10", "F|Clientes||43|F|Hacienda||47", "G|Total activo|||G|Total pasivo||", "D|Perdidas|||D|Beneficio||"}
+        Dim Lineas = {"F|Tesoreria||57|F|Capital||10", "F|Clientes||43|F|Hacienda||47", "G|Total activo|||G|Total pasivo||", "D|Perdidas|||D|Beneficio||", "F|Caja menos caja||57, -57|F|||"}
         Dim Cabecera = Text.Encoding.ASCII.GetBytes("Balance de prueba".PadRight(26) & "ACTIVO".PadRight(20) & "PASIVO".PadRight(20))
         Dim Cuerpo = Text.Encoding.ASCII.GetBytes(String.Join(vbCr, Lineas).Replace("|", vbTab))
         Directory.CreateDirectory(Path.Combine(Sitio, "Uploads"))
-        File.WriteAllBytes(Path.Combine(Sitio, "Uploads", "Prueba.nsb"), Cabecera.Concat(BitConverter.GetBytes(CShort(4))).Concat(Cuerpo).ToArray)
+        File.WriteAllBytes(Path.Combine(Sitio, "Uploads", "Prueba.nsb"), Cabecera.Concat(BitConverter.GetBytes(CShort(5))).Concat(Cuerpo).ToArray)
         Assert.Equal("ERROR Debe seleccionar una archivo de balance", Menu("44", "Prueba.txt"))
         Assert.Equal("ERROR Debe seleccionar un balance", Menu("44", ""))
         Assert.Equal("OK", Menu("44", "Prueba.nsb"))
         Assert.Equal("Prueba", XElement.Parse(U.Pedir("LISTABALANCES", E)).Element("C1").Value)
         Dim Anual = Menu("43", "Prueba", "0", "12", "0", "", "0")
         Assert.Equal({"Tesoreria", "", "881,00", "Capital", "", "1.000,00"}, Fila(Anual, "Tesoreria"))
+        ' The last line, "57, -57", subtracts after a comma and a space, so it adds nothing here.
         Assert.Equal({"Total activo", "", "881,00", "Total pasivo", "", "1.021,00"}, Fila(Anual, "Total activo"))
         Assert.Equal({"Perdidas", "", "140,00", "Beneficio", "", ""}, Fila(Anual, "Perdidas"))
         ' Between dates (431): January and February only.

@@ -114,7 +114,8 @@ Public Class A7IvaTests
         Assert.Contains(" 100,00 08 7,00 7,00 107,00 ", Texto(Menu(U, "9", "", "01/01/25", "31/12/25", "", "", "Libro", "", "", "0")))
         ' GRABARTIPOSIVA rewrites the shared file from its first record.
         Assert.Equal("", Pedir(U, "GRABARTIPOSIVA", "<TIPO NUM=""1"" DES=""NORMAL"" IVA=""21"" RE=""5.2""/>"))
-        Assert.Equal("01 NORMAL 21,00+5,20=26,20", XElement.Parse(U.Pedir("LEERTIPOSIVA", "<X/>")).Element("TIVA").Value)
+        ' The shorter list leaves none of the earlier types behind.
+        Assert.Equal({"01 NORMAL 21,00+5,20=26,20"}, XElement.Parse(U.Pedir("LEERTIPOSIVA", "<X/>")).Elements("TIVA").Select(Function(T) T.Value))
         Assert.StartsWith("01 " & vbTab & "IVA GENERAL" & vbTab, Pedir(U, "CLIPTIPOSIVA", ""))
     End Sub
 
