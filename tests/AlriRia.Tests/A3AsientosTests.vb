@@ -153,6 +153,14 @@ Public Class A3AsientosTests
         ' The page shown starts at the first record: nothing before it, the same page again.
         Assert.Equal("MSGNo hay apuntes contables", Pedir("GETPREVIOASTO", "P0"))
         Assert.Contains("000002", Pedir("GETPREVIOASTO", "C1"))
+        ' An entry written in lower case is saved too.
+        Assert.StartsWith("OK", Pedir("GRABARASIENTO", "<asiento NUMERO=""(AUTO)"" FECHA=""02/04/25""><apunte CUENTA=""5720000001"" DESCRIPCION=""Cobro"" TIPO=""D"" IMPORTE=""5""/><apunte CUENTA=""7000000001"" DESCRIPCION=""Cobro"" TIPO=""H"" IMPORTE=""5""/></asiento>"))
+        Assert.Equal({"000003 5720000001", "000003 7000000001"}, Diario("01/04/25", "30/04/25"))
+        ' A page of one line ends after entry 1 with a link whose values MASDIARIO reads back.
+        Assert.Equal("", Pedir("WRITEGLOBALCONFIG", "Lineas" & vbTab & "1"))
+        Dim Pagina = Menu(30, "", "01/01/25", "000001", "31/12/25", "999999", "", "0", "z", "1", "0", "0", "0", "1", "0", "0", "0", "1")
+        Dim Enlace = System.Text.RegularExpressions.Regex.Match(Pagina, "AceptarAjax\(701,'([^']*)'").Groups(1).Value
+        Assert.Contains("Total Asiento", Pedir("MASDIARIO", Enlace))
     End Sub
 
     <Fact> Public Sub ExtractosDeCuentaYDeCentro()

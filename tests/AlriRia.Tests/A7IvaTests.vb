@@ -109,6 +109,7 @@ Public Class A7IvaTests
         Assert.Equal("", U.Pedir("TIPOIVAPOREMPRESA", "1<EMPRESA>Taller</EMPRESA>"))
         Assert.Equal("OK", Pedir(U, "WSIVAIGIC", "GRABARLOSTIPOSIVA|08 @~IVA ESPECIAL@~7@~0@~@~"))
         Assert.Contains("08 @~IVA ESPECIAL@~7,00@~0,00@~@~", Pedir(U, "WSIVAIGIC", "EDITARLOSTIPOSIVA|X"))
+        Assert.Equal(300, Pedir(U, "CLIPTIPOSIVA", "").Split({vbCr}, StringSplitOptions.RemoveEmptyEntries).Select(Function(L) L.Split(CChar(vbTab))(0)).Distinct().Count())
         Assert.Equal("", Pedir(U, "WSIVAIGIC", "OTRA|X"))
         Factura(U, "15/03/25", "4300000001", "B12345674", "E1", 100, "08", 7)
         Assert.Contains(" 100,00 08 7,00 7,00 107,00 ", Texto(Menu(U, "9", "", "01/01/25", "31/12/25", "", "", "Libro", "", "", "0")))

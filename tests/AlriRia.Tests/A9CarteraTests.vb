@@ -183,7 +183,7 @@ Public Class A9CarteraTests
     <Fact> Public Sub FacturasPendientesDeEsteAñoYDelAnterior()
         Dim Iva As String = "<IVA CUENTA=""4300000001"" TITULO=""CLIENTE UNO"" NIF=""11111111H"" FACTURA=""{0}"" BASE=""{1}"" TIPO=""01"" FECHA_FRA=""{2}"" TOTAL=""{3}"" SRTC=""S"" CTA_IVA=""4770000021"" ORDEN=""(AUTO)""/>"
         U.CrearEmpresa("Taller24", "24")
-        Assert.Equal("La empresa no existe", Pedir("LOADFACTURAS", "4300000001"))
+        Assert.Equal("ERROR:La empresa no existe", Pedir("LOADFACTURAS", "4300000001"))
         Pedir("PUTTOTAL", "Empresa Anterior<VALOR>Taller24</VALOR>")
         Asiento("10/03/25", "4300000001", "7000000001", "Fra 7", "121", String.Format(Iva, "F-7", "100", "10/03/25", "121"))
         Asiento("10/12/24", "4300000001", "7000000001", "Fra 3", "60.5", String.Format(Iva, "F-3", "50", "10/12/24", "60.5"), "Taller24")

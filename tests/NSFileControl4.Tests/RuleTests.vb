@@ -51,6 +51,7 @@ Public Class RuleTests
     <InlineData("* LIKE MARTA", "C005")>
     <InlineData("ABS(SALDO = 3)", "C003")>
     <InlineData("ABS(UNIDADES = 5)", "C001")>
+    <InlineData("ABS(SALDO = 3) AND NOMBRE <> ABSALON", "C003")>
     <InlineData("FROM (CODIGO = C002) TO (CODIGO = C004)", "C002,C003,C004")>
     <InlineData("CODIGO > C001 AND SUM{3,7} > 20", "C002,C005")>
     <InlineData("ALTA >= 01/03/2024", "C005,C003")>
