@@ -224,6 +224,12 @@ Partial Friend Class H_varios
     End Function
 
 
+    ' Compares two operands as numbers when both are numeric, otherwise as text.
+    Private Shared Function CompararOperandos(ByVal Op1 As String, ByVal Op2 As String) As Integer
+        If IsNumeric(Op1) AndAlso IsNumeric(Op2) Then Return CType(Op1, Double).CompareTo(CType(Op2, Double))
+        Return StrComp(Op1, Op2, CompareMethod.Binary)
+    End Function
+
     ''' <summary>
     ''' Results are strings: a number passed through RoundD(..., 2), "" when nothing resolves, and
     ''' "-1" or "0" for true or false, matching VB's True = -1.
@@ -404,7 +410,7 @@ Partial Friend Class H_varios
                 Dim Op1 As String = ResolveFormula(Operandos(0), Hoja)
                 Dim Op2 As String = ResolveFormula(Operandos(1), Hoja)
                 ' ">" and "<" compare as numbers when both sides are numeric, otherwise as text.
-                If (IsNumeric(Op1) AndAlso IsNumeric(Op2) AndAlso CType(Op1, Double) > CType(Op2, Double)) OrElse (Not (IsNumeric(Op1) AndAlso IsNumeric(Op2)) AndAlso Op1 > Op2) Then
+                If CompararOperandos(Op1, Op2) > 0 Then
                     Return "-1"
                 Else
                     Return "0"
@@ -415,7 +421,7 @@ Partial Friend Class H_varios
                 Dim Op1 As String = ResolveFormula(Operandos(0), Hoja)
                 Dim Op2 As String = ResolveFormula(Operandos(1), Hoja)
 
-                If (IsNumeric(Op1) AndAlso IsNumeric(Op2) AndAlso CType(Op1, Double) < CType(Op2, Double)) OrElse (Not (IsNumeric(Op1) AndAlso IsNumeric(Op2)) AndAlso Op1 < Op2) Then
+                If CompararOperandos(Op1, Op2) < 0 Then
                     Return "-1"
                 Else
                     Return "0"

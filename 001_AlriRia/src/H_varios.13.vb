@@ -558,7 +558,7 @@ Partial Friend Class H_varios
                         Dim arr() As String = formulas(0).Split(">")
                         ' Operands are compared as numbers when both are numeric, otherwise
                         ' as strings.
-                        If (IsNumeric(arr(0)) AndAlso IsNumeric(arr(1)) AndAlso CDbl(arr(0)) > CDbl(arr(1))) OrElse (Not (IsNumeric(arr(0)) AndAlso IsNumeric(arr(1))) AndAlso arr(0) > arr(1)) Then
+                        If CompararOperandos(arr(0), arr(1)) > 0 Then
                             Return formulas(1)
                         Else
                             Return formulas(2)
@@ -567,7 +567,7 @@ Partial Friend Class H_varios
                         Dim arr() As String = formulas(0).Split("<")
                         ' "<" is resolved by testing arr(0) < arr(1), so equal operands give
                         ' the "else" part.
-                        If (IsNumeric(arr(0)) AndAlso IsNumeric(arr(1)) AndAlso CDbl(arr(0)) < CDbl(arr(1))) OrElse (Not (IsNumeric(arr(0)) AndAlso IsNumeric(arr(1))) AndAlso arr(0) < arr(1)) Then
+                        If CompararOperandos(arr(0), arr(1)) < 0 Then
                             Return formulas(1)
                         Else
                             Return formulas(2)

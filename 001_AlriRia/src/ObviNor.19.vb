@@ -117,6 +117,7 @@ Partial Friend Class ObviNor
 
         Dim Marcas As New System.Text.StringBuilder
         Marcas.Append(Index & "|")
+        Dim Referencias(1) As String
         Try
         For Each Reg As Integer In Regs
             DB.BookMark = Reg
@@ -242,18 +243,8 @@ Partial Friend Class ObviNor
                 MTabla.Append(vbCrLf)
             End If
         Next
-        Catch
-            DB.CloseDB()
-            DBPlanC.CloseDB()
-            DBAnali.CloseDB()
-            If ModuloElectricas Then
-                DBElectric.CloseDB()
-            End If
-            Throw
-        End Try
 
         If Regs.Count = 0 Then Regs.Add(0)
-        Dim Referencias(1) As String
 
         Select Case Index
             Case 0
@@ -266,12 +257,14 @@ Partial Friend Class ObviNor
                 Referencias(1) = DB.KField(1, 0) & vbTab & DB.KField(3, 0)
         End Select
 
+        Finally
         DB.CloseDB()
         DBPlanC.CloseDB()
         DBAnali.CloseDB()
         If ModuloElectricas Then
             DBElectric.CloseDB()
         End If
+        End Try
         File.WriteAllText(DatosDir("") & "F" & Right(Usuario, 4) & "xx.nsf", Marcas.ToString)
 
         If IncluirRef Then Ref = Chr(9)
