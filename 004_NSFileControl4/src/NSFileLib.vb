@@ -386,7 +386,7 @@ Partial Public Class NSFile
           ErroIdx = 0
           Do While IsAnulado(NREG)
             FilterCount += 1
-            If FilterCount < Nregs.GetUpperBound(0) Then
+            If FilterCount <= Nregs.GetUpperBound(0) Then
               NREG = Nregs(FilterCount)
             Else
               ErroIdx = 15
@@ -436,8 +436,9 @@ Partial Public Class NSFile
       ' Matching is by substring, so the last matching resource wins. At most 20000 bytes are
       ' read.
       If ResourceName.ToUpper().Contains(TableFile) Then
-        Dim Reader As New BinaryReader(Assembly.GetManifestResourceStream(ResourceName))
-        TabData = Reader.ReadBytes(20000)
+        Using Reader As New BinaryReader(Assembly.GetManifestResourceStream(ResourceName))
+          TabData = Reader.ReadBytes(20000)
+        End Using
       End If
     Next
     OpenFile(FileName, "")
