@@ -268,15 +268,18 @@ Public Class PutNSFJson
 
         Dim NSF As New NSFile("", "", False)
 
-        If info.TableDir > "" Then
-            NSF.OpenFile(info.File, info.TableDir)
-        Else
-            Dim TemAssembly As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom(info.CodeBase)
-            NSF.OpenFile(info.File, TemAssembly)
-        End If
+        Try
+            If info.TableDir > "" Then
+                NSF.OpenFile(info.File, info.TableDir)
+            Else
+                Dim TemAssembly As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom(info.CodeBase)
+                NSF.OpenFile(info.File, TemAssembly)
+            End If
 
-        NSF.PutNSFJson(info)
-        NSF.CloseDB()
+            NSF.PutNSFJson(info)
+        Finally
+            NSF.CloseDB()
+        End Try
 
     End Sub
 
