@@ -67,8 +67,8 @@ Public Class WebForm1
 
     ''' <summary>
     ''' Writes the sheet count to TextBox2, then collects every non-blank cell of each sheet into
-    ''' Salida, each entry ending in a carriage return. Closes Libro at the end, so callers must not
-    ''' use it afterwards.
+    ''' Salida, each entry ending in a carriage return, and shows it in Label1. Closes Libro at the
+    ''' end, so callers must not use it afterwards.
     ''' </summary>
     Private Sub ExcelVBA(ByVal Libro As IWorkbook)
         Dim cont_filas As Integer
@@ -142,6 +142,7 @@ Public Class WebForm1
 
         Next
         '------------------------------------
+        Label1.Text = Salida.ToString()
         Libro.Close()
 
     End Sub
@@ -154,14 +155,17 @@ Public Class WebForm1
         app = engine.Excel
         ' Only opens the template, takes its first sheet and closes it; nothing is read, changed
         ' or saved.
-        Dim libro As IWorkbook = engine.Excel.Workbooks.Open(Server.MapPath("FormulaTemplate.xls"))
-        Dim Hoja As IWorksheet
-        Hoja = libro.Worksheets(0)
+        Try
+            Dim libro As IWorkbook = engine.Excel.Workbooks.Open(Server.MapPath("FormulaTemplate.xls"))
+            Dim Hoja As IWorksheet
+            Hoja = libro.Worksheets(0)
 
-        ' Closing the workbook
-        libro.Close()
-        engine.ThrowNotSavedOnDestroy = False
-        engine.Dispose()
+            ' Closing the workbook
+            libro.Close()
+        Finally
+            engine.ThrowNotSavedOnDestroy = False
+            engine.Dispose()
+        End Try
     End Sub
 
 
