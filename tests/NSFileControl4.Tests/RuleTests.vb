@@ -106,6 +106,8 @@ Public Class RuleTests
             Assert.DoesNotContain("ANULADO", X.T.GetDataString(1))
             X.T.Filter("ALL", 0, 2000000000, "P1")
             Assert.Equal("C001,C003,C004,C005,C006", X.Walk)
+            X.T.DeleteMany({1, 3, 4, 5})
+            Assert.Equal("C006", X.Walk)
         End Using
     End Sub
 

@@ -48,8 +48,10 @@ Public Class PageTests
     End Function
 
     <Fact>
-    Public Sub Button5ShowsTheSheetCountOfLibro4()
-        Assert.Matches("value=""3"" name=""TextBox2""", Press("Button5"))
+    Public Sub Button5ShowsTheSheetCountAndTheCellsOfLibro4()
+        Dim page As String = Press("Button5")
+        Assert.Matches("value=""3"" name=""TextBox2""", page)
+        Assert.Contains("Resultado" & vbCr & "=B2-B3", page)
     End Sub
 
     <Fact>
