@@ -4,7 +4,7 @@ Imports System.Xml.Linq
 Imports Web.Tests
 Imports Xunit
 
-' The first jobs of the web service (issue 7), each on a fresh user and data folder. The
+' The first jobs of the web service, each on a fresh user and data folder. The
 ' requests share files of the program (FreeFile numbers, settings), so they run one at a time.
 <Collection("Servicio")>
 Public Class TrabajosTests

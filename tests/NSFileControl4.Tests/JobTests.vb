@@ -1,7 +1,7 @@
 Imports NSFileControl4
 Imports Xunit
 
-''' <summary>One test for each job of NSFile (JOBS.md L1).</summary>
+''' <summary>One test for each job of NSFile.</summary>
 Public Class JobTests
     <Fact>
     Public Sub OpenCreatesTheTableFromItsDefinition()

@@ -2,11 +2,11 @@ Imports System.IO
 Imports NPOI.XSSF.UserModel
 Imports Xunit
 
-' Bank reconciliation (issue 18): each test on a fresh user whose company "Banco" has four
+' Bank reconciliation: each test on a fresh user whose company "Banco" has four
 ' entries on the bank account 5720000001 in March 2025 (+1210, -363, -12,50, +500) and a March
 ' statement of the same bank written by hand: opening balance 1000, +1210, -363, -12,50, -40.
 <Collection("Servicio")>
-Public Class A11ConciliacionTests
+Public Class ConciliacionTests
     Private ReadOnly U As New Usuario()
     Private Const E As String = "<EMPRESA>Banco</EMPRESA>"
     Private Shared ReadOnly Subidas As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Uploads")

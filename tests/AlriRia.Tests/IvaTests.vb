@@ -4,14 +4,14 @@ Imports System.Threading
 Imports System.Xml.Linq
 Imports Xunit
 
-' Jobs A7: VAT types and books, mismatch checks, withholdings, form 347, the inspection book, NIF
+' VAT types and books, mismatch checks, withholdings, form 347, the inspection book, NIF
 ' checks and account nature. The reading tests share one company (Libro) whose entries are:
 ' 1 F1 to 4300000001, base 100 type 01 (21%); 2 F2 to 4300000002, base 200 type 02 (10%);
 ' 3 P1 from 4000000001, base 50 type 01; 4 F3 to 4300000001, base 300 type 05 (21% + 5,2% R.E.);
 ' 5 a sale with a 477 line and no VAT record; 6 an unbalanced entry; 7 a lawyer's bill with a
 ' withholding of key G; 8 a rent with a withholding of key R. Tests that change data use their own.
 <Collection("Servicio")>
-Public Class A7IvaTests
+Public Class IvaTests
     Private Shared ReadOnly Compartido As New Lazy(Of Usuario)(AddressOf Preparar)
 
     Public Sub New()

@@ -2,10 +2,10 @@ Imports System.Text.RegularExpressions
 Imports System.Xml.Linq
 Imports Xunit
 
-' Jobs A13: cost centres (table COSTO), analytic lines posted with the entries (ANALI) and the
+' Cost centres (table COSTO), analytic lines posted with the entries (ANALI) and the
 ' electricity module (MELEC, with the bundled centres CECOS00 and concepts COCOS00).
 <Collection("Servicio")>
-Public Class A13AnaliticaTests
+Public Class AnaliticaTests
     Private ReadOnly U As New Usuario()
 
     Private Function Pedir(Comando As String, Texto As String, Optional Empresa As String = "Taller") As String

@@ -2,12 +2,12 @@ Imports System.IO
 Imports System.Xml.Linq
 Imports Xunit
 
-' Fixed assets and depreciation (issue 19): each test on a fresh user whose company "Activos"
+' Fixed assets and depreciation: each test on a fresh user whose company "Activos"
 ' (year 25) has a van saved through GRABARAMORT: 24000 at 25 % a year, yearly charges, in use from
 ' 01/04/25. GRABARAMORT and DATOSAMORT number the fields by position (17/18 years and months,
 ' 19 periodicity, 21 start date, 8-10 accounts); the depreciation reads them by tag.
 <Collection("Servicio")>
-Public Class A12AmortizacionTests
+Public Class AmortizacionTests
     Private ReadOnly U As New Usuario()
     Private Const E As String = "<EMPRESA>Activos</EMPRESA>"
 

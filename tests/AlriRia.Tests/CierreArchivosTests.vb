@@ -6,11 +6,11 @@ Imports System.Xml.Linq
 Imports Web.Tests
 Imports Xunit
 
-' Jobs A6: year end, integrity checks, files and backups, each on a fresh user and data folder.
+' Year end, integrity checks, files and backups, each on a fresh user and data folder.
 ' In-process the site folder (AppPath) is the test's own folder, so Uploads\ and Downloads\ are
 ' made here as the site's build makes them.
 <Collection("Servicio")>
-Public Class A6CierreArchivosTests
+Public Class CierreArchivosTests
     Private ReadOnly U As New Usuario()
     Private ReadOnly Sitio As String = AppDomain.CurrentDomain.BaseDirectory
     Private ReadOnly Usuario As String = Path.GetDirectoryName(U.Datos)
@@ -208,7 +208,7 @@ End Class
 
 ' PROGRESS2 takes a minute (six passes of ten one-second steps): it runs beside the other tests,
 ' through the site in a process of its own.
-Public Class A6ProgresoTests
+Public Class ProgresoTests
     <Fact> Public Sub Progress2InformaDelAvanceHastaTerminar()
         Dim U As New Usuario()
         Dim Progreso As String = Path.Combine(Path.GetDirectoryName(U.Datos), "Config", "Progress.txt")

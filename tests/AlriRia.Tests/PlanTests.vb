@@ -2,10 +2,10 @@ Imports System.IO
 Imports System.Xml.Linq
 Imports Xunit
 
-' The chart of accounts (issue 9): each test on a fresh user whose company "Taller" has two
+' The chart of accounts: each test on a fresh user whose company "Taller" has two
 ' customers with supplementary data and two posted invoices.
 <Collection("Servicio")>
-Public Class A2PlanTests
+Public Class PlanTests
     Private ReadOnly U As New Usuario()
     Private Const E As String = "<EMPRESA>Taller</EMPRESA>"
 

@@ -6,10 +6,10 @@ Imports NSFileControl4
 Imports Web.Tests
 Imports Xunit
 
-' Model entries, favourites, lookup lists, links, help and table tools (issue 11), each test on a
+' Model entries, favourites, lookup lists, links, help and table tools, each test on a
 ' fresh user whose company "Taller" has a bank account and two posted entries.
 <Collection("Servicio")>
-Public Class A4ModelosTests
+Public Class ModelosTests
     Private ReadOnly U As New Usuario()
     Private Const E As String = "<EMPRESA>Taller</EMPRESA>"
     Private ReadOnly Config As String = Path.Combine(Path.GetDirectoryName(U.Datos), "Config")

@@ -2,9 +2,9 @@ Imports System.Text.RegularExpressions
 Imports System.Xml.Linq
 Imports Xunit
 
-' Jobs A10: budgets against the entries the service posts, and accruals posted as entries.
+' Budgets against the entries the service posts, and accruals posted as entries.
 <Collection("Servicio")>
-Public Class A10PresupuestosTests
+Public Class PresupuestosTests
     Private ReadOnly U As New Usuario()
 
     Private Function Pedir(Comando As String, Texto As String, Optional Empresa As String = "Taller") As String

@@ -8,10 +8,10 @@ Imports AlriRia
 Imports Web.Tests
 Imports Xunit
 
-' Jobs A1 (issue 8): companies, folders, users, settings and related companies, each through
+' Companies, folders, users, settings and related companies, each through
 ' PelnoNo.CNXML as the web service calls it, on companies the program itself creates.
 <Collection("Servicio")>
-Public Class A1EmpresasTests
+Public Class EmpresasTests
     Private ReadOnly U As New Usuario()
 
     Shared Sub New()

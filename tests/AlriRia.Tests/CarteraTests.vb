@@ -2,10 +2,10 @@ Imports System.IO
 Imports System.Xml.Linq
 Imports Xunit
 
-' Jobs A9: the portfolio of bills, bank accounts, SEPA, open items and the cash forecast, each on a
+' The portfolio of bills, bank accounts, SEPA, open items and the cash forecast, each on a
 ' company the service creates and entries it posts.
 <Collection("Servicio")>
-Public Class A9CarteraTests
+Public Class CarteraTests
     Private ReadOnly U As New Usuario()
     Private Const E As String = "<EMPRESA>Taller</EMPRESA>"
 

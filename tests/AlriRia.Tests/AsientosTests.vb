@@ -2,11 +2,11 @@ Imports System.IO
 Imports System.Xml.Linq
 Imports Xunit
 
-' Journal entries (issue 10): each test on a fresh user whose company "Taller" has a bank sale
+' Journal entries: each test on a fresh user whose company "Taller" has a bank sale
 ' (entry 1) and an invoice (entry 2) with its VAT line, due item, two analytic lines on the
 ' analytic account 7000000002 and a withholding. EXTRA records 1-2 are entry 1, 3-5 entry 2.
 <Collection("Servicio")>
-Public Class A3AsientosTests
+Public Class AsientosTests
     Private ReadOnly U As New Usuario()
     Private Const E As String = "<EMPRESA>Taller</EMPRESA>"
 

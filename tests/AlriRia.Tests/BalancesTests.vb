@@ -10,11 +10,11 @@ Imports Web.Tests
 Imports Xunit
 
 ''' <summary>
-''' One company for the read-only A5 tests: six entries of 2025 posted through the service.
+''' One company for the read-only balance tests: six entries of 2025 posted through the service.
 ''' Year figures: 572 bank 881, 100 capital -1000, 477 VAT -21, 600 purchases 240, 700 sales -100,
 ''' 430 customer and 400 supplier settled (0); debits 1682, a loss of 140.
 ''' </summary>
-Public Class EmpresaA5
+Public Class EmpresaBalances
     Public ReadOnly U As New Usuario()
 
     Public Sub New()
@@ -36,16 +36,16 @@ Public Class EmpresaA5
     End Sub
 End Class
 
-' Jobs A5: balances, reports, charts, ratios and Excel books, on the company of EmpresaA5.
+' Balances, reports, charts, ratios and Excel books, on the company of EmpresaBalances.
 <Collection("Servicio")>
-Public Class A5BalancesTests
-    Implements IClassFixture(Of EmpresaA5)
+Public Class BalancesTests
+    Implements IClassFixture(Of EmpresaBalances)
 
     Private ReadOnly U As Usuario
     Private ReadOnly Sitio As String = AppDomain.CurrentDomain.BaseDirectory
     Private Const E As String = "<EMPRESA>Taller</EMPRESA>"
 
-    Public Sub New(Empresa As EmpresaA5)
+    Public Sub New(Empresa As EmpresaBalances)
         U = Empresa.U
         Thread.CurrentThread.CurrentCulture = New CultureInfo("es-ES")
     End Sub
@@ -272,10 +272,10 @@ Public Class A5BalancesTests
     End Sub
 End Class
 
-' Jobs A5 on a company of their own: profit and loss regularization (menu 16), the comparison with
+' Balance jobs on a company of their own: profit and loss regularization (menu 16), the comparison with
 ' the global register (InformecomparativoOK).
 <Collection("Servicio")>
-Public Class A5RegularizacionTests
+Public Class RegularizacionTests
     <Fact> Public Sub InformeComparativoConElRegistroGlobal()
         ' The global register reads the companies of the folder named DATOS.
         Dim U As New Usuario()
@@ -297,13 +297,13 @@ Public Class A5RegularizacionTests
     <Fact> Public Sub PerdidasYGananciasSaldaLosGrupos6y7()
         Dim U As New Usuario()
         U.CrearEmpresa("Taller")
-        EmpresaA5.Asiento(U, "Taller", "15/01/25", "4300000001:121", "7000000001:100", "4770000001:21")
-        EmpresaA5.Asiento(U, "Taller", "20/02/25", "6000000001:40", "5720000001:40")
+        EmpresaBalances.Asiento(U, "Taller", "15/01/25", "4300000001:121", "7000000001:100", "4770000001:21")
+        EmpresaBalances.Asiento(U, "Taller", "20/02/25", "6000000001:40", "5720000001:40")
         Dim Items = String.Concat({"31/12/25", "(AUTO)", "Regularizacion", "6*", "7*", "1290000001"}.Select(Function(V) "<DESCRIPCION>d</DESCRIPCION><VALOR>" & V & "</VALOR>"))
         Assert.Equal("OK Proceso Finalizado", U.Pedir("NSMENU", "<EMPRESA>Taller</EMPRESA><FUNCT>16</FUNCT><ITEM>" & Items & "</ITEM>"))
         ' The year's balances with the regularization period: 6 and 7 closed into 129.
         Dim Saldos = U.Pedir("BALSS", String.Join(vbTab, "Sumas", "Taller", "0", "14", "0", "0", "9999999999", "0", "False", "False"))
-        Assert.Equal({"1290000001", "Cuenta sin Titulo", "40,00", "-100,00", "", "-60,00"}, A5BalancesTests.Fila(Saldos, "1290000001"))
-        Assert.Equal({"40,00", "-40,00", "", ""}, A5BalancesTests.Fila(Saldos, "6000000001").Skip(2))
+        Assert.Equal({"1290000001", "Cuenta sin Titulo", "40,00", "-100,00", "", "-60,00"}, BalancesTests.Fila(Saldos, "1290000001"))
+        Assert.Equal({"40,00", "-40,00", "", ""}, BalancesTests.Fila(Saldos, "6000000001").Skip(2))
     End Sub
 End Class

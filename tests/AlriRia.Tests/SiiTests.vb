@@ -4,12 +4,12 @@ Imports System.Threading
 Imports System.Xml.Linq
 Imports Xunit
 
-' Jobs A8: the SII records of issued invoices (CNSII). Each test's company "Taller" (NIF
+' The SII records of issued invoices (CNSII). Each test's company "Taller" (NIF
 ' B87654321) has three sales with their VAT records: F1 (15/03/25, base 100 at 21%), F2
 ' (20/03/25, base 200 at 10%) and F3 (22/04/25, base 300 at 21% + 5,2% R.E.). The replies of the
 ' tax authority are written here in the form the parsers read; nothing is sent.
 <Collection("Servicio")>
-Public Class A8SiiTests
+Public Class SiiTests
     Private ReadOnly U As New Usuario()
     Private Shared ReadOnly Ns As XNamespace = "https://www2.agenciatributaria.gob.es/static_files/common/internet/dep/aplicaciones/es/aeat/ssii/fact/ws/SuministroInformacion.xsd"
 
