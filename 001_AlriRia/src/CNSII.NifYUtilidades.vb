@@ -185,8 +185,7 @@ Partial Public Class CNSII
 		Return sb.ToString()
 	End Function
 	Public Function DBLtoSTR(Valor As Double) As String
-		Dim Valor1 As String = Replace(Valor.ToString, ",", ".")
-		Return Valor1
+		Return Replace(Valor.ToString, ",", ".")
 	End Function
 	Public Function DecimalSep() As String
 		Return Mid(1.1, 2, 1)

@@ -29,8 +29,7 @@ Partial Public Class CNSII
         End Try
     End Sub
     Public Function ElPais(ByVal lasigla As String) As String
-        Dim Pais As String = ""
-        Return Pais
+        Return ""
     End Function
 
     ''' <summary>

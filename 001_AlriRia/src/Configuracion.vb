@@ -371,7 +371,7 @@ Public Class Configuracion
                 If Trim(Tabla.KField(82, 0)) <> "" Then
                     Titulo = "~" & Trim(Tabla.KField(82, 0))
                 Else
-                    Return Trim(Trim(Tabla.KField(2, 0)) & "~" & Trim(Tabla.KField(27, 0)))
+                    Return Trim(Tabla.KField(2, 0)) & "~" & Trim(Tabla.KField(27, 0))
                 End If
             End If
             Return Titulo

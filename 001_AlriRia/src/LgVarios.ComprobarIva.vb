@@ -149,7 +149,7 @@ Partial Module LgVarios
                 ' string.
                 DtoPor = 0
             Else
-                DtoPor = CDbl(CStr(Nsfi.KField(16, 0)))
+                DtoPor = CDbl(Nsfi.KField(16, 0))
                 DtoPor *= 0.01
             End If
 

@@ -666,8 +666,7 @@ buscafradat:
                 ' Input must be Base64 of UTF-16 text as produced above; any other input returns
                 ' "ERROR: " followed by the exception text.
                 bytearray = Convert.FromBase64String(HexString)
-                Dim result As String = Text.Encoding.Unicode.GetString(bytearray)
-                Return result
+                Return Text.Encoding.Unicode.GetString(bytearray)
             Catch ex As Exception
                 Return "ERROR: " & ex.ToString
             End Try

@@ -50,8 +50,7 @@ Imports System.Web
             ' Lifts the serializer's default length limit so that menus with many items or long
             ' hidden data still serialize.
             oSerializer.MaxJsonLength = Int32.MaxValue
-            Dim sJson = oSerializer.Serialize(Me)
-            Return sJson
+            Return oSerializer.Serialize(Me)
         End Get
         Set(value As String)
             Dim oSerialize As New JavaScriptSerializer

@@ -247,8 +247,7 @@ Partial Friend Class ObviNor
 
     Public Function BackUpDir() As String
 
-        Dim rdir As String = Trim(UserDir() & "BACKUP\" & Me("DATOSDIR" & Usuario, "00")) & "\"
-        Return rdir
+        Return Trim(UserDir() & "BACKUP\" & Me("DATOSDIR" & Usuario, "00")) & "\"
 
     End Function
 
@@ -283,8 +282,7 @@ Partial Friend Class ObviNor
     Public Function Image2Dir() As String
         Dim emp As String = EmpName.Substring(0, EmpName.LastIndexOf("."))
 
-        Dim r As String = emp & "\Images\"
-        Return r
+        Return emp & "\Images\"
     End Function
 
     Public Function CommonDir() As String

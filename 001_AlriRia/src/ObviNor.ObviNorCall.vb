@@ -1112,8 +1112,7 @@ VuelveAEmpezar:
                         Case "UNDO"
                             XR.Read()
                             Dim algo As String = XR.Value()
-                            Dim ra As String = New WSGrabarAsiento(ConfigDir, DatosDir, GetEmpresa(XR), False).GrabaContaSec(algo, False)
-                            Return ra
+                            Return New WSGrabarAsiento(ConfigDir, DatosDir, GetEmpresa(XR), False).GrabaContaSec(algo, False)
                         Case "ISSERIALGOOD"
                             XR.Read()
                             Return Trim(IsSerialGood(XR.Value))

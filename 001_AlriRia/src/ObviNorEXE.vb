@@ -99,7 +99,7 @@ Partial Friend Class ObviNor
 
                 sdo.Append("<Cuentas>" & vbCrLf)
                 sdo.Append("<Cuenta>")
-                sdo.Append(CStr(CStr(CStr(DBPlanc.Fields("Cuenta") & " ") & Encode(CStr(DBPlanc.Fields("Titulo"))))))
+                sdo.Append(DBPlanc.Fields("Cuenta") & " " & Encode(CStr(DBPlanc.Fields("Titulo"))))
                 sdo.Append("</Cuenta>" & vbCrLf)
                 sdo.Append("</Cuentas>" & vbCrLf)
                 DBPlanc.MoveNext(True)

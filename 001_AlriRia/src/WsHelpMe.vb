@@ -43,8 +43,7 @@ Public Function LeerDatosUsuario(ByVal Losdatos As String) As String
         Dim NombreArchivo As String = RutaAyuda(Losdatos.Trim)
 
         If NombreArchivo IsNot Nothing AndAlso System.IO.File.Exists(NombreArchivo) Then
-            Dim Respuesta As String = System.IO.File.ReadAllText(NombreArchivo)
-            Return Respuesta
+            Return System.IO.File.ReadAllText(NombreArchivo)
         Else
             Return ""
         End If

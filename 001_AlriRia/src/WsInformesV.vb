@@ -402,8 +402,7 @@ Public Class WsInformesV
         Else
             PMPCe = (Math.Abs(PMPCeA) * Math.Abs(RatioAtrasosTotalA) + Math.Abs(PMPcEI) * Math.Abs(RatioAtrasosTotalI)) / (Math.Abs(RatioAtrasosTotalA) + Math.Abs(RatioAtrasosTotalI))
         End If
-        Dim PMPCeTotalanula As String = RoundD(PMPCe, 2).ToString
-        Return PMPCeTotalanula
+        Return RoundD(PMPCe, 2).ToString
     End Function
     Public Function AddPMPi(Descripcion As String, x As Long, Trimestre As Long) As String
         Dim PMPCeATotal As Double
@@ -437,8 +436,7 @@ Public Class WsInformesV
         Dim RatioAtrasos2 As Double = TRI(Trimestre).RatioAdelantado(0) + TRI(Trimestre).RatioAdelantado(1) + TRI(Trimestre).RatioAdelantado(2)
         Dim RatioAtrasosTotalA2 As Double = TRI(Trimestre).ImportePagos(0) + TRI(Trimestre).ImportePagos(1) + TRI(Trimestre).ImportePagos(2)
         If RatioAtrasos2 <> 0 And RatioAtrasosTotalA2 <> 0 Then PMPCeATotal2 = RatioAtrasos2 / Math.Abs(RatioAtrasosTotalA2)
-        Dim Total As String = RoundD(PMPCeATotal2, 2).ToString
-        Return Total
+        Return RoundD(PMPCeATotal2, 2).ToString
     End Function
     Public Function AddROPP(Descripcion As String, x As Long, Trimestre As Long) As String
         Dim Total As String
@@ -501,8 +499,7 @@ Public Class WsInformesV
         Else
             PMPCe = (Math.Abs(PMPCeA) * Math.Abs(RatioAtrasosTotalA) + Math.Abs(PMPcEI) * Math.Abs(RatioAtrasosTotalI)) / (Math.Abs(RatioAtrasosTotalA) + Math.Abs(RatioAtrasosTotalI))
         End If
-        Dim PMPCeTotalanula As String = RoundD(PMPCe, 2).ToString
-        Return PMPCeTotalanula
+        Return RoundD(PMPCe, 2).ToString
     End Function
     Public Function AddPMPiMes(Descripcion As String, x As Long, ElMes As Long) As String
         Dim PMPCeATotal As Double
@@ -816,20 +813,16 @@ Public Class WsInformesV
         Return ROPP2
     End Function
     Public Function AddTPR() As Double
-        Dim TPR As Double = Math.Abs(RoundD(Datos.ImportePagos(0), 2))
-        Return TPR
+        Return Math.Abs(RoundD(Datos.ImportePagos(0), 2))
     End Function
     Public Function AddTPR2() As Double
-        Dim TPR2 As Double = Math.Abs(RoundD(DATOS2.ImportePagos(0), 2))
-        Return TPR2
+        Return Math.Abs(RoundD(DATOS2.ImportePagos(0), 2))
     End Function
     Public Function AddTPP() As Double
-        Dim TPP As Double = Math.Abs(RoundD(Datos.ImportePagos(1), 2))
-        Return TPP
+        Return Math.Abs(RoundD(Datos.ImportePagos(1), 2))
     End Function
     Public Function AddTPP2() As Double
-        Dim TPP2 As Double = Math.Abs(RoundD(DATOS2.ImportePagos(1), 2))
-        Return TPP2
+        Return Math.Abs(RoundD(DATOS2.ImportePagos(1), 2))
     End Function
     Public Function PMPPInfo() As String
         Dim RatioA, RatioP As Double
@@ -851,8 +844,7 @@ Public Class WsInformesV
         End If
 
         PMPP = RoundD(PMPP, 2)
-        Dim txt As String = PMPP & " = (" & RatioA & " * " & Datos.ImportePagos(0) & ") + (" & RatioP & "*" & Math.Abs(Datos.ImportePagos(1)) & ") / (" & Datos.ImportePagos(0) & " + " & Math.Abs(Datos.ImportePagos(1)) & ")"
-        Return txt
+        Return PMPP & " = (" & RatioA & " * " & Datos.ImportePagos(0) & ") + (" & RatioP & "*" & Math.Abs(Datos.ImportePagos(1)) & ") / (" & Datos.ImportePagos(0) & " + " & Math.Abs(Datos.ImportePagos(1)) & ")"
     End Function
     Public Function ROPInfo() As String
         Dim ROP As Double
@@ -861,8 +853,7 @@ Public Class WsInformesV
         Else
             ROP = 0
         End If
-        Dim txt As String = ROP & " = " & Datos.RatioTotal(0) & "/" & Datos.ImportePagos(0)
-        Return txt
+        Return ROP & " = " & Datos.RatioTotal(0) & "/" & Datos.ImportePagos(0)
     End Function
     Public Function ROPPInfo() As String
         Dim ROPP As Double
@@ -871,8 +862,7 @@ Public Class WsInformesV
         Else
             ROPP = 0
         End If
-        Dim txt As String = ROPP & " = " & Datos.RatioTotal(1) & " / " & Datos.ImportePagos(1)
-        Return txt
+        Return ROPP & " = " & Datos.RatioTotal(1) & " / " & Datos.ImportePagos(1)
     End Function
 
     Public Function DoMorosos(Cuenta As String, AcreedorDeudor As String, Dias As Double) As String
@@ -2365,8 +2355,7 @@ Public Class WsInformesV
         Return CDate(Buf)
     End Function
     Private Function EndMes(Inicio As Date) As Date
-        Dim Buf As Date = DateSerial(Year(Inicio), Month(Inicio), GetLastDayOfMonth(Inicio))
-        Return Buf
+        Return DateSerial(Year(Inicio), Month(Inicio), GetLastDayOfMonth(Inicio))
     End Function
     Private Function GetLastDayOfMonth(pDate As Date) As Integer
         GetLastDayOfMonth = Day(DateSerial(Year(pDate), Month(pDate) + 1, 0))

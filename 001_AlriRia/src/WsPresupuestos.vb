@@ -721,8 +721,7 @@ Public Class WsPresupuestos
                         strBuilder.Append(LoadPresu2(PresuAcreedor, Cta, Presu))
                     End If
                 End If
-                Dim elreturn As String = strBuilder.ToString
-                Return elreturn
+                Return strBuilder.ToString
             Catch ex As Exception
                 Return ("Error" & ex.ToString)
             Finally

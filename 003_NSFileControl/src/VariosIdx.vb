@@ -64,7 +64,7 @@ Module VariosIdx
         End If
 
         If Valor.IndexOf("E") > -1 Then
-            cCSng = CDbl(Math.Round(CDbl(Valor), 10))
+            cCSng = Math.Round(CDbl(Valor), 10)
             Exit Function
         End If
 
@@ -93,7 +93,7 @@ Module VariosIdx
         End If
 
         If Valor.IndexOf("E") > -1 Then
-            Valor = CStr(CDbl(Math.Round(CDbl(Valor), 10)))
+            Valor = CStr(Math.Round(CDbl(Valor), 10))
         End If
 
         Pc = InStr(Valor, ".")

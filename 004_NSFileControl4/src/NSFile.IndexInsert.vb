@@ -298,8 +298,7 @@ Exit_Funtion:
     ''' </summary>
     Private Function GetBadReg(ByVal num As Integer) As Int16
         KeyBRead.BaseStream.Seek(num, SeekOrigin.Begin)
-        Dim Rb = KeyBRead.ReadInt16()
-        Return Rb
+        Return KeyBRead.ReadInt16()
     End Function
     Private Sub GetKeyData(ByVal Key_Offset As Integer, ByVal pcounterx As Integer)
         Dim _LastIdxLockAquire As New LockRetryState(DataFileName, "NSC", "GetKeyData", AddressOf HeldLocks)

@@ -172,8 +172,7 @@ Partial Public Class NSFile
                     ' the last equal entry and report 12.
                     If Not BCompareEqual(dato, PageData(X1), 3 + node_pointer(X1) * (KEY_SIZE + 4)) Then
                         ErroIdx = 12
-                        Dim rv2 As Integer = GET_previous()
-                        Return rv2
+                        Return GET_previous()
                     End If
 
                     If X2 = RecNo Then

@@ -109,8 +109,7 @@ Namespace MainMenu
 
                 ' At most 10,000,000 bytes are read, so a longer resource is cut. A failure
                 ' returns an empty array.
-                Dim B = BR.ReadBytes(10000000)
-                Return B
+                Return BR.ReadBytes(10000000)
             Catch ex As Exception
                 Dim b() As Byte = {}
                 Return b
