@@ -715,11 +715,11 @@ Public Class WsPrevisionLiquidez
                                             NuevoSaldoTese2 = NuevoSaldoTese2 & tt% & ","
                                         End If
                                     Next
-                                    Dim qewrq() As String = Split(NuevoSaldoTese2, ",")
-                                    For tt% = 0 To qewrq.Length - 1
-                                        If Trim(qewrq(tt%)) <> "" Then
+                                    Dim Carteras() As String = Split(NuevoSaldoTese2, ",")
+                                    For tt% = 0 To Carteras.Length - 1
+                                        If Trim(Carteras(tt%)) <> "" Then
                                             With nfLEFE
-                                                .Filter("CARTERA/BANCO =" & Microsoft.VisualBasic.Right("0" & qewrq(tt%), 2) & " and fecha vencimiento >= " & CStr(Now.ToString("dd/MM/yy")) & " and fecha vencimiento <=" & CDate(FechaLimite$).ToString("dd/MM/yy"), 0, 2000000000, "", "")
+                                                .Filter("CARTERA/BANCO =" & Microsoft.VisualBasic.Right("0" & Carteras(tt%), 2) & " and fecha vencimiento >= " & CStr(Now.ToString("dd/MM/yy")) & " and fecha vencimiento <=" & CDate(FechaLimite$).ToString("dd/MM/yy"), 0, 2000000000, "", "")
                                                 .MoveFirst()
 
 
