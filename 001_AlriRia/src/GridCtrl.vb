@@ -156,7 +156,7 @@ Public Class GridCtrl
                 ' column, then twelve months. Field 4 = "0" marks the row as a leaf for the
                 ' recalculation.
                 If Columna(0) <> "" And UBound(Columna) > 13 Then
-                    fDoc.SeekKey(Columna(0), 1)
+                    fDoc.SeekKey(Columna(0), NSFile.SeekEnum.adseekfirsteq)
                     ' BookMark 0 means the key was not found. Only new records get key and
                     ' description, while existing ones keep their description.
                     If fDoc.BookMark = 0 Then
@@ -270,9 +270,9 @@ Public Class GridCtrl
             ' which returns ERROR.
             For i = numelem To 1 Step -1
                 For j = UBound(Nivel) To 1 Step -1
-                    PreAux.SeekKey(cAcu(i).Substring(0, Nivel(j)), 1)
+                    PreAux.SeekKey(cAcu(i).Substring(0, Nivel(j)), NSFile.SeekEnum.adseekfirsteq)
                     If PreAux.BookMark = 0 Then
-                        Preanal.SeekKey(cAcu(i).Substring(0, Nivel(j)), 1)
+                        Preanal.SeekKey(cAcu(i).Substring(0, Nivel(j)), NSFile.SeekEnum.adseekfirsteq)
                         PreAux.AddNew()
                         PreAux.KField(1, 0) = Preanal.KField(1, 0)
                         PreAux.KField(2, 0) = Preanal.KField(2, 0)

@@ -78,7 +78,7 @@ Partial Class H_varios
                                 tacr = 0
                             End If
                             dd3 = .KField(2, 0)
-                            Planc.SeekKey(dd3, 1)
+                            Planc.SeekKey(dd3, SeekEnum.adseekfirsteq)
                             If Planc.BookMark > 0 Then
                                 titd3 = Planc.KField(2, 0)
                             Else
@@ -148,7 +148,7 @@ Partial Class H_varios
                             End If
                             d3 = .KField(19, 0)
 
-                            Costo.SeekKey(d3, 1)
+                            Costo.SeekKey(d3, SeekEnum.adseekfirsteq)
                             If Costo.BookMark > 0 Then
                                 d2 = Costo.KField(2, 0)
                             Else
@@ -170,7 +170,7 @@ Partial Class H_varios
                             End If
 
                             dd3 = .KField(2, 0)
-                            Planc.SeekKey(dd3, 1)
+                            Planc.SeekKey(dd3, SeekEnum.adseekfirsteq)
                             If Planc.BookMark > 0 Then
                                 titd3 = Planc.KField(2, 0)
                             Else
@@ -237,7 +237,7 @@ Partial Class H_varios
                                 tacr = 0
                             End If
                             dd3 = .KField(2, 0)
-                            Planc.SeekKey(dd3, 1)
+                            Planc.SeekKey(dd3, SeekEnum.adseekfirsteq)
                             If Planc.BookMark > 0 Then
                                 titd3 = Planc.KField(2, 0)
                             Else
@@ -266,7 +266,7 @@ Partial Class H_varios
                             End If
 
                             d3 = .KField(19, 0)
-                            Costo.SeekKey(d3, 1)
+                            Costo.SeekKey(d3, SeekEnum.adseekfirsteq)
                             If Costo.BookMark > 0 Then
                                 d2 = Costo.KField(2, 0)
                             Else

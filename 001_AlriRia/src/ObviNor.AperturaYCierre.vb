@@ -33,7 +33,7 @@ Partial Class ObviNor
         OpenTable(Planc, Empresa, "PLANC")
 
         For F = 0 To UBound(M, 1)
-            Planc.SeekKey(M(F, 0), 1)
+            Planc.SeekKey(M(F, 0), NSFileControl4.NSFile.SeekEnum.adseekfirsteq)
             ' A BookMark of 0 after SeekKey is taken as account not found.
             If Planc.BookMark = 0 Then
                 Naux2 = MainMenu.SharedSubs.GetNivel(Planc, M(F, 0), DatosDir(), Empresa)
@@ -379,7 +379,7 @@ Partial Class ObviNor
             PlanC2.MoveFirst()
             While Not PlanC2.Eof
                 Cuenta = PlanC2.Fields(1)
-                PlanC1.SeekKey(Cuenta, 1)
+                PlanC1.SeekKey(Cuenta, NSFileControl4.NSFile.SeekEnum.adseekfirsteq)
                 If PlanC1.BookMark = 0 Then
                     CrearCuenta(PlanC1, Cuenta, PlanC2.Fields(2), "0")
                 End If

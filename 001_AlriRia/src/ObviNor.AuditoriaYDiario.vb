@@ -59,7 +59,7 @@ Partial Class ObviNor
                             Tit = m.GetValue(i)
                         End If
 
-                        Ent.SeekKey(lacta, 1)
+                        Ent.SeekKey(lacta, NSFile.SeekEnum.adseekfirsteq)
                         If Ent.BookMark = 0 Then
                             Ent.AddNew()
                             If PlanCosto = "COSTO" Then
@@ -441,7 +441,7 @@ Partial Class ObviNor
             Case "ANTERIOR"
                 Extra.Index = 1
                 Kseek(0) = Fecha : Kseek(1) = Asiento
-                Extra.SeekKey(Kseek, 1)
+                Extra.SeekKey(Kseek, NSFile.SeekEnum.adseekfirsteq)
                 Extra.MovePrevious()
                 If Extra.BookMark > 0 Then
                     Fecha = Extra.KField(1, 0)

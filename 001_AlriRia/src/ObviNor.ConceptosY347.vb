@@ -546,9 +546,9 @@ Partial Class ObviNor
         End Select
         Extra.Index = Index
         If Forward Then
-            Extra.SeekKey(Ks, 2)
+            Extra.SeekKey(Ks, NSFileControl4.NSFile.SeekEnum.adSeekLastEQ)
         Else
-            Extra.SeekKey(Ks, 1)
+            Extra.SeekKey(Ks, NSFileControl4.NSFile.SeekEnum.adseekfirsteq)
         End If
         Dim Found As Boolean = False
         While True

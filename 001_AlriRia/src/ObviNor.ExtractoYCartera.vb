@@ -102,7 +102,7 @@ Partial Class ObviNor
             MyExtraF.Index = 1
         End If
 
-        MyExtraF.SeekKey(ks, 4)
+        MyExtraF.SeekKey(ks, NSFileControl4.NSFile.SeekEnum.adSeekAfterEQ)
 
         MyExtraF.Filter("From (Fecha = " & DesdeFecha & " and Asiento = " & DesdeAsiento & ") to (Fecha = " & FechaFinal & " and Asiento = " & HastaAsiento & ")")
 
@@ -237,7 +237,7 @@ Partial Class ObviNor
                 Apte += 1
 
                 Cta = MyExtraF.KField(2)
-                MyPlancF.SeekKey(Cta, 1)
+                MyPlancF.SeekKey(Cta, NSFileControl4.NSFile.SeekEnum.adseekfirsteq)
                 If MyPlancF.BookMark Then
                     Nombre = MyPlancF.KField(2)
                 Else

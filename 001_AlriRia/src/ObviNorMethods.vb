@@ -118,7 +118,7 @@ Partial Friend Class ObviNor
             If Renglon > MaxLineas(False) Then Exit Do
             mycontador += 1
             CtaAnt = Extra.KField(2)
-            Planc.SeekKey(CtaAnt, 1)
+            Planc.SeekKey(CtaAnt, NSFile.SeekEnum.adseekfirsteq)
             If Planc.BookMark = 0 Then
                 TitCta = "Cuenta inexistente"
             Else
@@ -298,7 +298,7 @@ Siguiente:
 
             cuenta = Left(cuenta, InStr(cuenta, "*") - 1)
             cuenta = Left(cuenta & "9999999999", MaxAux)
-            Cta.SeekKey(cuenta, 32) 'busca anterior
+            Cta.SeekKey(cuenta, NSFile.SeekEnum.adSeekBefore) 'busca anterior
             NuevaCTa = CStr(CLng(Cta.KField(1)) + 1)
 
             NuevaCTa = NuevaCTa.PadRight(10)
@@ -306,7 +306,7 @@ Siguiente:
             CrearCuenta(Cta, NuevaCTa, Titulo, "0")
 
         Else
-            Cta.SeekKey(cuenta, 1)
+            Cta.SeekKey(cuenta, NSFile.SeekEnum.adseekfirsteq)
             If Cta.BookMark = 0 Then
                 CrearCuenta(Cta, cuenta, Titulo, "0")
             End If
@@ -354,7 +354,7 @@ Siguiente:
 
             cuenta = Left(cuenta, InStr(cuenta, "*") - 1)
             cuenta = Left(cuenta & "9999999999", MaxAnali)
-            Cta.SeekKey(cuenta, 32) 'busca anterior
+            Cta.SeekKey(cuenta, NSFile.SeekEnum.adSeekBefore) 'busca anterior
             NuevaCTa = CStr(CLng(Cta.KField(1)) + 1)
 
             NuevaCTa = NuevaCTa.PadRight(10)
@@ -362,7 +362,7 @@ Siguiente:
             CrearCuenta(Cta, NuevaCTa, Titulo, "0")
 
         Else
-            Cta.SeekKey(cuenta, 1)
+            Cta.SeekKey(cuenta, NSFile.SeekEnum.adseekfirsteq)
             If Cta.BookMark = 0 Then
                 CrearCuenta(Cta, cuenta, Titulo, "0")
             End If
@@ -544,7 +544,7 @@ Siguiente:
 
             For Indice As Integer = 0 To UBound(ctas)
 
-                rstcta.SeekKey(ctas(Indice, 3), 1)
+                rstcta.SeekKey(ctas(Indice, 3), NSFile.SeekEnum.adseekfirsteq)
                 If rstcta.BookMark > 0 Then
                     If Not rstcta.KField(6) = ctas(Indice, 4) Then
                         rstcta.Edit()

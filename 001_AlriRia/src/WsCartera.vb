@@ -1297,7 +1297,7 @@ Module WsCartera
 
             With nsPLANCPROPIOS
                 .Index = 1
-                .SeekKey(Cuenta, 1)
+                .SeekKey(Cuenta, NSFile.SeekEnum.adseekfirsteq)
                 If .BookMark = 0 Then
                     LeerVencimientosCartera = ""
 
@@ -1309,7 +1309,7 @@ Module WsCartera
             AlriRia.MainMenu.SharedSubs.OpenTable(nsDATOSCLIENTES, Datosdir + EmpresaCn, "DATOS", Datosdir)
             With nsDATOSCLIENTES
                 .Index = 1
-                .SeekKey(Cuenta, 1)
+                .SeekKey(Cuenta, NSFile.SeekEnum.adseekfirsteq)
                 'declaramos las variables
 
                 Dim CNif As String = nsPLANCPROPIOS.KField(14).Trim
@@ -1331,7 +1331,7 @@ Module WsCartera
 
                         nsDATOSGLOBAL.OpenFile(Globaldatadir + "DATGL00.NSD", System.Reflection.Assembly.GetExecutingAssembly)
                         nsDATOSGLOBAL.Index = 1
-                        nsDATOSGLOBAL.SeekKey(CNif, 1)
+                        nsDATOSGLOBAL.SeekKey(CNif, NSFile.SeekEnum.adseekfirsteq)
 
                         If nsDATOSGLOBAL.BookMark > 0 Then
 
