@@ -728,7 +728,7 @@ Partial Public Class NSFile
         KeyFStream.SetLength(0)
 
         mh.indexes = CByte(NumIndex)
-        mh.page_size = 1024
+        mh.page_size = NsFileHelpers.PageSize
         mh.nreg_counter = NumRecs
         mh.del_nreg_counter = 0
         mh.Version = 4
@@ -744,7 +744,7 @@ Partial Public Class NSFile
         esta_pos = NumIndex * Len(ih) + Len(mh) + 1
 
         For y = 1 To NumIndex
-            i = (y - 1) * 1024 + esta_pos
+            i = (y - 1) * NsFileHelpers.PageSize + esta_pos
 
             ' idx_size is read from index 1; element 0 is not used.
             ih.index_lgth = CByte(idx_size(y))
@@ -830,7 +830,7 @@ Partial Public Class NSFile
             Dim Bzero() As Byte
             Dim Buzz_exception As System.Exception
             Try
-                KeyFStream.SetLength(1024)
+                KeyFStream.SetLength(NsFileHelpers.PageSize)
                 DataFStream.SetLength(0)
             Catch ex As System.Exception
 

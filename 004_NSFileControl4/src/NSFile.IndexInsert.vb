@@ -633,7 +633,7 @@ Exit_Funtion:
         If MaxRecs - 1 > Pp2 Then
             Dim Target As Integer
             Target = 3 + Data_Key_Lgth * (Pp2 + 1)
-            Array.Copy(PageData(Pcounter), 3 + Data_Key_Lgth * Pp2, PageData(Pcounter), Target, 1024 - Target)
+            Array.Copy(PageData(Pcounter), 3 + Data_Key_Lgth * Pp2, PageData(Pcounter), Target, NsFileHelpers.PageSize - Target)
         End If
         AddToPageData(PageData(Pcounter), 3 + Data_Key_Lgth * (Pp2), dato, nreg1)
         KeysCount += 1
@@ -963,7 +963,7 @@ Bypass_SplitPoint_Adjust:
             index_size(i) = ih.index_lgth
             index_offset(i) = ih.first_page
             ' Entries that fit after the 3-byte page header. With KEY_SIZE 16: 1021 \ 20 = 51.
-            MAX_IDXS_PER_PAGE(i) = (1024 - 3) \ (index_size(i) + 4)
+            MAX_IDXS_PER_PAGE(i) = (NsFileHelpers.PageSize - 3) \ (index_size(i) + 4)
 
         Next
 

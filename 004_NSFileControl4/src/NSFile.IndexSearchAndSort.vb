@@ -34,9 +34,9 @@ Partial Public Class NSFile
     ''' index_offset(1) 1 and Offset 1030 give 6 - 1, returned as -5.
     ''' </summary>
     Private Function CheckOffset2(Offset As Int32) As Int32
-        Dim MultIdx As Int32 = Offset / 1024
-        If Offset - (MultIdx * 1024) <> index_offset(1) Then
-            Return (Offset - (MultIdx * 1024) - index_offset(1)) * -1
+        Dim MultIdx As Int32 = Offset / NsFileHelpers.PageSize
+        If Offset - (MultIdx * NsFileHelpers.PageSize) <> index_offset(1) Then
+            Return (Offset - (MultIdx * NsFileHelpers.PageSize) - index_offset(1)) * -1
         End If
         Return 0
     End Function
