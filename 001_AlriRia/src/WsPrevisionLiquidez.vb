@@ -719,7 +719,7 @@ Public Class WsPrevisionLiquidez
                                     For tt% = 0 To Carteras.Length - 1
                                         If Trim(Carteras(tt%)) <> "" Then
                                             With nfLEFE
-                                                .Filter("CARTERA/BANCO =" & Microsoft.VisualBasic.Right("0" & Carteras(tt%), 2) & " and fecha vencimiento >= " & CStr(Now.ToString("dd/MM/yy")) & " and fecha vencimiento <=" & CDate(FechaLimite$).ToString("dd/MM/yy"), 0, 2000000000, "", "")
+                                                .Filter("CARTERA/BANCO =" & Microsoft.VisualBasic.Right("0" & Carteras(tt%), 2) & " and fecha vencimiento >= " & Now.ToString("dd/MM/yy") & " and fecha vencimiento <=" & CDate(FechaLimite$).ToString("dd/MM/yy"), 0, 2000000000, "", "")
                                                 .MoveFirst()
 
 
