@@ -44,7 +44,7 @@ Partial Public Class CNSII
 
                     ' Grouping below only merges adjacent lines, so this sort is what brings
                     ' the lines of one invoice together.
-                    FCliente.Sort("FACTURA No.+SERIE FACTURAS+TIPO IVA/IGIC")
+                    FCliente.Sort("FACTURA No.+SERIE FACTURAS+N.I.F.+TIPO IVA/IGIC")
 
                     FCliente.MoveFirst()
 
@@ -56,7 +56,7 @@ Partial Public Class CNSII
                     Else
                         FCliente.Filter("FECHA GRABACION >= " & MyFilter(1) & " AND FECHA GRABACION <=" & MyFilter(2), 0, 2000000000, "", "")
                     End If
-                    FCliente.Sort("FACTURA No.+SERIE FACTURAS+TIPO IVA/IGIC")
+                    FCliente.Sort("FACTURA No.+SERIE FACTURAS+N.I.F.+TIPO IVA/IGIC")
                     FCliente.MoveFirst()
 
                 Case Else

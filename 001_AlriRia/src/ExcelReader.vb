@@ -148,6 +148,8 @@ Public Class ExcelReader
     End Function
 
     Public Function ReadSheet() As String
+        ' A sheet set by number, or the first one after OpenBook, is parsed here on first use.
+        SetActiveSheet("")
         sb = New StringBuilder
         For Each Row As List(Of String) In ActiveSheet.Rows
             Dim isfirst As Boolean = True
@@ -468,6 +470,8 @@ Public Class ExcelReader
     Private Sub LoadStrings(tempdir As String)
         StringValues = New ArrayList
         Dim doc As New XmlDocument
+        ' A workbook with no text cells has no shared strings part.
+        If Not IO.File.Exists(tempdir + "\xl\sharedStrings.xml") Then Return
         doc.LoadXml(IO.File.ReadAllText(tempdir + "\xl\sharedStrings.xml"))
         For Each Xml As XmlNode In doc.ChildNodes
             LoadStrings2(Xml)

@@ -121,13 +121,13 @@ Partial Class H_varios
                         If Array.BinarySearch(CentrosCostos, Codigo) <= 0 Then
                             i = i + 1
                             s.Append(Codigo & vbTab)
-                            If Trim(c.KField(2)) = "" Then
+                            If Trim(Presu.KField(2)) = "" Then
                                 s.Append("Cuenta Sin Título" & vbTab)
                             Else
-                                s.Append(Trim(c.KField(2)) & vbTab)
+                                s.Append(Trim(Presu.KField(2)) & vbTab)
                             End If
                             s.Append("Centrode Costos" & vbTab)
-                            If m.GetValue(2) = "1" Then
+                            If m.GetValue(1) = "1" Then
                                 Presu.Delete(Presu.BookMark, False)
                                 s.Append("*" & vbCr)
                             Else

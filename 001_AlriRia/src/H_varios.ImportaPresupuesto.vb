@@ -97,19 +97,19 @@ Partial Class H_varios
             OpenTable(PRESU, EmpresaActual, "presu", DatosDir)
 
             ' Prefix lists may be separated by spaces, commas, periods or colons.
-            Dim A() As String = Trim(PresuDeudor).Split(New Char() {" "c, ","c, "."c, ":"c})
+            Dim A() As String = Trim(PresuDeudor).Split(New Char() {" "c, ","c, "."c, ":"c}, StringSplitOptions.RemoveEmptyEntries)
             For Each s In A
                 If s.Trim = "" Then Continue For
             Next
             Array.Sort(A)
 
-            Dim b() As String = Trim(PresuAcreedor).Split(New Char() {" "c, ","c, "."c, ":"c})
+            Dim b() As String = Trim(PresuAcreedor).Split(New Char() {" "c, ","c, "."c, ":"c}, StringSplitOptions.RemoveEmptyEntries)
             For Each s In b
                 If s.Trim = "" Then Continue For
             Next
             Array.Sort(b)
 
-            Dim C() As String = (Trim(PresuDeudor) & "," & PresuAcreedor).Split(New Char() {" "c, ","c, "."c, ":"c})
+            Dim C() As String = (Trim(PresuDeudor) & "," & PresuAcreedor).Split(New Char() {" "c, ","c, "."c, ":"c}, StringSplitOptions.RemoveEmptyEntries)
             For Each s In C
                 If s.Trim = "" Then Continue For
             Next
@@ -235,19 +235,19 @@ Partial Class H_varios
                     OpenTable(planc, EmpresaAnterior, "Planc", DatosDir)
                     planc.Sort("Cuenta")
 
-                    Dim A() As String = Trim(PresuDeudor).Split(New Char() {" "c, ","c, "."c, ":"c})
+                    Dim A() As String = Trim(PresuDeudor).Split(New Char() {" "c, ","c, "."c, ":"c}, StringSplitOptions.RemoveEmptyEntries)
                     For Each s In A
                         If s.Trim = "" Then Continue For
                     Next
                     Array.Sort(A)
 
-                    Dim b() As String = Trim(PresuAcreedor).Split(New Char() {" "c, ","c, "."c, ":"c})
+                    Dim b() As String = Trim(PresuAcreedor).Split(New Char() {" "c, ","c, "."c, ":"c}, StringSplitOptions.RemoveEmptyEntries)
                     For Each s In b
                         If s.Trim = "" Then Continue For
                     Next
                     Array.Sort(b)
 
-                    Dim C() As String = (Trim(PresuDeudor) & "," & PresuAcreedor).Split(New Char() {" "c, ","c, "."c, ":"c})
+                    Dim C() As String = (Trim(PresuDeudor) & "," & PresuAcreedor).Split(New Char() {" "c, ","c, "."c, ":"c}, StringSplitOptions.RemoveEmptyEntries)
                     For Each s In C
                         If s.Trim = "" Then Continue For
                     Next

@@ -241,7 +241,6 @@ Partial Friend Class H_varios
 
     End Function
     Public Function Nueva_Cuenta(ByVal m As Menu) As String
-        Stop
         Dim nFile As NSFile
         Dim Salida As String
 
@@ -312,7 +311,6 @@ Partial Friend Class H_varios
 
     End Function
     Public Function Editar_Cuenta(ByVal m As Menu) As String
-        Stop
         Dim nFile As NSFileControl4.NSFile
         nFile = New NSFileControl4.NSFile("", "", False)
         Dim Cuenta, Titulo As String
@@ -343,7 +341,6 @@ Partial Friend Class H_varios
 
     End Function
     Public Function Controla_analitica(ByVal m As Menu) As String
-        Stop
         Dim nFile As NSFile
         Dim Cuenta As String
         Dim Control As String

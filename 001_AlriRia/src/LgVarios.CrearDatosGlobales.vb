@@ -44,13 +44,13 @@ Partial Module LgVarios
             MainMenu.SharedSubs.OpenTable(Dades_Auxiliar, Laempresa, "Planc", Datosdir)
             NSF2.OpenFile(Datosglobales & "DATGL00.NSD", System.Reflection.Assembly.GetExecutingAssembly)
             NSF2.MoveFirst()
+            EstadoPersona(0) = "NO IDENTIFICADO"
+            EstadoPersona(1) = "IDENTIFICADO"
+            EstadoPersona(2) = "NO IDENTIFICADO"
+            EstadoPersona(3) = "BAJA"
+            EstadoPersona(4) = "REVOCADO"
+            EstadoPersona(5) = "CAMBIO DE NIF"
             If losdatos = "0" Then
-                EstadoPersona(0) = "NO IDENTIFICADO"
-                EstadoPersona(1) = "IDENTIFICADO"
-                EstadoPersona(2) = "NO IDENTIFICADO"
-                EstadoPersona(3) = "BAJA"
-                EstadoPersona(4) = "REVOCADO"
-                EstadoPersona(5) = "CAMBIO DE NIF"
 
                 While (NSF2.Eof = False)
 
@@ -98,7 +98,7 @@ Partial Module LgVarios
                                 SS.Append("Incorrecto")
                             End If
                             SS.Append(vbTab)
-                            If NSF2.KField(posEstado, 0) <> "" Then
+                            If NSF2.KField(posEstado, 0) = "" Then
                                 SS.Append(EstadoPersona(0))
                             Else
                                 SS.Append(EstadoPersona(NSF2.KField(posEstado, 0)))

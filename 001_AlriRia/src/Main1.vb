@@ -1172,7 +1172,6 @@ Module Main1
         End If
         If Config.Contabilizar = 1 Then
             'Asegurarnos que de que el primero no se ha usado
-            Stop
 
             Dim Secuencial As String = Right(aCtas(1), 4)
 

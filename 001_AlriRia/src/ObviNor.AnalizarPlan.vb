@@ -148,7 +148,7 @@ Partial Class ObviNor
                 erroneo(3) = True
             End If
             nivel = Val(nsfma.KField(3))
-            If nivele(nivel) <> ndig Then
+            If nivel > UBound(nivele) OrElse nivele(nivel) <> ndig Then
                 N_ctadenivelerroneo.Add(nsfma.KField(1) & vbTab & nsfma.KField(2) & vbTab & nsfma.KField(3))
                 erroneo(1) = True
             End If

@@ -414,7 +414,7 @@ Partial Friend Class ObviNor
         Dim DownloadDir As String = SvrMapPath() & "Downloads\bin"
         Try
             Dim WebClient As WebClient = New WebClient()
-            RemoteFile = "http://www.updates.example/·%20Descargar/AlriRia.dll"
+            RemoteFile = "https://www.updates.example/·%20Descargar/AlriRia.dll"
             LocalFile = RemoteFile.Substring(RemoteFile.LastIndexOf("/") + 1)
             If System.IO.Directory.Exists(DownloadDir) = False Then System.IO.Directory.CreateDirectory(DownloadDir)
             WebClient.DownloadFile(RemoteFile, DownloadDir & "\" & LocalFile)

@@ -93,8 +93,8 @@ Partial Class ObviNor
             While True
                 PosReg = PosReg + 1
                 If PosReg = 10 And Caption = "DIARIOS" Then Exit While
-                ' Record counts: CARTERA 99, MARCA and SUMINISTROS 98, DIARIOS 9.
-                If PosReg > 99 And Caption = "CARTERA" Then Exit While
+                ' Record counts: CARTERA 99, MARCA and SUMINISTROS 98, DIARIOS 9, any other 99.
+                If PosReg > 99 Then Exit While
                 If PosReg = 99 And Caption = "MARCA" Then Exit While
                 If PosReg = 99 And Caption = "SUMINISTROS" Then Exit While
                 aReg = ""

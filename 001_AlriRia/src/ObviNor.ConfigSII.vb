@@ -76,12 +76,10 @@ Partial Friend Class ObviNor
         Else
             hv.EREGEIGIC = False
         End If
-        ' This block runs after the ENTIDADESIGIC block and sets the same property, so the
-        ' ENTIDADESIVA value is the one kept.
         If Val(GetTotal("ENTIDADESIVA")) = 1 Then
-            hv.EREGEIGIC = True
+            hv.EREGEIVA = True
         Else
-            hv.EREGEIGIC = False
+            hv.EREGEIVA = False
         End If
         If Val(GetTotal("PEQUEÑOEMPRESARIO")) = 1 Then
             hv.EREPEP = True

@@ -125,6 +125,7 @@ Partial Friend Class ObviNor
 
 
 		Catch ex As Exception
+			Return "ERROR " & ex.Message
 		Finally
 			cta.CloseDB()
 			dgl.CloseDB()

@@ -40,7 +40,8 @@ VuelveAEmpezar:
                                 Dim empresa As String = GetEmpresa(XR)
                                 Dim strFichDatos = String.Concat(DatosDir(""), empresa, "\", parametros(0))
                                 If Not EstaDentroDeCarpeta(String.Concat(DatosDir(""), empresa, "\"), strFichDatos) OrElse
-                                   Not EstaDentroDeCarpeta(UpLoadDir, String.Concat(UpLoadDir, parametros(0))) Then
+                                   Not EstaDentroDeCarpeta(UpLoadDir, String.Concat(UpLoadDir, parametros(0))) OrElse
+                                   Not EstaDentroDeCarpeta(UserDir(), parametros(1)) Then
                                     Return "ERROR: Nombre de archivo no válido"
                                 End If
                                 If Not File.Exists(String.Concat(UpLoadDir, parametros(0))) Then
@@ -608,7 +609,8 @@ VuelveAEmpezar:
                                     Return "NO"
                                 End If
 
-                                Return GetTotal("PASSWORD1", XR.Value).Trim
+                                ' The stored password is not handed out: only whether there is one.
+                                Return If(GetTotal("PASSWORD1", XR.Value).Trim = "", "", "CLAVE")
                             Catch ex As Exception
                                 Return "ERROR:" & ex.Message
                             End Try

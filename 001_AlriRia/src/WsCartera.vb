@@ -649,6 +649,10 @@ Module WsCartera
         Dim sumatoria As Double
         Dim Ordenesdebehaber(1) As Byte
         Dim Importe As Double
+        ' Bills are marked as posted only once all of them have gone through.
+        Dim Marcados As New List(Of String)
+        ' The summary line of each portfolio: debit positive, credit negative.
+        Dim Sumas(99) As Double
 
 
         Dim Clavexcartera As String
@@ -768,7 +772,7 @@ Module WsCartera
 
                             Else
                                 ' Acumulamos el importe para meterlo todo en una linea
-                                sumatoria = sumatoria + Importe
+                                Sumas(cartera) += If(Ordenesdebehaber(0) = 1, Importe, -Importe)
 
                             End If
 
@@ -799,36 +803,45 @@ Module WsCartera
                             Sba.Append(NumeroAsiento)
                             Sba.Append(vbCrLf)
 
-                            .Edit()
-                            .KField(7) = Mid(Words(2), 1, 1)
-                            .Update()
+                            Marcados.Add(Claves(indice))
                         End If
                     End If
                 Next
+                For Each Marcado In Marcados
+                    .BookMark = Marcado
+                    .Edit()
+                    .KField(7) = Mid(Words(2), 1, 1)
+                    .Update()
+                Next
 
                 If Listadoindividual = 1 Then
-                    'LANZAMOS EL TOTAL
-                    Sba.Append(Codigos(cartera).Trim)
+                    'LANZAMOS EL TOTAL de cada cartera
+                    For cartera = 1 To 99
+                        If Sumas(cartera) = 0 Then Continue For
+                        Ordenesdebehaber(0) = If(Sumas(cartera) > 0, 1, 2)
+                        sumatoria = Math.Abs(Sumas(cartera))
+                        Sba.Append(Codigos(cartera).Trim)
 
-                    Sba.Append(",")
-                    Sba.Append(Asiento)
-                    Sba.Append(",")
-                    Sba.Append("")
-                    Sba.Append(",")
-                    Sba.Append(ConceptoAsiento.Trim)
-                    Sba.Append(",")
-                    Sba.Append(Ordenesdebehaber(0))
-                    Sba.Append(",")
-                    If Ordenesdebehaber(0) = 1 Then
-                        Sba.Append(Str(sumatoria))
-                    Else
-                        Sba.Append(Str(-sumatoria))
-                    End If
-                    Sba.Append(",")
-                    Sba.Append("")
-                    Sba.Append(",")
-                    Sba.Append(NumeroAsiento)
-                    Sba.Append(vbCrLf)
+                        Sba.Append(",")
+                        Sba.Append(Asiento)
+                        Sba.Append(",")
+                        Sba.Append("")
+                        Sba.Append(",")
+                        Sba.Append(ConceptoAsiento.Trim)
+                        Sba.Append(",")
+                        Sba.Append(Ordenesdebehaber(0))
+                        Sba.Append(",")
+                        If Ordenesdebehaber(0) = 1 Then
+                            Sba.Append(Str(sumatoria))
+                        Else
+                            Sba.Append(Str(-sumatoria))
+                        End If
+                        Sba.Append(",")
+                        Sba.Append("")
+                        Sba.Append(",")
+                        Sba.Append(NumeroAsiento)
+                        Sba.Append(vbCrLf)
+                    Next
 
                 End If
                 ContabilizarCartera = Sba.ToString

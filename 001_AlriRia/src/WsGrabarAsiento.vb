@@ -1399,7 +1399,7 @@ Public Class WSGrabarAsiento
             End If
 
         Catch ex As Exception
-
+            Return "ERROR " & ex.Message
         End Try
         AddTotal("CARGOSA", Acumuladas(0))
         AddTotal("ABONOSA", Acumuladas(1))
@@ -1903,7 +1903,7 @@ Public Class WSGrabarAsiento
             End If
 
         Catch ex As Exception
-
+            Return "ERROR " & ex.Message
         Finally
             NsfPlan.CloseDB()
             NsfExtra.CloseDB()

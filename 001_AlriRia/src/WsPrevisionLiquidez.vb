@@ -828,7 +828,7 @@ sig:
             TipoApunte = "007"
         End If
         Select Case Val(TipoApunte)
-            Case 1, 7
+            Case 0, 1, 7
                 velocidad = 1
             Case 2
                 velocidad = 2

@@ -453,12 +453,11 @@ Exit_Funtion:
         Return True
     End Function
     ''' <summary>
-    ''' Copies exactly 16 bytes, so at least 16 bytes must remain from start. Otherwise Array.Copy
-    ''' throws.
+    ''' Copies up to 16 bytes from start, fewer where the page ends before that.
     ''' </summary>
     Private Function showstring(ByVal b() As Byte, ByVal start As Integer) As String
         Dim Cad(15) As Byte
-        Array.Copy(b, start, Cad, 0, 16)
+        Array.Copy(b, start, Cad, 0, Math.Min(16, b.Length - start))
 
         Return Encod.GetString(Cad)
     End Function

@@ -291,7 +291,7 @@ Public Class RegularizacionTests
         Assert.StartsWith("OK", U.Pedir("CREARDATOSGLOBALES", "x"))
         U.Pedir("CORREGIRNIFPLAN", "x<EMPRESA>Taller</EMPRESA>")
         ' Each account whose NIF the register holds: account, title, registered name, NIF and its check.
-        Assert.Matches("^4300000001\tCLIENTE\tZETA SL *\tB12345674 *\tCorrecto\t\r\n$", U.Pedir("NSMENU", "<EMPRESA>Taller</EMPRESA><FUNCT>InformecomparativoOK</FUNCT>"))
+        Assert.Matches("^4300000001\tCLIENTE\tZETA SL *\tB12345674 *\tCorrecto\tNO IDENTIFICADO\r\n$", U.Pedir("NSMENU", "<EMPRESA>Taller</EMPRESA><FUNCT>InformecomparativoOK</FUNCT>"))
     End Sub
 
     <Fact> Public Sub PerdidasYGananciasSaldaLosGrupos6y7()

@@ -169,6 +169,8 @@ Public Class CarteraTests
         Assert.Equal("ERROR: La cartera 01 no tiene cuenta contable configurada.", Pedir("GRABAPAGOCARTERA", "1|20/03/25|C||Cobro||0"))
         U.Pedir("GRABACONCEPTO2", "CARTERA|1|Cartera clientes|4310000000|")
         Assert.Equal("ERROR: La cartera 03 no tiene cuenta contable configurada.", Pedir("GRABAPAGOCARTERA", "1,2|20/03/25|C||Cobro||0"))
+        ' Nothing was posted, so no bill is marked.
+        Assert.All(Filas(Pedir("SHOWCARTERA", "||0|99|01|99||||")), Sub(F) Assert.Equal("", F(7).Trim()))
         U.Pedir("GRABACONCEPTO2", "CARTERA|3|Banco|5720000001|")
         Assert.Equal("000001 20/03/25 " & vbTab & "000002 20/03/25 ", Pedir("GRABAPAGOCARTERA", "1,2|20/03/25|C||Cobro||0"))
         ' A collection: portfolio account in the debit; a payment: in the credit.
@@ -178,6 +180,10 @@ Public Class CarteraTests
         Assert.Equal({"5720000001|-50", "4000000001|50"}, Apuntes.Select(Function(A) A.Attribute("CUENTA").Value & "|" & A.Attribute("IMPORTE").Value))
         ' Both bills now carry the mark given.
         Assert.All(Filas(Pedir("SHOWCARTERA", "||0|99|01|99||||")), Sub(F) Assert.Equal("C", F(7)))
+        ' In one summary line a portfolio: each its own account and side.
+        Assert.Equal("000003 20/03/25 ", Pedir("GRABAPAGOCARTERA", "1,2|20/03/25|C||Cobro||1"))
+        Apuntes = XElement.Parse(U.Pedir("LEERASIENTO", E & "<ASIENTO>000003</ASIENTO><FECHA>20/03/25</FECHA>")).Descendants("APUNTE")
+        Assert.Equal({"4000000001|50", "4300000001|-121,5", "4310000000|121,5", "5720000001|-50"}, Apuntes.Select(Function(A) A.Attribute("CUENTA").Value & "|" & A.Attribute("IMPORTE").Value).OrderBy(Function(A) A))
     End Sub
 
     <Fact> Public Sub FacturasPendientesDeEsteAñoYDelAnterior()
@@ -262,5 +268,10 @@ Public Class CarteraTests
         Assert.Equal("", Pedir("LPREVISIONLIQUIDEZ", "IMPORTARREGISTROS|x", "Taller26"))
         Assert.Equal("", Pedir("LPREVISIONLIQUIDEZ", "IMPORTARREGISTROS|x", "Taller26"))
         Assert.Equal(2, Filas(Pedir("LPREVISIONLIQUIDEZ", "LISTADODEREGISTROS|CTA PAGO = 5720000001", "Taller26")).Length)
+        ' A record with no period counts every month.
+        Assert.Equal("", Registro("01~Luz~Luz~30~~01/01/25~31/12/25~Recibo~31~03~5720000001~0"))
+        Dim Informe = Task.Run(Function() Pedir("LPREVISIONLIQUIDEZ", "INFORMEPREVISIONLIQUIDEZ|31/12/25"))
+        Assert.True(Informe.Wait(60000))
+        Assert.Equal(CStr(1000 + 270 * Meses), Filas(Informe.Result).Last()(8))
     End Sub
 End Class

@@ -125,9 +125,14 @@ Public Class CierreArchivosTests
     End Sub
 
     <Fact> Public Sub CopiaConDatosComunesLlevaYRestauraLaTablaGlobal()
-        ' Menu 107 files a NIF in the global table; the third flag takes every file of it.
-        Assert.Equal("OK", U.Pedir("NSMENU", "<EMPRESA>Taller</EMPRESA><FUNCT>107</FUNCT><ITEM><DESCRIPCION>CUENTA</DESCRIPCION><VALOR>4300000001</VALOR>" &
-                                   "<DESCRIPCION>N.I.F.</DESCRIPCION><VALOR>B12345674</VALOR></ITEM>"))
+        ' Menu 107 files a NIF in the global table; the third flag takes every file of it. A form
+        ' that lacks fields is not saved, and says so.
+        Dim Campos = {"CUENTA=4300000001", "N.I.F.=B12345674", "NOMBRE=ZETA SL", "DOMICILIO=", "CODIGO_POSTAL=", "POBLACION=", "PROVINCIA=", "RESERVADO_8=", "IMPORTE.347=0", "TELEFONO=",
+                      "RESERVADO_11=", "RESERVADO_12=", "RESERVADO_13=", "RESERVADO_14=", "PAIS=ES", "DATOS_FISCALES=", "CUENTA_BANCARIA=", "RESERVADO_18=", "RESERVADO_19="}
+        Dim Ficha = Function(N As Integer) U.Pedir("NSMENU", "<EMPRESA>Taller</EMPRESA><FUNCT>107</FUNCT><ITEM>" &
+            String.Concat(Campos.Take(N).Select(Function(C) "<DESCRIPCION>" & C.Split("="c)(0) & "</DESCRIPCION><VALOR>" & C.Split("="c)(1) & "</VALOR>")) & "</ITEM>")
+        Assert.StartsWith("ERROR", Ficha(2))
+        Assert.Equal("OK", Ficha(Campos.Length))
         Dim Carpeta As String = Path.Combine(Usuario, "Global")
         Dim Datos As Byte() = File.ReadAllBytes(Path.Combine(Carpeta, "DATGL00.NSD"))
         Dim Zip As String = U.Pedir("COPIASEGURIDAD", "MULTIEMPRESA|1~1~1#Taller~")
@@ -180,6 +185,10 @@ Public Class CierreArchivosTests
         Assert.Equal("", U.Pedir("COPIADEIMAGENES", "fra1.pdf|" & Destino & "<EMPRESA>Taller</EMPRESA>"))
         Assert.Equal("%PDF uno", File.ReadAllText(Path.Combine(Usuario, "Envio", "fra1.pdf")))
         Assert.Equal("ERROR: Nombre de archivo no válido", U.Pedir("COPIADEIMAGENES", "..\Taller.nst|" & Destino & "<EMPRESA>Taller</EMPRESA>"))
+        ' The folder named must lie inside the user's folder.
+        Dim Fuera As String = Path.Combine(Path.GetDirectoryName(Usuario), "Fuera") & "\"
+        Assert.Equal("ERROR: Nombre de archivo no válido", U.Pedir("COPIADEIMAGENES", "fra1.pdf|" & Fuera & "<EMPRESA>Taller</EMPRESA>"))
+        Assert.False(Directory.Exists(Fuera))
 
         ' IMGCOMPROBAR2: names shorter than an entry's scan are bad, or padded to its length.
         Assert.Equal("BAD", Menu("IMGCOMPROBAR2", "Taller", "0"))

@@ -149,6 +149,19 @@ Public Class ConciliacionTests
         Assert.StartsWith(vbTab & "Diferencias Banco..." & vbTab & "-40" & vbTab & "0", R(9))
         Assert.Contains("Saldo Final Banco..." & vbTab & vbTab & "794,5" & vbTab, R(12))
         Assert.Equal("ERROR:Nombre de archivo Excel no válido", Conciliacion("LEERCABECERAEXCEL|marzo.q43"))
+        ' A workbook of numbers alone has no shared strings; its sheet is read by number.
+        Dim Numeros As New XSSFWorkbook()
+        Numeros.CreateSheet("Saldos").CreateRow(0).CreateCell(0).SetCellValue(42.0)
+        Dim Ruta As String = Path.Combine(Subidas, "numeros.xlsx")
+        Using F = File.Create(Ruta)
+            Numeros.Write(F)
+        End Using
+        Using Z = Compression.ZipFile.Open(Ruta, Compression.ZipArchiveMode.Update)
+            Z.GetEntry("xl/sharedStrings.xml")?.Delete()
+        End Using
+        Dim Lector As New AlriRia.ExcelReader(Path.Combine(Subidas, "lector"))
+        Lector.OpenBook(Ruta)
+        Assert.Equal("42" & vbCrLf, Lector.ReadSheet(1))
     End Sub
 
     <Fact> Public Sub ImportaLosMovimientosComoAsientos()

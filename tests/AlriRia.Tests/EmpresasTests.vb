@@ -94,7 +94,8 @@ Public Class EmpresasTests
         Assert.Equal("Julio 26", U.Pedir("GETTOTAL", "EMPRESA PROXIMA" & Emp("Julio")))
         U.Pedir("PUTTOTAL", "PASSWORD1" & Emp("Julio") & "<VALOR>abcd</VALOR>")
         Assert.Equal("abcd", U.Pedir("GETTOTAL", "PASSWORD1" & Emp("Julio")))
-        Assert.Equal("abcd", U.Pedir("EMPRESAEXISTS", "Julio"))
+        ' The existence check tells that there is a password, not what it is.
+        Assert.Equal("CLAVE", U.Pedir("EMPRESAEXISTS", "Julio"))
         ' The year opens in July: it ends in June of the next one.
         Assert.Equal("01/07/25", U.Pedir("INICIO", Emp("Julio")))
         Assert.Equal("30/06/26", U.Pedir("FIN", Emp("Julio")))

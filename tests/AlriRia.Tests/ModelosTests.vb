@@ -141,6 +141,11 @@ Public Class ModelosTests
         Assert.Equal({"01 ", "02 /Cartera/Banco            Texto", "03 /Cartera/Dias             Numero    30", "04 "}, Cartera.Take(4))
         Assert.StartsWith("ERROR:System.InvalidCastException", U.Pedir("GRABACONCEPTO2", "CARTERA|4|/x|Numero|abc"))
         Assert.Equal("ERROR: nombre de fichero no válido", U.Pedir("GRABACONCEPTO2", "../x|1|a"))
+        ' Any other list ends after 99 records too.
+        Dim Otra = Task.Run(Function() U.Pedir("GRABACONCEPTO2", "FORMAS|1|x"))
+        Assert.True(Otra.Wait(60000))
+        Assert.Equal("OK", Otra.Result)
+        Assert.Equal(99 * 26, New FileInfo(Path.Combine(Config, "FORMAS.nsg")).Length)
         ' Currencies: 64-byte records of the user's moneda1.nsf, name at byte 1 and rate at 55.
         Using W As New BinaryWriter(File.Create(Path.Combine(Config, "moneda1.nsf")), Encoding.GetEncoding(1252))
             For Each M In {("EURO", 1.0), ("DOLAR", 1.08)}

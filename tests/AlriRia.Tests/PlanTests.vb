@@ -198,6 +198,9 @@ Public Class PlanTests
         Assert.DoesNotContain("inexistentes", Informe)
         Assert.Equal({"4300000001 CLIENTE UNO", "4300000002 CLIENTE DOS"}, Cuentas("4300"))
         Assert.Equal("62900" & vbTab & "Mayor sin Título" & vbCrLf, Menu(1111, "Desde=62900", "Hasta=62900", "Nivel=5"))
+        ' A stored level beyond the five of the chart is a wrong level.
+        Assert.Equal("OK", Pedir("UPDATE", "<ARCHIVO>1</ARCHIVO><CAMPOS>1=6291" & vbTab & "2=RARA" & vbTab & "3=7</CAMPOS>"))
+        Assert.Contains("<TD align='left'>RARA</TD><TD align='left'>7</TD>", Menu(122, "Analizar=1=31", "Corregir=0=31"))
     End Sub
 
     <Fact> Public Sub ConceptosDeUnaLista()

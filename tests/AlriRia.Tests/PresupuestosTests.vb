@@ -76,11 +76,14 @@ Public Class PresupuestosTests
         Asiento("Pres24", "15/02/24", "5720000001", "7000000001", "500")
         Asiento("Pres25", "20/01/25", "6000000001", "5720000001", "250")
         Assert.StartsWith("ERROR Debe marcar", Menu("Pres25", "512", "1", "0", "0", "0"))
+        ' Prefix lists may hold a comma and a space; no blank prefix takes in every account.
+        Pedir("PUTTOTAL", "PresuDeudor<VALOR>60, 62</VALOR>", "Pres25")
         ' Last year's balances become this year's budget.
         Assert.Equal("OK Presupuesto importado con éxito desde Plan Contable", Menu("Pres25", "512", "1", "0", "0", "1"))
         Dim Plan = Celdas(Menu("Pres25", "514", "", "x", "x", "x", "0"))
         Assert.Equal({"6000000001", "300,00", "300,00", ""}, Plan.Single(Function(F) F(0) = "6000000001").Where(Function(C, I) I <> 1).Take(4))
         Assert.Equal({"7000000001", "500,00", "", "500,00"}, Plan.Single(Function(F) F(0) = "7000000001").Where(Function(C, I) I <> 1).Take(4))
+        Assert.DoesNotContain(Plan, Function(F) F(0).StartsWith("572"))
         ' Budget against this year's entries.
         Dim Real = Celdas(Menu("Pres25", "515", "1", "12", "0", "9999999999", "1", "0", "", "Solo Auxiliares", "1"))
         Assert.Equal({"6000000001", "300,00", "250,00", "16,67", "50,00"}, Real.Single(Function(F) F(0) = "6000000001").Where(Function(C, I) I <> 1).Take(5))
@@ -93,6 +96,16 @@ Public Class PresupuestosTests
                      U.Pedir("NSMENU", "<EMPRESA>Pres25</EMPRESA><TITULO>Plan Contable y Porcentaje</TITULO><FUNCT>513</FUNCT><ITEM><DESCRIPCION>A</DESCRIPCION><VALOR>x</VALOR><DESCRIPCION>B</DESCRIPCION><VALOR>10</VALOR></ITEM>"))
         Plan = Celdas(Menu("Pres25", "514", "", "x", "x", "x", "0"))
         Assert.Equal("330,00", Plan.Single(Function(F) F(0) = "6000000001")(2))
+        Assert.DoesNotContain(Plan, Function(F) F(0).StartsWith("572"))
+        ' Last year's cost centres become budget rows; one this year lacks is listed with its
+        ' title, and deleted only when deletion is asked.
+        Assert.Equal("1000000001", Pedir("CREARCTAANALI", "<CUENTA>1000000001</CUENTA><TITULO>Taller</TITULO>", "Pres24"))
+        Pedir("PUTTOTAL", "PRESUPUESTOANALITICO<VALOR>1</VALOR>", "Pres25")
+        Assert.Equal("OK Presupuesto importado con éxito desde Centros de Costo", Menu("Pres25", "512", "0", "1", "0", "1"))
+        Dim Centro = Celdas(Menu("Pres25", "516", "1", "0", "1")).Single(Function(F) F(0) = "1000000001")
+        Assert.Equal({"Taller", "Centrode Costos", ""}, Centro.Skip(1).Take(3).Select(Function(C) C.Trim()))
+        Assert.Equal("*", Celdas(Menu("Pres25", "516", "1", "1", "0")).Single(Function(F) F(0) = "1000000001")(3))
+        Assert.DoesNotContain(Celdas(Menu("Pres25", "516", "1", "0", "0")), Function(F) F(0) = "1000000001")
     End Sub
 
     <Fact> Public Sub Periodificaciones()

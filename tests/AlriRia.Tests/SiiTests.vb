@@ -136,6 +136,13 @@ Public Class SiiTests
         Assert.Equal("", Sii("00014|1|x|y"))
     End Sub
 
+    <Fact> Public Sub RegimenDeGrupoDeEntidades()
+        ' A company of a VAT group (ENTIDADESIVA) issues under key 06.
+        U.Pedir("PUTTOTAL", "ENTIDADESIVA<EMPRESA>Taller</EMPRESA><VALOR>1</VALOR>")
+        Dim Envio = XDocument.Parse(Sii("00003|" & Lote()))
+        Assert.Equal("06", Envio.Descendants(Ns + "ClaveRegimenEspecialOTrascendencia").First().Value)
+    End Sub
+
     <Fact> Public Sub AjustesDelSii()
         Assert.Equal("", Sii("00016"))
         Assert.Equal("||0|0|0", Sii("00017"))
