@@ -127,12 +127,9 @@ Public Class CierreArchivosTests
     <Fact> Public Sub CopiaConDatosComunesLlevaYRestauraLaTablaGlobal()
         ' Menu 107 files a NIF in the global table; the third flag takes every file of it. A form
         ' that lacks fields is not saved, and says so.
-        Dim Campos = {"CUENTA=4300000001", "N.I.F.=B12345674", "NOMBRE=ZETA SL", "DOMICILIO=", "CODIGO_POSTAL=", "POBLACION=", "PROVINCIA=", "RESERVADO_8=", "IMPORTE.347=0", "TELEFONO=",
-                      "RESERVADO_11=", "RESERVADO_12=", "RESERVADO_13=", "RESERVADO_14=", "PAIS=ES", "DATOS_FISCALES=", "CUENTA_BANCARIA=", "RESERVADO_18=", "RESERVADO_19="}
-        Dim Ficha = Function(N As Integer) U.Pedir("NSMENU", "<EMPRESA>Taller</EMPRESA><FUNCT>107</FUNCT><ITEM>" &
-            String.Concat(Campos.Take(N).Select(Function(C) "<DESCRIPCION>" & C.Split("="c)(0) & "</DESCRIPCION><VALOR>" & C.Split("="c)(1) & "</VALOR>")) & "</ITEM>")
-        Assert.StartsWith("ERROR", Ficha(2))
-        Assert.Equal("OK", Ficha(Campos.Length))
+        Assert.StartsWith("ERROR", U.Pedir("NSMENU", "<EMPRESA>Taller</EMPRESA><FUNCT>107</FUNCT><ITEM><DESCRIPCION>CUENTA</DESCRIPCION><VALOR>4300000001</VALOR>" &
+                                           "<DESCRIPCION>N.I.F.</DESCRIPCION><VALOR>B12345674</VALOR></ITEM>"))
+        IvaTests.Datos(U, "4300000001", "ZETA SL", "B12345674")
         Dim Carpeta As String = Path.Combine(Usuario, "Global")
         Dim Datos As Byte() = File.ReadAllBytes(Path.Combine(Carpeta, "DATGL00.NSD"))
         Dim Zip As String = U.Pedir("COPIASEGURIDAD", "MULTIEMPRESA|1~1~1#Taller~")

@@ -263,7 +263,7 @@ Public Class IvaTests
     End Sub
 
     ''' <summary>The account's fiscal data through menu 107, which also files the NIF globally.</summary>
-    Private Shared Sub Datos(U As Usuario, Cuenta As String, Nombre As String, Nif As String)
+    Friend Shared Sub Datos(U As Usuario, Cuenta As String, Nombre As String, Nif As String)
         Pedir(U, "CREARCTA", "<CUENTA>" & Cuenta & "</CUENTA><TITULO>" & Nombre & "</TITULO>")
         Dim Campos = {"CUENTA", "NOMBRE", "N.I.F.", "DOMICILIO", "CODIGO_POSTAL", "POBLACION", "PROVINCIA", "RESERVADO_8", "IMPORTE.347", "TELEFONO", "RESERVADO_11", "RESERVADO_12", "RESERVADO_13", "RESERVADO_14", "PAIS", "DATOS_FISCALES", "CUENTA_BANCARIA", "RESERVADO_18", "RESERVADO_19"}
         Dim Valores = Campos.Select(Function(C) If(C = "CUENTA", Cuenta, If(C = "NOMBRE", Nombre, If(C = "N.I.F.", Nif, If(C = "IMPORTE.347", "0", ""))))).ToArray()
