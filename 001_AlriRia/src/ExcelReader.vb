@@ -222,9 +222,12 @@ Public Class ExcelReader
                                     Else
                                         Row.Add(Cell.FirstChild.InnerText)
                                     End If
+                                ElseIf Cell.LastChild.Name = "v" AndAlso Cell.LastChild.InnerText <> "" Then
+                                    ' A formula keeps the value computed and stored beside it.
+                                    Row.Add(Cell.LastChild.InnerText)
                                 Else
-                                    ' When the first child is the formula, its text, e.g.
-                                    ' "SUM(A1:A3)", is stored and evaluated on read.
+                                    ' A formula with no stored value keeps its text, e.g.
+                                    ' "SUM(A1:A3)", which is evaluated on read.
                                     Row.Add(Cell.FirstChild.InnerText)
                                 End If
                             End If
@@ -299,10 +302,14 @@ Public Class ExcelReader
     Private Function ConverttoRC(A1 As String) As RC
         Dim RC As New RC
         Dim Int As Integer
-        ' "B12" gives Row 12, Col 2. Only the first character is read as the column.
-        RC.Row = CInt(A1.Substring(1))
-        Int = Asc(A1.Substring(0, 1))
-        RC.Col = Int - 64
+        ' "B12" gives Row 12, Col 2, and "$AA$3" Row 3, Col 27.
+        A1 = A1.Replace("$", "")
+        Int = 0
+        While Char.IsLetter(A1(Int))
+            RC.Col = RC.Col * 26 + Asc(Char.ToUpper(A1(Int))) - 64
+            Int += 1
+        End While
+        RC.Row = CInt(A1.Substring(Int))
         Return RC
 
     End Function
@@ -485,12 +492,16 @@ Public Class ExcelReader
                 Case ""
                     Return
                 ' Each si entry adds exactly one value, "" if no text is found, so list positions
-                ' match shared-string indexes. Rich text keeps only the first run's text.
+                ' match shared-string indexes. Rich text joins the text of its runs.
                 Case "si"
                     If Node.FirstChild.Name = "t" Then
                         StringValues.Add(Node.FirstChild.InnerText)
-                    ElseIf Node.FirstChild.FirstChild.Name = "t" Then
-                        StringValues.Add(Node.FirstChild.FirstChild.InnerText)
+                    ElseIf Node.FirstChild.Name = "r" Then
+                        Dim Texto As String = ""
+                        For Each Run As XmlNode In Node.ChildNodes
+                            If Run.Name = "r" AndAlso Run.Item("t") IsNot Nothing Then Texto &= Run.Item("t").InnerText
+                        Next
+                        StringValues.Add(Texto)
                     Else
                         StringValues.Add("")
                     End If

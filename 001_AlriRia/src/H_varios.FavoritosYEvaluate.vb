@@ -196,22 +196,28 @@ Partial Friend Class H_varios
             ' Every occurrence of the parenthesised text is replaced, not only the first. The
             ' inner call uses HasParens True and Origin False, so a lone non-numeric result
             ' comes back as "(x)".
-            expr = expr.Replace(str, Evaluate(expr.Substring(firstPos + 1, lastPos - (firstPos + 2)), Decimales, True, False))
+            Dim Valor As String = Evaluate(expr.Substring(firstPos + 1, lastPos - (firstPos + 2)), Decimales, True, False)
+            expr = expr.Replace(str, Valor)
+            ' lastPos now ends the group's value in the new text.
+            lastPos = firstPos + Valor.Length
             ' If a "(" is still at the same place, the inner text came back wrapped in
             ' parentheses. Stopping here keeps the loop from repeating forever.
             If firstPos = expr.IndexOf("(") Then Exit Do
         Loop
 
-        ' The text after the last closing parenthesis is evaluated on its own. A tail that
-        ' evaluates to "0" is removed rather than substituted.
-        If lastPos > 0 And lastPos < expr.Length Then
+        ' The text after the last closing parenthesis is evaluated on its own when it starts with
+        ' "+" or "-", and keeps its sign. A tail that evaluates to "0" is removed rather than
+        ' substituted.
+        If lastPos > 0 And lastPos < expr.Length AndAlso "+-".Contains(expr(lastPos)) Then
             Dim str As String = expr.Substring(lastPos)
             Dim res As String = Evaluate(str, Decimales, False, False)
             If res = "0" Then
                 res = ""
+            ElseIf Not res.StartsWith("-") Then
+                res = "+" & res
             End If
 
-            expr = expr.Replace(str, res)
+            expr = expr.Substring(0, lastPos) & res
         End If
 
 

@@ -220,7 +220,7 @@ Partial Friend Class H_varios
                 For ll = 1 To 5
                     If niveles(ll) > 0 Then
                         ass_padre = Microsoft.VisualBasic.Left(Cuenta, niveles(ll))
-                        CrearCuentaCosto(nFile, ass_padre, "Cuenta sin Título", "1")
+                        CrearCuentaCosto(nFile, ass_padre, "Cuenta sin Título", CStr(ll))
                     End If
                 Next
             End If

@@ -185,9 +185,10 @@ Partial Module LgVarios
                     CODIGO = .KField(1).Trim
                     NSF_PLAN.SeekKey(CODIGO, NSFile.SeekEnum.adseekfirsteq)
                     ' A BookMark of 0 after SeekKey means no account matched, so a new Planc
-                    ' record is added.
+                    ' record is added with that code.
                     If NSF_PLAN.BookMark = 0 Then
                         NSF_PLAN.AddNew()
+                        NSF_PLAN.KField(1) = CODIGO
                     Else
                         NSF_PLAN.Edit()
                     End If

@@ -61,7 +61,7 @@ Partial Module LgVarios
                 Case "ED", "RD"
                     ElResul = "F5"
                 Case "EM"
-                    ElResul = "24"
+                    ElResul = "F1"
                 Case "EJ"
                     ElResul = "F6"
                 Case "ER"

@@ -544,6 +544,9 @@ salir:
                     .Sort("asiento")
                     .MoveFirst()
 
+                Else
+                    ' Entries are checked from the first date given on.
+                    .SeekKey(Desde, NSFile.SeekEnum.adSeekAfterEQ)
                 End If
 
                 Concepto = .KField(3).Trim

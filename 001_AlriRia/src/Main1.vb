@@ -294,7 +294,7 @@ Module Main1
                 If Asc(Desc) < 32 Then Continue While
                 ReDim Preserve Vector(nToLine)
 
-                If Left(UCase(Desc), Len(Clave1)) = UCase(Clave1) Then
+                If Left(UCase(Desc), Len(Clave1) + 1) = UCase(Clave1) & "=" Then
                     If Not Existe Then
                         Vector(nToLine) = Clave1 & "=" & Variable
                         nToLine += 1
@@ -621,7 +621,8 @@ Module Main1
                         Resp = CStr(BR.ReadDouble)
 
                     Case NSVars.NSInteger
-                        Resp = CStr(BR.ReadInt16)
+                        ' A 2-byte field holds a Short; the 4-byte counters hold a whole Integer.
+                        If Offsets.Length = 2 Then Resp = CStr(BR.ReadInt16) Else Resp = CStr(BR.ReadInt32)
 
                     Case NSVars.NSShort
 
@@ -886,7 +887,7 @@ Module Main1
         Vector = Split(Buffer, vbCrLf)
         CLAVE1 = CLAVE1.ToUpper
         For i = 0 To UBound(Vector)
-            If Left(Vector(i), Len(CLAVE1)).ToUpper = CLAVE1 Then
+            If Left(Vector(i), Len(CLAVE1) + 1).ToUpper = CLAVE1 & "=" Then
                 Return Trim(Mid(Vector(i), _
                                     (InStr(Vector(i), "=")) + 1)).Replace("#", vbCrLf)
             End If

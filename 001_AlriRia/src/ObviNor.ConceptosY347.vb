@@ -19,7 +19,7 @@ Partial Class ObviNor
         If Not NombreFicheroValido(Caption) Then Return "ERROR: nombre de fichero no válido"
         FileName = ConfigDir() & Caption & ".nsg"
         enc = Encoding.GetEncoding(1252)
-        Dim fs As New System.IO.FileStream(FileName, IO.FileMode.OpenOrCreate, IO.FileAccess.Write, IO.FileShare.None)
+        Dim fs As New System.IO.FileStream(FileName, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None)
         Dim bw As New System.IO.BinaryWriter(fs)
         Try
             While True
@@ -142,7 +142,7 @@ Partial Class ObviNor
                         xpath = Regs(3)
                         xpath = xpath & Space(50 - Len(xpath)) ' Longitud máximma de xpath
                     Else
-                        If PosReg < DatosTaskEnd.GetUpperBound(0) Then
+                        If PosReg - 1 <= DatosTaskEnd.GetUpperBound(0) Then
                             Tipo = Mid(DatosTaskEnd(PosReg - 1), 1, 3)
                             strRoot = Mid(DatosTaskEnd(PosReg - 1), 4, 1)
                             xpath = Mid(DatosTaskEnd(PosReg - 1), 5, 50)
@@ -386,7 +386,7 @@ Partial Class ObviNor
             Dim FileName2 As String = CfgDir & "GLOBAL" & Right(User, 2) & ".NSF"
             Dim OldFile As String = CfgDir & "GLOBAL.NSF"
             FixConfig(FileName, FileName2, OldFile) 'Aseguramos la existencia del fichero
-            Dim SettingValue As String = value.PadRight(off.Length)
+            Dim SettingValue As String = Left(value.PadRight(off.Length), off.Length)
             Dim F As Integer = FreeFile()
             FileOpen(F, FileName, OpenMode.Binary, OpenAccess.Write, OpenShare.Shared)
             FilePut(F, SettingValue, off.Offset)
@@ -491,7 +491,6 @@ Partial Class ObviNor
                             Dim TE As NSFileControl4.NSFile = Extra
                             SetIndex(Index, Extra, Regs(0), False)
                             Regs.Clear()
-                            TE.MovePrevious()
                             While Not TE.Bof
                                 reads += 1
                                 ' A page holds at most MaxRecs (100) records.
@@ -505,7 +504,6 @@ Partial Class ObviNor
                             Dim TE As NSFileControl4.NSFile = Extra
                             SetIndex(Index, Extra, Regs(Regs.Count - 1), True)
                             Regs.Clear()
-                            TE.MoveNext()
                             While Not TE.Eof
                                 reads += 1
                                 If reads > MaxRecs Then Exit While

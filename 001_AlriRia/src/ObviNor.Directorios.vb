@@ -714,7 +714,7 @@ Partial Friend Class ObviNor
                 Case 3
                     total = CStr(RoundD(binr.ReadDouble, 2))
                 Case 4
-                    total = CStr(binr.ReadInt16)
+                    If tvalue.Length = 2 Then total = CStr(binr.ReadInt16) Else total = CStr(binr.ReadInt32)
                 Case 1
 
                 Case 6

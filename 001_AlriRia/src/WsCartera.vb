@@ -1485,7 +1485,7 @@ Module WsCartera
 
         End If
         If InStr(1, filtroPago.ToUpper, "PAGO") Then
-            FiltroAcum = "AND CUENTA LIKE 40* OR CUENTA LIKE 41*"
+            FiltroAcum = "AND CUENTA >= 4000000000 AND CUENTA <= 4199999999"
 
 
         ElseIf InStr(1, filtroPago.ToUpper, "COBRO") Then
@@ -1657,7 +1657,7 @@ Module WsCartera
 
             End If
             If InStr(1, filtropago.ToUpper, "PAGO") Then
-                filtropago = "AND CUENTA LIKE 40* OR CUENTA LIKE 41*"
+                filtropago = "AND CUENTA >= 4000000000 AND CUENTA <= 4199999999"
 
 
             ElseIf InStr(1, filtropago.ToUpper, "COBRO") Then

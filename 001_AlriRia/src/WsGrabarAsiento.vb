@@ -1263,6 +1263,7 @@ Public Class WSGrabarAsiento
 
                     Next
                 Catch ex As Exception
+                    Return "ERROR " & ex.Message
                 End Try
             End If
             If AptesCartera.Count > 0 Then
@@ -1290,6 +1291,7 @@ Public Class WSGrabarAsiento
                         End If
                     Next
                 Catch ex As Exception
+                    Return "ERROR " & ex.Message
                 End Try
             End If
             If AptesAnali.Count > 0 Then
@@ -1395,6 +1397,7 @@ Public Class WSGrabarAsiento
                         Ret01 = Nothing
                     Next
                 Catch ex As Exception
+                    Return "ERROR " & ex.Message
                 End Try
             End If
 
@@ -1744,6 +1747,7 @@ Public Class WSGrabarAsiento
 
                     Next
                 Catch ex As Exception
+                    Return "ERROR " & ex.Message
                 Finally
                     NsfIva1.CloseDB()
                 End Try
@@ -1775,6 +1779,7 @@ Public Class WSGrabarAsiento
                         End If
                     Next
                 Catch ex As Exception
+                    Return "ERROR " & ex.Message
                 Finally
                     NsfCartera1.CloseDB()
                 End Try
@@ -1897,6 +1902,7 @@ Public Class WSGrabarAsiento
                         Ret01 = Nothing
                     Next
                 Catch ex As Exception
+                    Return "ERROR " & ex.Message
                 Finally
                     nsfRet01.CloseDB()
                 End Try
@@ -1963,7 +1969,8 @@ Public Class WSGrabarAsiento
 
     Public Function AddTotal(ByVal Clave As String, ByVal Valor As Double) As String
         Dim Actual As Double = GetTotal(Clave, DatosDir, Empresa)
-        Return PutTotal1(Clave, CStr(Actual + Valor), Emp)
+        ' The sum goes back to the company it was read from, a linked one included.
+        Return PutTotal1(Clave, CStr(Actual + Valor), If(Empresa.Contains("\"), Empresa, DatosDir & Empresa & ".nst"))
     End Function
 
 

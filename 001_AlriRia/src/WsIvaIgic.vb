@@ -73,7 +73,7 @@ Public Class WsIvaIgic
         Dim NumEnBytes As UInt16
         Dim cta As Byte
         Dim Cp As System.Text.Encoding
-        Cp = System.Text.Encoding.Default
+        Cp = System.Text.Encoding.GetEncoding(1252)
         Dim B1(21) As Byte, B2(2) As Byte, B3(2) As Byte
         Dim r, s As Single
         Dim FS As New IO.FileStream(Archivo, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
@@ -195,7 +195,7 @@ Public Class WsIvaIgic
         If retorno.Length > 0 Then retorno.Append(Chr(13))
         ' Pads the list up to code 300 so the editor always receives the full range.
         For i As Integer = NumRegistro + 1 To 300
-            retorno.Append(GetTIVA(i) + vbTab + vbTab + NSFormat(0, "###,###,##0.00") + vbTab + NSFormat(0, "###,###,##0.00") + Chr(13))
+            retorno.Append(GetTIVA(i) + vbTab + vbTab + NSFormat(0, "###,###,##0.00") + vbTab + NSFormat(0, "###,###,##0.00") + vbTab + vbTab + Chr(13))
         Next
         Return retorno.ToString()
     End Function

@@ -615,8 +615,11 @@ Public Class WsPrevisionLiquidez
 
                                             Fdesde0 = Now.Day & "/" & Microsoft.VisualBasic.Right("00" & CStr(MesInicio), 2) & "/" & Ejercicio
 
+                                        Else
+                                            ' The second pass runs from January of the next year.
+                                            Ejercicio = Format(Val(Ejercicio) + 1, "00")
                                         End If
-                                        For numm1 = MesInicio To MesFin
+                                        For numm1 = If(numm = 2, 1, MesInicio) To If(numm < Pasadas%, 12, MesFin)
 
                                             .MoveFirst()
                                             If IsDate(Fdesde0) Then
@@ -704,6 +707,7 @@ Public Class WsPrevisionLiquidez
 
                                         Next
                                     Next
+                                    If Pasadas% = 2 Then Ejercicio = Format(Val(Ejercicio) - 1, "00")
                                     Dim NeedNewTese As Boolean = False
                                     Dim SaldoTese As Double = RoundD(SaldoCtaT(nfLExtra, lacuenta, Now.Date.AddDays(1).ToString, FechaLimite$), 2)
                                     NeedNewTese = False
@@ -819,9 +823,11 @@ sig:
     End Function
 
     Private Function IsOkApunte(ByVal FechaInicio As String, ByVal Fechaapunte As String, ByVal TipoApunte As String) As Boolean
-        Dim mesinicio = Month(CDate(FechaInicio))
+        ' Months are counted with their year, so a start in an earlier year still steps on to the
+        ' entry's month.
+        Dim mesinicio = Year(CDate(FechaInicio)) * 12 + Month(CDate(FechaInicio))
 
-        Dim MesFin = Month(CDate(Fechaapunte))
+        Dim MesFin = Year(CDate(Fechaapunte)) * 12 + Month(CDate(Fechaapunte))
         Dim velocidad As Integer
         Dim mues As Integer
         If InStr(TipoApunte, Chr(0)) Then

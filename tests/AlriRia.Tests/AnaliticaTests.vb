@@ -127,6 +127,10 @@ Public Class AnaliticaTests
         Assert.Contains("No se puede cambiar el Centro de Costos!", Menu("501", "", "1", "2", "0", "0", "0", "8", "", "", "1"))
         Assert.Equal("OK", Menu("501", "", "1", "2", "3", "0", "0", "10", "", "", "1"))
         Assert.Equal("1230010", Pedir("GETTOTAL", "NivelesCosto"))
+        ' A parent missing for a level is filed on that level: with 2, 4 and 6 digits, 100000 on the third.
+        Assert.Equal("OK", Menu("501", "", "2", "4", "6", "0", "0", "10", "", "", "1"))
+        Assert.Equal("100000", Filas(Menu("1113", "1", "2", "3")).Single()(0))
+        Assert.Equal("OK", Menu("501", "", "1", "2", "3", "0", "0", "10", "", "", "1"))
         ' 502 takes the detail length from the last two digits and files the parents of each level.
         Dim Nueva = Function(Cuenta As String) Items("502", "", "<DESCRIPCION>Cuenta Auxiliar</DESCRIPCION><VALOR>" & Cuenta & "</VALOR><DESCRIPCION>Titulo</DESCRIPCION><VALOR>Ventas</VALOR>")
         Assert.Equal("NUEVO", Nueva("3000000001"))

@@ -153,6 +153,11 @@ Public Class AsientosTests
         ' The page shown starts at the first record: nothing before it, the same page again.
         Assert.Equal("MSGNo hay apuntes contables", Pedir("GETPREVIOASTO", "P0"))
         Assert.Contains("000002", Pedir("GETPREVIOASTO", "C1"))
+        ' Paging on from the lines shown starts right after the last one, and back right before the first.
+        File.WriteAllText(Path.Combine(U.Datos, "F0001xx.nsf"), "x|1,2")
+        Assert.Contains("4300000001", Pedir("GETPREVIOASTO", "S1"))
+        File.WriteAllText(Path.Combine(U.Datos, "F0001xx.nsf"), "x|3,4")
+        Assert.Contains("7000000001", Pedir("GETPREVIOASTO", "P1"))
         ' An entry written in lower case is saved too.
         Assert.StartsWith("OK", Pedir("GRABARASIENTO", "<asiento NUMERO=""(AUTO)"" FECHA=""02/04/25""><apunte CUENTA=""5720000001"" DESCRIPCION=""Cobro"" TIPO=""D"" IMPORTE=""5""/><apunte CUENTA=""7000000001"" DESCRIPCION=""Cobro"" TIPO=""H"" IMPORTE=""5""/></asiento>"))
         Assert.Equal({"000003 5720000001", "000003 7000000001"}, Diario("01/04/25", "30/04/25"))

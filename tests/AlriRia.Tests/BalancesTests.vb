@@ -204,7 +204,7 @@ Public Class BalancesTests
     <Fact> Public Sub LibrosExcelPorHttp()
         Dim Subidas = Path.GetFullPath(Path.Combine(Sitio, "../../../../../001_AlriRia/site/Uploads/Excel"))
         Directory.CreateDirectory(Subidas)
-        Libro(Path.Combine(Subidas, "libro.xls"), "Bancos", "CN(5720000001,1,0,0,12)", "Ventas T1", "CN(700,1,2,1,3)", "Suma", "B1+B2", "Ventas enero", "CN(700,1,2,1)", "Hoy", "NOW()")
+        Libro(Path.Combine(Subidas, "libro.xls"), "Bancos", "CN(5720000001,1,0,0,12)", "Ventas T1", "CN(700,1,2,1,3)", "Suma", "B1+B2", "Ventas enero", "CN(700,1,2,1)", "Hoy", "NOW()", "Escala", "(CN(700,1,2,1,3)+5)*100+1")
         Libro(Path.Combine(Subidas, "ratios.xlsx"), "Ventas", "CN(700,1,2,0,12)", "Compras", "CN(600,1,0,0,12)")
         Try
             Using Site As New Site("001_AlriRia/site"), Web As New WebClient()
@@ -222,7 +222,7 @@ Public Class BalancesTests
                 Dim Copia = Pedir("EXCEL", "libro.xls" & E).Replace("\", "/")
                 Using F = File.OpenRead(Copia)
                     Dim Hoja = WorkbookFactory.Create(F).GetSheetAt(0)
-                    Assert.Equal({881.0, 100.0, 981.0, 100.0, Date.Today.ToOADate()}, {0, 1, 2, 3, 4}.Select(Function(R) Hoja.GetRow(R).GetCell(1).NumericCellValue))
+                    Assert.Equal({881.0, 100.0, 981.0, 100.0, Date.Today.ToOADate(), 10501.0}, {0, 1, 2, 3, 4, 5}.Select(Function(R) Hoja.GetRow(R).GetCell(1).NumericCellValue))
                 End Using
                 Assert.EndsWith(".xls", PedirMenu("386", "<DESCRIPCION>a</DESCRIPCION><VALOR></VALOR><DESCRIPCION>b</DESCRIPCION><VALOR>libro.xls</VALOR>"))
                 Assert.Contains("temp", Pedir("EXCEL", "ratios.xlsx" & E))

@@ -51,6 +51,9 @@ Public Class CarteraTests
         Assert.Equal({"1", "2"}, Filas(Pedir("SHOWCARTERA", "01/04/25|30/04/25|0|99|01|99||||")).Select(Function(F) F(0)))
         Assert.Equal({"1"}, Filas(Pedir("SHOWCARTERA", "||4300000001|4300000002|01|01||||")).Select(Function(F) F(0)))
         Assert.Equal({"3"}, Filas(Pedir("SHOWCARTERA", "||0|99|01|99|||Sólo pendientes|Pagos")).Select(Function(F) F(0)))
+        ' Payments between two dates leave out a creditor's bill due later.
+        Efecto("10/06/25|4100000001|ACREEDOR|01|Fra acreedor|80|18/03|000004")
+        Assert.Equal({"3"}, Filas(Pedir("SHOWCARTERA", "01/05/25|31/05/25|0|99|01|99|||Sólo pendientes|Pagos")).Select(Function(F) F(0)))
 
         Assert.Equal("OK", Pedir("MODIFICACARTERA", "2|30/04/25|4300000002|CLIENTE DOS|03|Factura 2b|250|C|16/03|000002"))
         Assert.Equal(Registro("30/04/25|4300000002|CLIENTE DOS|Factura 2b|03|250|C|16/03/25|000002|"), Registro(Pedir("LEEREGISTROCARTERA", "2")))
@@ -273,5 +276,10 @@ Public Class CarteraTests
         Dim Informe = Task.Run(Function() Pedir("LPREVISIONLIQUIDEZ", "INFORMEPREVISIONLIQUIDEZ|31/12/25"))
         Assert.True(Informe.Wait(60000))
         Assert.Equal(CStr(1000 + 270 * Meses), Filas(Informe.Result).Last()(8))
+        ' A limit in the next year runs on from January, and a record begun in June falls in each month.
+        Assert.Equal("", Registro("01~Gas~Gas~10~Mensual~01/06/25~31/12/25~Recibo~31~03~5720000001~0"))
+        Dim Siguiente = Task.Run(Function() Pedir("LPREVISIONLIQUIDEZ", "INFORMEPREVISIONLIQUIDEZ|31/03/26"))
+        Assert.True(Siguiente.Wait(60000))
+        Assert.Equal(CStr(1000 + 260 * (Meses + 3)), Filas(Siguiente.Result).Last()(8))
     End Sub
 End Class

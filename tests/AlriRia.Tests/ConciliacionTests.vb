@@ -162,6 +162,27 @@ Public Class ConciliacionTests
         Dim Lector As New AlriRia.ExcelReader(Path.Combine(Subidas, "lector"))
         Lector.OpenBook(Ruta)
         Assert.Equal("42" & vbCrLf, Lector.ReadSheet(1))
+        ' A formula reads as the value stored with it, a SUM stored without one is added up, and
+        ' rich text reads as all its runs.
+        Dim Formulas As New XSSFWorkbook()
+        Dim Medias = Formulas.CreateSheet("Medias").CreateRow(0)
+        Medias.CreateCell(0).SetCellValue(2.0)
+        Medias.CreateCell(1).SetCellValue(4.0)
+        Medias.CreateCell(2).SetCellFormula("AVERAGE(A1:B1)")
+        Dim Rico As New XSSFRichTextString("Saldo final")
+        Dim Negrita = Formulas.CreateFont()
+        Negrita.IsBold = True
+        Rico.ApplyFont(0, 5, Negrita)
+        Rico.ApplyFont(5, 11, Formulas.CreateFont())
+        Medias.CreateCell(3).SetCellValue(Rico)
+        XSSFFormulaEvaluator.EvaluateAllFormulaCells(Formulas)
+        Medias.CreateCell(4).SetCellFormula("SUM($A$1:$B$1)")
+        Using F = File.Create(Path.Combine(Subidas, "medias.xlsx"))
+            Formulas.Write(F)
+        End Using
+        Lector = New AlriRia.ExcelReader(Path.Combine(Subidas, "medias"))
+        Lector.OpenBook(Path.Combine(Subidas, "medias.xlsx"))
+        Assert.Equal("2" & vbTab & "4" & vbTab & "3" & vbTab & "Saldo final" & vbTab & " 6" & vbCrLf, Lector.ReadSheet(1))
     End Sub
 
     <Fact> Public Sub ImportaLosMovimientosComoAsientos()

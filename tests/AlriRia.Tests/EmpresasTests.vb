@@ -92,6 +92,13 @@ Public Class EmpresasTests
         ' A key with no fixed place goes to the key=value lines after byte 1024.
         U.Pedir("PUTTOTAL", Emp("Julio") & "<CLAVE>EMPRESA PROXIMA</CLAVE><VALOR>Julio 26</VALOR>")
         Assert.Equal("Julio 26", U.Pedir("GETTOTAL", "EMPRESA PROXIMA" & Emp("Julio")))
+        ' A key is not the start of a longer one: EmpRelW1 leaves EmpRelW10 in place.
+        U.Pedir("PUTTOTAL", Emp("Julio") & "<CLAVE>EmpRelW10</CLAVE><VALOR>Diez</VALOR>")
+        U.Pedir("PUTTOTAL", Emp("Julio") & "<CLAVE>EmpRelW1</CLAVE><VALOR>Uno</VALOR>")
+        Assert.Equal({"Diez", "Uno"}, {"EmpRelW10", "EmpRelW1"}.Select(Function(C) U.Pedir("GETTOTAL", C & Emp("Julio"))))
+        ' The 4-byte counters hold more than a Short.
+        U.Pedir("PUTTOTAL", "CONTADOR1" & Emp("Julio") & "<VALOR>70000</VALOR>")
+        Assert.Equal("70000", U.Pedir("GETTOTAL", "CONTADOR1" & Emp("Julio")))
         U.Pedir("PUTTOTAL", "PASSWORD1" & Emp("Julio") & "<VALOR>abcd</VALOR>")
         Assert.Equal("abcd", U.Pedir("GETTOTAL", "PASSWORD1" & Emp("Julio")))
         ' The existence check tells that there is a password, not what it is.
@@ -152,6 +159,9 @@ Public Class EmpresasTests
         Assert.Equal("1", U.Pedir("GLOBALCONFIG", "Salida"))
         Assert.Equal("", Menu("ConfiguracionCopias2", "Taller", "No=?0", "Si=?1"))
         Assert.Equal("2", U.Pedir("GLOBALCONFIG", "RestauraCopia"))
+        ' A value longer than its place is cut there, and the next setting keeps its own.
+        Assert.Equal("", U.Pedir("WRITEGLOBALCONFIG", "Lineas" & vbTab & "123456789"))
+        Assert.Equal({"1234567", "2"}, {U.Pedir("GLOBALCONFIG", "Lineas"), U.Pedir("GLOBALCONFIG", "RestauraCopia")})
     End Sub
 
     <Fact> Public Sub CarpetasDeEmpresas()

@@ -109,6 +109,9 @@ Public Class IvaTests
         Assert.Equal("", U.Pedir("TIPOIVAPOREMPRESA", "1<EMPRESA>Taller</EMPRESA>"))
         Assert.Equal("OK", Pedir(U, "WSIVAIGIC", "GRABARLOSTIPOSIVA|08 @~IVA ESPECIAL@~7@~0@~@~"))
         Assert.Contains("08 @~IVA ESPECIAL@~7,00@~0,00@~@~", Pedir(U, "WSIVAIGIC", "EDITARLOSTIPOSIVA|X"))
+        ' A code past the stored records is saved too, and an accented name keeps its 21 bytes.
+        Assert.Equal("OK", Pedir(U, "WSIVAIGIC", "GRABARLOSTIPOSIVA|U0 @~IVA AÑADIDO@~5@~0@~@~"))
+        Assert.Contains("U0 @~IVA AÑADIDO@~5,00@~0,00@~@~", Pedir(U, "WSIVAIGIC", "EDITARLOSTIPOSIVA|X"))
         Assert.Equal(300, Pedir(U, "CLIPTIPOSIVA", "").Split({vbCr}, StringSplitOptions.RemoveEmptyEntries).Select(Function(L) L.Split(CChar(vbTab))(0)).Distinct().Count())
         Assert.Equal("", Pedir(U, "WSIVAIGIC", "OTRA|X"))
         Factura(U, "15/03/25", "4300000001", "B12345674", "E1", 100, "08", 7)
@@ -176,6 +179,10 @@ Public Class IvaTests
         Dim Busqueda = Pedir(Libro, "MENUBUSCARDESCUADRES", "01/01/25#1#1#0#0#0")
         Assert.Contains("10/05/25" & vbTab & "000005" & vbTab & vbTab & "0,00" & vbTab & "Apunte IVA/IGIC inexistente", Busqueda)
         Assert.Contains("11/05/25" & vbTab & "000006" & vbTab & vbTab & "10" & vbTab & "Asiento descuadrado", Busqueda)
+        ' The search starts at the date given.
+        Busqueda = Pedir(Libro, "MENUBUSCARDESCUADRES", "11/05/25#1#1#0#0#0")
+        Assert.Contains("11/05/25" & vbTab & "000006", Busqueda)
+        Assert.DoesNotContain("10/05/25", Busqueda)
         Assert.Equal("11/05/25" & vbTab & "000006" & vbTab & "10" & vbCrLf, Menu(Libro, "270", "", "01/01/25", "0", "0", "0", "0", "0"))
         Assert.Equal("MSG Fecha no válida", Menu(Libro, "270", "", "xx", "0", "0", "0", "0", "0"))
         Assert.Contains("4770000021" & vbTab & "10/05/25" & vbTab & "000005" & vbTab & "-21" & vbTab & "No tiene equivalencia en el libro de IVA/IGIC", Pedir(Libro, "DESCUADRESPORCUENTAIVAYTIPO", "4770000021#01#R"))

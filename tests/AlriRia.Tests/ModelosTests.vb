@@ -146,6 +146,11 @@ Public Class ModelosTests
         Assert.True(Otra.Wait(60000))
         Assert.Equal("OK", Otra.Result)
         Assert.Equal(99 * 26, New FileInfo(Path.Combine(Config, "FORMAS.nsg")).Length)
+        ' MARCA keeps its last record when another one changes.
+        Assert.Equal("OK", U.Pedir("GRABACONCEPTO2", "MARCA|98|Z|/Marca/Ultima"))
+        Assert.Equal("OK", U.Pedir("GRABACONCEPTO2", "MARCA|1|A|/Marca/Uno"))
+        Dim Marca = U.Pedir("LEERCONCEPTO2", "MARCA").Split(vbTab)
+        Assert.Equal({"01 A/Marca/Uno", "98 Z/Marca/Ultima"}, {Marca(0), Marca(97)})
         ' Currencies: 64-byte records of the user's moneda1.nsf, name at byte 1 and rate at 55.
         Using W As New BinaryWriter(File.Create(Path.Combine(Config, "moneda1.nsf")), Encoding.GetEncoding(1252))
             For Each M In {("EURO", 1.0), ("DOLAR", 1.08)}

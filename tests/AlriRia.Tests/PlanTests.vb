@@ -110,8 +110,11 @@ Public Class PlanTests
         Assert.Equal({"4300000001", "4300000002"}, XElement.Parse(Pedir("LEERDATOSCOMPLETO", "<CUENTA>430</CUENTA>")).Elements("REGISTRO").Select(Function(R) R.Element("CUENTA").Value))
         ' The NIF lives in the data table until CORREGIRNIFPLAN copies it to the plan.
         Assert.Equal("", Pedir("LEENIF", "4300000001"))
+        ' Data of an account the plan lacks files that account with its NIF.
+        Pedir("UPDATE", "<ARCHIVO>4</ARCHIVO><CAMPOS>1=4300000009" & vbTab & "3=X1234567L</CAMPOS>")
         Assert.Equal("Proceso Finalizado", Pedir("CORREGIRNIFPLAN", "x"))
         Assert.Equal("12345678Z", Pedir("LEENIF", "4300000001"))
+        Assert.Equal("X1234567L", Pedir("LEENIF", "4300000009"))
         Dim Simple = Pedir("LEERDATOSSIMPLE", "4300000002").Split({vbCrLf}, StringSplitOptions.None)
         Assert.Equal("N.I.F.</>55</>15</>B12345674", Simple(2))
         Assert.Equal("CUENTA</>10</>10</>7000000001", Pedir("LEERDATOSSIMPLE", "7000000001").Split({vbCrLf}, StringSplitOptions.None)(0))
@@ -207,6 +210,11 @@ Public Class PlanTests
         Assert.Equal("OK", U.Pedir("NSMENU", E & "<TITULO>1 Diarios</TITULO><FUNCT>104</FUNCT><ITEM><DESCRIPCION>x</DESCRIPCION><VALOR></VALOR>" &
                                     "<DESCRIPCION>1</DESCRIPCION><VALOR>GENERAL</VALOR><DESCRIPCION>2</DESCRIPCION><VALOR>VENTAS</VALOR></ITEM>"))
         Assert.StartsWith("GENERAL" & vbTab & "VENTAS" & vbTab, Pedir("LEERCONCEPTO", "Diarios"))
+        ' A shorter list leaves none of the earlier entries behind.
+        For Each Lista In {"<VALOR>TIENDA</VALOR><DESCRIPCION>2</DESCRIPCION><VALOR>WEB</VALOR><DESCRIPCION>3</DESCRIPCION><VALOR>BANCO</VALOR>", "<VALOR>CAJA</VALOR>"}
+            Assert.Equal("OK", U.Pedir("NSMENU", E & "<TITULO>2 Canales</TITULO><FUNCT>104</FUNCT><ITEM><DESCRIPCION>x</DESCRIPCION><VALOR></VALOR><DESCRIPCION>1</DESCRIPCION>" & Lista & "</ITEM>"))
+        Next
+        Assert.Equal("CAJA", Pedir("LEERCONCEPTO", "Canales").TrimEnd(CChar(vbTab)))
         Assert.Equal("ERROR: nombre de fichero no válido", U.Pedir("NSMENU", E & "<TITULO>1 ../x</TITULO><FUNCT>104</FUNCT><ITEM><DESCRIPCION>1</DESCRIPCION><VALOR>A</VALOR></ITEM>"))
     End Sub
 

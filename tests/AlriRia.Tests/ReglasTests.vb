@@ -33,6 +33,11 @@ Public Class ReglasTests
         Assert.False(LgVarios.m_ComprobarNif("1234"))
     End Sub
 
+    <Fact> Public Sub TipoDeFacturaRecibidaPorClave()
+        ' EM has no type of its own: it takes F1, as an unlisted key does.
+        Assert.Equal("F1", LgVarios.TipoOperacionRecibidas("EM", "", ""))
+    End Sub
+
     <Fact> Public Sub IbanEspanol()
         Dim W As New WsDatosBancarios
         Assert.Equal("ES9121000418450200051332", W.GenerateSpanishIBAN("2100-0418-45-0200051332"))

@@ -255,7 +255,7 @@ Namespace MainMenu
                     BW.Seek([Of].Offset - 1, SeekOrigin.Begin)
                     BW.Write(CDbl(D))
                     R = CStr(D)
-                Case 4 : R = CStr(BR.ReadInt16())
+                Case 4 : If [Of].Length = 2 Then R = CStr(BR.ReadInt16()) Else R = CStr(BR.ReadInt32())
                 Case 9 : R = CStr(BR.ReadByte())
                 Case Else
                     'Tipos de datos enteros y con decimales
@@ -421,10 +421,9 @@ Namespace MainMenu
 
                 ReDim Preserve Temx1(Cuantos)
 
-                ' Matching is a case-insensitive prefix test. The first line starting with Clave1
-                ' is replaced and every later line starting with it is dropped, so a key "IVA"
-                ' also matches "IVATIPO=...".
-                If Left(UCase(TemStr), Len(Clave1)) = UCase(Clave1) Then
+                ' Matching is case-insensitive on the key and its "=". The first line of Clave1 is
+                ' replaced and every later one is dropped; "IVATIPO=..." is not a line of "IVA".
+                If Left(UCase(TemStr), Len(Clave1) + 1) = UCase(Clave1) & "=" Then
                     If Vx3 = False Then
                         Temx1(Cuantos) = Clave1 & "=" & Variable
                         Cuantos = Cuantos + 1
