@@ -273,6 +273,13 @@ Public Class EmpresasTests
         Assert.Equal("", Configuracion("READENLAZADO|", "Taller"))
         Assert.Equal("OK", Configuracion("SAVEENLAZADO|", "Taller"))
         Assert.Equal("1", Configuracion("READENLAZADO|", "Taller"))
+        ' With the link on, an entry still adds to its own company's totals. Entries are saved
+        ' with the settings of user 00000.
+        Dim Config = Path.Combine(Path.GetDirectoryName(U.Datos), "Config")
+        File.Copy(Path.Combine(Config, "GLOBAL00001.NSF"), Path.Combine(Config, "GLOBAL00000.NSF"), True)
+        U.CrearEmpresa("Almacen")
+        Asiento("Taller", "15/03/25", "121")
+        Assert.Equal({"121", "0"}, {"Taller", "Almacen"}.Select(Function(N) U.Pedir("GETTOTAL", "CARGOSA" & Emp(N))))
         Assert.Equal("", Configuracion("NADA|", "Taller"))
     End Sub
 
