@@ -200,9 +200,9 @@ Public Class ExcelReader
                 For Each Cell As XmlNode In Node.ChildNodes
                     Select Case Cell.Name
                         Case "c"
-                            ' Only the first letter of the cell reference is used, giving a
-                            ' zero-based column: "C5" gives 2.
-                            Dim ch As Integer = Asc(Cell.Attributes.Item(0).InnerText.Substring(0, 1)) - 65
+                            ' The column letters of the cell reference give a zero-based
+                            ' column: "C5" gives 2, "AB5" 27.
+                            Dim ch As Integer = ConverttoRC(Cell.Attributes.Item(0).InnerText).Col - 1
                             ' Pads with "" so the value lands at index ch.
                             While Row.Count < ch
                                 Row.Add("")
@@ -396,18 +396,19 @@ Public Class ExcelReader
         If Val(0).Contains(">") Then
             Dim Vals As String() = Val(0).Split(">")
             ' The operands are compared as text, as written, not looked up as cells. ">" is tested
-            ' before "=". The result is the second or third argument text as written.
+            ' before "=". The result is the second or third argument text as written, "" when a
+            ' false condition has no third.
             If Vals(0) > Vals(1) Then
                 Return Val(1)
             Else
-                Return Val(2)
+                Return If(Val.Length > 2, Val(2), "")
             End If
         ElseIf Val(0).Contains("=") Then
             Dim Vals As String() = Val(0).Split("=")
             If Vals(0) = Vals(1) Then
                 Return Val(1)
             Else
-                Return Val(2)
+                Return If(Val.Length > 2, Val(2), "")
             End If
         Else
             Return ""
@@ -430,6 +431,7 @@ Public Class ExcelReader
 
     Private Sub LoadSheets()
         Sheets = New List(Of SheetData)
+        SheetCount = 0
         Dim doc As New XmlDocument
         doc.LoadXml(IO.File.ReadAllText(Tempdir + "\xl\workbook.xml"))
         For Each Xml As XmlNode In doc.ChildNodes

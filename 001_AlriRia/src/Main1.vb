@@ -1195,6 +1195,8 @@ Module Main1
                 Resp &= vbTab & Plan.KField(2)
             End If
         Next
+        Inmo3.CloseDB()
+        Plan.CloseDB()
 
         Return Resp
     End Function

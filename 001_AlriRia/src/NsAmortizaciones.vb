@@ -1743,7 +1743,7 @@ Public Class NsAmortizaciones
             F2 = F2 + 1
             F3 = F3 - 12
         End If
-        AddToDate = Day(F1) & "/" & Format(F3, "00") & "/" & Format(F2, "0000")
+        AddToDate = Day(F1.AddYears(Años).AddMonths(MESES)) & "/" & Format(F3, "00") & "/" & Format(F2, "0000")
 
     End Function
     Public Sub GetNatural(ByRef Datosdir As String, ByRef laempresa As String)

@@ -176,7 +176,7 @@ Siguiente:
 
     Function GrabaAsiento(Empresa As String, Fecha As String, Asiento As String, Aptes As Collection, AptesIva As Collection, AptesCartera As Collection, AptesAnali As Collection, AptesReten As Collection) As String
         Dim Gra As WSGrabarAsiento
-        Gra = New WSGrabarAsiento(ConfigDir(), DatosDir(""), EmpName, False)
+        Gra = New WSGrabarAsiento(ConfigDir(), DatosDir(""), Empresa, False)
         Return Gra.GA(Fecha, Asiento, Aptes, AptesIva, AptesCartera, AptesAnali, AptesReten)
 
     End Function

@@ -231,7 +231,8 @@ Module WsCartera
                                     strCC = ""
 
 
-                                    If IBANcliente.Length > 20 Then
+                                    ' A Spanish IBAN is cut to its 20-digit account; a foreign one stays whole.
+                                    If IBANcliente.Length > 20 AndAlso IBANcliente.StartsWith("ES") Then
                                         IBANcliente = Microsoft.VisualBasic.Right(IBANcliente, 20)
 
                                     End If
@@ -332,14 +333,6 @@ Module WsCartera
 
                                             objDetalle = New Sepa.Detalles
 
-                                            If Trim(Impexito) <> "" Then
-                                                sbmal.Append(Ns.KField(1).Trim)
-                                                sbmal.Append(vbTab)
-                                                sbmal.Append(Impexito)
-                                                sbmal.Append(vbCr)
-
-                                            End If
-
                                         End If
 
                                     End If
@@ -355,6 +348,15 @@ Module WsCartera
 
                             End If
 
+                            ' A bill left out of the file is reported.
+                            If Trim(Impexito) <> "" Then
+                                sbmal.Append(Ns.KField(1).Trim)
+                                sbmal.Append(vbTab)
+                                sbmal.Append(Impexito)
+                                sbmal.Append(vbCr)
+
+                            End If
+
                         End If
                     End If
 
@@ -362,7 +364,8 @@ Module WsCartera
             Next
 
         Catch ex As Exception
-
+            ' A bill that cannot be read stops the order, so no file is made with only part of them.
+            Throw
         End Try
         Return Impexito
     End Function
@@ -1477,7 +1480,7 @@ Module WsCartera
         Dim Ffiltro As String
 
         If MarcaEfectos.ToUpper = "TODOS" Then
-            filtroPago = ""
+            MarcaEfectos = ""
 
         ElseIf MarcaEfectos.ToUpper <> "SÓLO PENDIENTES" Then
             MarcaEfectos = Mid(MarcaEfectos, 1, 1)
@@ -1502,7 +1505,8 @@ Module WsCartera
 
         If Desdefecha.Trim = "" Then
             Desdefecha = "01/01/01"
-            Hastafecha = "31/12/26"
+            ' The last date the tables hold (two-digit years below 60 are 20xx).
+            Hastafecha = "31/12/59"
         End If
 
         Ffiltro = ("FECHA VENCIMIENTO >=" & Desdefecha & " AND " & "FECHA VENCIMIENTO <=" & Hastafecha)
@@ -1649,7 +1653,7 @@ Module WsCartera
 
 
             If filtroestado.ToUpper = "TODOS" Then
-                filtropago = ""
+                filtroestado = ""
 
 
             ElseIf filtroestado.ToUpper <> "SÓLO PENDIENTES" Then
@@ -1675,7 +1679,8 @@ Module WsCartera
 
             If desdefecha.Trim = "" Then
                 desdefecha = "01/01/01"
-                Hastafecha = "31/12/26"
+                ' The last date the tables hold (two-digit years below 60 are 20xx).
+                Hastafecha = "31/12/59"
             End If
             FiltroAcum = ("FECHA VENCIMIENTO >=" & desdefecha & " AND " & "FECHA VENCIMIENTO <=" & Hastafecha)
 
@@ -1702,7 +1707,7 @@ Module WsCartera
 
             If desdeFechacontable = "" Then
                 desdeFechacontable = " 01/01/01"
-                HastafechaContable = "31/12/26"
+                HastafechaContable = "31/12/59"
             End If
 
             FiltroAcum = FiltroAcum & " and FECHA CONTABLE >=" & desdeFechacontable & " AND " & "FECHA CONTABLE <=" & HastafechaContable

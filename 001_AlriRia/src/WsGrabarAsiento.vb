@@ -1246,7 +1246,7 @@ Public Class WSGrabarAsiento
                             NsfIva.KField(29) = IVA.PorcRetencion ' Porcentaje de retencion
                             NsfIva.KField(30) = IVA.RegimenEspecial
                             If CDbl(IVA.Liquido) = 0 Then
-                                Dim liq As Double = Imp2 - NsfIva.KField(29)
+                                Dim liq As Double = Imp2 - RoundD(Imp1 * cCDbl(IVA.PorcRetencion) * 0.01, 2)
                                 NsfIva.KField(31) = liq.ToString()
                             Else
                                 NsfIva.KField(31) = IVA.Liquido
@@ -1409,15 +1409,17 @@ Public Class WSGrabarAsiento
         SB1.Append(vbCrLf)
         File.WriteAllText(DatosDir & "Audit" & comun & ".txt", SB1.ToString)
         If GlobalConfig("ENLACE", ConfigDir, User) = "1" Then
+            ' The company fields are put back in Finally, so an error in a linked company
+            ' leaves them on this one.
+            Dim Empresa1 As String = Empresa
+            Dim comun1 As String = comun
+            Dim Extra2 As String = Extra1
+            Dim Planc2 As String = Planc
+            Dim Datos2 As String = Datos1
             Try
                 Dim Conf As New Configuracion(ConfigDir, DatosDir, Empresa, "", "")
                 Dim Contenido As String = Conf.HayEnlace("")
                 Dim Cadenas() As String = Split(Contenido, vbCrLf)
-                Dim Empresa1 As String = Empresa
-                Dim comun1 As String = comun
-                Dim Extra2 As String = Extra1
-                Dim Planc2 As String = Planc
-                Dim Datos2 As String = Datos1
                 Dim Activo As String
                 Dim Partes() As String
                 Dim Coll As Collection
@@ -1437,13 +1439,14 @@ Public Class WSGrabarAsiento
                         Case "01" : GA(Fecha, Asiento, Coll, Coll, AptesCartera, Coll, Coll)
                     End Select
                 Next
+            Catch ex As Exception
+                Return ex.Message
+            Finally
                 Empresa = Empresa1
                 comun = comun1
                 Extra1 = Extra2
                 Planc = Planc2
                 Datos1 = Datos2
-            Catch ex As Exception
-                Return ex.Message
             End Try
         End If
 
@@ -1730,7 +1733,7 @@ Public Class WSGrabarAsiento
                             NsfIva1.KField(29) = IVA.PorcRetencion ' Porcentaje de retencion
                             NsfIva1.KField(30) = IVA.RegimenEspecial
                             If CDbl(IVA.Liquido) = 0 Then
-                                Dim liq As Double = Imp2 - NsfIva1.KField(29)
+                                Dim liq As Double = Imp2 - RoundD(Imp1 * cCDbl(IVA.PorcRetencion) * 0.01, 2)
                                 NsfIva1.KField(31) = liq.ToString()
                             Else
                                 NsfIva1.KField(31) = IVA.Liquido
@@ -1920,15 +1923,17 @@ Public Class WSGrabarAsiento
         SB1.Append(vbCrLf)
         File.WriteAllText(DatosDir & "Audit" & comun & ".txt", SB1.ToString)
         If GlobalConfig("ENLACE", ConfigDir, User) = "1" Then
+            ' The company fields are put back in Finally, so an error in a linked company
+            ' leaves them on this one.
+            Dim Empresa1 As String = Empresa
+            Dim comun1 As String = comun
+            Dim Extra2 As String = Extra1
+            Dim Planc2 As String = Planc
+            Dim Datos2 As String = Datos1
             Try
                 Dim Conf As New Configuracion(ConfigDir, DatosDir, Empresa, "", "")
                 Dim Contenido As String = Conf.HayEnlace("")
                 Dim Cadenas() As String = Split(Contenido, vbCrLf)
-                Dim Empresa1 As String = Empresa
-                Dim comun1 As String = comun
-                Dim Extra2 As String = Extra1
-                Dim Planc2 As String = Planc
-                Dim Datos2 As String = Datos1
                 Dim Activo As String
                 Dim Partes() As String
                 Dim Coll As Collection
@@ -1948,14 +1953,14 @@ Public Class WSGrabarAsiento
                         Case "01" : GA(Fecha, Asiento, Coll, Coll, AptesCartera, Coll, Coll)
                     End Select
                 Next
+            Catch ex As Exception
+                Return ex.Message
+            Finally
                 Empresa = Empresa1
                 comun = comun1
                 Extra1 = Extra2
                 Planc = Planc2
                 Datos1 = Datos2
-            Catch ex As Exception
-                Return ex.Message
-            Finally
                 NsfPlan.CloseDB()
                 NsfExtra.CloseDB()
                 NsfDatos.CloseDB()
@@ -2083,30 +2088,32 @@ Public Class WSGrabarAsiento
 
             End Try
             If GlobalConfig("ENLACE", ConfigDir, User) = "1" Then
+                ' The field Empresa, which AddTotal writes to, follows each linked company and
+                ' is put back in Finally.
+                Dim Empresa1 As String = Me.Empresa
+                Dim comun1 As String = comun
+                Dim Extra2 As String = Extra1
+                Dim Planc2 As String = Planc
+                Dim Datos2 As String = Datos1
                 Try
                     Dim Conf As New Configuracion(ConfigDir, DatosDir, Empresa, "", "")
                     Dim Contenido As String = Conf.HayEnlace("")
                     Dim Cadenas() As String = Split(Contenido, vbCrLf)
-                    Dim Empresa1 As String = Empresa
-                    Dim comun1 As String = comun
-                    Dim Extra2 As String = Extra1
-                    Dim Planc2 As String = Planc
-                    Dim Datos2 As String = Datos1
                     Dim Partes() As String
                     For Ind As Integer = 0 To Cadenas.GetUpperBound(0)
                         Partes = Split(Cadenas(Ind), "~")
                         If Trim(Partes(0)) = "" Then Continue For
-                        Empresa = Partes(0).Replace("/", "\")
-                        KillAsiento(Empresa, Fecha, Asiento)
+                        Me.Empresa = Partes(0).Replace("/", "\")
+                        KillAsiento(Me.Empresa, Fecha, Asiento)
                     Next
-                    Empresa = Empresa1
+                Catch ex As Exception
+                    Return ex.Message
+                Finally
+                    Me.Empresa = Empresa1
                     comun = comun1
                     Extra1 = Extra2
                     Planc = Planc2
                     Datos1 = Datos2
-                Catch ex As Exception
-                    Return ex.Message
-                Finally
                     NSFExtra.CloseDB()
                     NSFPlan.CloseDB()
                     NSFAnali.CloseDB()

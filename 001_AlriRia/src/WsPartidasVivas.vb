@@ -175,6 +175,9 @@ Public Class WsPartidasVivas
             For lofila = 0 To UBound(lasfilas)
                 If Trim(lasfilas(lofila)) <> "" Then
                     Elementos = Split(lasfilas(lofila), vbTab)
+                    ' Only lines dated within the range asked for are reported.
+                    If IsDate(DesdeFecha) AndAlso CDate(Elementos(2)) < CDate(DesdeFecha) Then Continue For
+                    If IsDate(HastaFecha) AndAlso CDate(Elementos(2)) > CDate(HastaFecha) Then Continue For
                     Fecha = Elementos(8)
                     If Fecha = "" OrElse Fecha = "0" Then
                         If Show0 Then

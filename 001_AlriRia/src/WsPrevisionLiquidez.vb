@@ -106,7 +106,7 @@ Public Class WsPrevisionLiquidez
                         Case 2
                             Veces = 6
                         Case 3
-                            Veces = 3
+                            Veces = 4
                         Case 4
                             Veces = 2
                         Case 5

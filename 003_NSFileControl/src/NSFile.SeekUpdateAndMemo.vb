@@ -244,10 +244,11 @@ errores:
         ref = NREG
         text = "N\" & FI : Fabsp()
         ' Each N step that leaves the key equal to temp moves ref on, so the result is the last
-        ' record in the run of equal keys.
+        ' record in the run of equal keys. A P step puts the position back on it.
         Do While Erro = 0 And GetOneKey() = temp
           ref = NREG : text = "N\" & FI : Fabsp()
         Loop
+        If Erro = 0 Then text = "P\" & FI : Fabsp()
         SeekKey = ref
       Case SeekEnum.adSeekAfterEQ
         text = "S\" & m_index & "\" & FI & "\" & temp : Fabsp()

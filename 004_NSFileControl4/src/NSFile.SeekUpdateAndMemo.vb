@@ -312,11 +312,12 @@ Partial Public Class NSFile
                         NREG = 0
                     Else
                         ' Walks forward while the current key equals the padded search value and
-                        ' returns the last match. NREG is left on the record after that match.
+                        ' returns the last match. Past the match, one step back leaves NREG on it.
                         LastNreg = NREG
                         NREG = get_next(Nothing, Nothing)
                         Do
                             If ErroIdx <> 0 Or GetOneKey() <> xKeyValues Then
+                                If ErroIdx = 0 Then NREG = GET_previous()
                                 SeekKey = LastNreg
                                 ErroIdx = 0
                                 Exit Do

@@ -108,6 +108,10 @@ Public Class AmortizacionTests
         ' With recalculation, the van's figures to the date are written back.
         Assert.Equal("OK", U.Pedir("REVERTIRFECHA", "31/12/25@~1@~CODIGO@~2180000001@~2180000001" & E))
         Assert.Equal({"4520,55", "19479,45"}, {Datos("2180000001")(14), Datos("2180000001")(20)})
+        ' An element from the 31st with a month of life ends on the last day of February.
+        Assert.Equal("OK", Grabar("1=2170000001", "8=2170000001", "9=2817000001", "10=6817000001", "17=0" & vbTab & "0", "18=1" & vbTab & "1", "21=31/01/25", "22=31/01/25"))
+        Assert.Equal("OK", U.Pedir("REVERTIRFECHA", "31/12/25@~1@~CODIGO@~2170000001@~2170000001" & E))
+        Assert.Equal("28/02/25", Datos("2170000001")(25))
     End Sub
 
     <Fact> Public Sub ConfiguracionDeLasCuentas()

@@ -90,10 +90,13 @@ Public Class AsientosTests
         ' Not booked before the company's closing date.
         Pedir("PUTTOTAL", "FechaLimite<VALOR>31/03/25</VALOR>")
         Assert.StartsWith("ERROR No se puede contabilizar antes de 31/03/2025", Asiento("31/03/25", "<APUNTE CUENTA=""5720000001"" TIPO=""D"" IMPORTE=""1""/>"))
-        ' An invoice without an order number takes the next one of its book.
+        ' An invoice without an order number takes the next one of its book. With a withholding
+        ' rate, its net amount is the total less that rate of the base.
         Assert.EndsWith("000003", Asiento("01/04/25", "<APUNTE CUENTA=""4300000001"" DESCRIPCION=""x"" TIPO=""D"" IMPORTE=""12,1""/><APUNTE CUENTA=""7000000001"" DESCRIPCION=""x"" TIPO=""H"" IMPORTE=""12,1""/>" &
-                                                "<IVA CUENTA=""4300000001"" FACTURA=""F-2"" BASE=""10"" TIPO=""1"" TOTAL=""12,1"" SRTC=""S""/>"))
+                                                "<IVA CUENTA=""4300000001"" FACTURA=""F-2"" BASE=""10"" TIPO=""1"" TOTAL=""12,1"" SRTC=""S"" RETENCION=""15""/>"))
         Assert.Equal("0000000002", Leer("000003", "01/04/25").Descendants("IVA").Single().Attribute("ORDEN").Value)
+        Dim Libro = Buscar("IVA01", "FACTURA NO. = F-2")
+        Assert.Equal("10,6", Libro(1).Split(vbTab)(Array.IndexOf(Libro(0).Split(vbTab), "31")).Trim)
     End Sub
 
     <Fact> Public Sub AsientosDesdeContaSec()

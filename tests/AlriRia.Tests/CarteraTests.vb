@@ -54,13 +54,17 @@ Public Class CarteraTests
         ' Payments between two dates leave out a creditor's bill due later.
         Efecto("10/06/25|4100000001|ACREEDOR|01|Fra acreedor|80|18/03|000004")
         Assert.Equal({"3"}, Filas(Pedir("SHOWCARTERA", "01/05/25|31/05/25|0|99|01|99|||Sólo pendientes|Pagos")).Select(Function(F) F(0)))
+        ' Bills in every state still keep to payments, and without dates a bill due after 2026 shows.
+        Assert.Equal({"3", "4"}, Filas(Pedir("SHOWCARTERA", "||0|99|01|99|||Todos|Pagos")).Select(Function(F) F(0)))
+        Efecto("15/01/27|4100000002|ACREEDOR DOS|01|Fra 2027|30|19/03|000005")
+        Assert.Equal({"3", "4", "5"}, Filas(Pedir("SHOWCARTERA", "||0|99|01|99|||Todos|Pagos")).Select(Function(F) F(0)))
 
         Assert.Equal("OK", Pedir("MODIFICACARTERA", "2|30/04/25|4300000002|CLIENTE DOS|03|Factura 2b|250|C|16/03|000002"))
         Assert.Equal(Registro("30/04/25|4300000002|CLIENTE DOS|Factura 2b|03|250|C|16/03/25|000002|"), Registro(Pedir("LEEREGISTROCARTERA", "2")))
         Assert.Equal("OK", Pedir("BORRAREGISTROCARTERA", "1"))
         ' Bills due in May, portfolios 01 to 01: only the supplier's.
         Assert.Equal("OK", Pedir("ANULARCARTERA", "01/05/25|31/12/25|01|01"))
-        Assert.Equal({"2"}, Filas(Pedir("SHOWCARTERA", "||0|99|01|99||||")).Select(Function(F) F(0)))
+        Assert.Equal({"2", "5"}, Filas(Pedir("SHOWCARTERA", "||0|99|01|99||||")).Select(Function(F) F(0)))
         Assert.Equal("ERROR", Pedir("ANULARCARTERA", "01/05/25;|31/12/25|01|01"))
     End Sub
 
@@ -154,6 +158,17 @@ Public Class CarteraTests
         Assert.Equal("MANDATO-12024-02-01", Cobros(0).Element(Ns + "DrctDbtTx").Value)
         ' Each order takes the next file number.
         Assert.Equal("000001", Pedir("GETCONTADOR", "CONTADORPP"))
+        ' A client whose foreign account has no BIC is left out and reported.
+        U.Pedir("UPDATE", E & "<ARCHIVO>1</ARCHIVO><CAMPOS>1=4300000003" & vbTab & "2=CLIENTE TRES" & vbTab & "14=22222222J</CAMPOS>")
+        Pedir("GRABACUENTABANCARIA", "22222222J||DE21000418450200051332")
+        Pedir("MODIFICACUENTABANCARIA", "3|x|01/02/2024|MANDATO-3|000|||01|1")
+        Efecto("10/05/25|4300000003|CLIENTE TRES|01|F-4|80|17/03|000004")
+        Assert.Contains("4300000003 NO TIENE BIC. NO SE INCLUIRA EN EL FICHERO DE COBRO", Pedir("DOQ19XMLSEPA", "4|20/05/2025|x|||||01"))
+        ' A mandate date that is not a date stops the order: no file with part of the bills.
+        Pedir("GRABACUENTABANCARIA", "22222222J|21000418450200051332|")
+        Pedir("MODIFICACUENTABANCARIA", "3|x|01/02/2024|MANDATO-3|000|||01|0")
+        Assert.Equal("OK", Pedir("MODIFICACUENTABANCARIA", "4|x|31/02/2024|MANDATO-3|000|||01|1"))
+        Assert.Equal("", Pedir("DOQ19XMLSEPA", "1,4|20/05/2025|x|||||01"))
     End Sub
 
     <Fact> Public Sub ContadoresYConfiguracion()
@@ -224,6 +239,10 @@ Public Class CarteraTests
         Assert.Contains("05/02/25" & vbTab & "000002" & vbTab & "FRA 1002" & vbTab & "1002" & vbTab & "50", Informe)
         Assert.DoesNotContain("FRA 1001", Informe)
         Assert.Contains("12/02/25" & vbTab & "000004" & vbTab & "FRA 2001", Informe)
+        ' A range leaves out the lines dated outside it.
+        Dim Febrero = Pedir("LPARTIDASVIVAS", "INFORMEDATOSPV|4300000001|4300000002||01/02/25|10/02/25|1|1|0|0|0|0|0")
+        Assert.Contains("FRA 1002", Febrero)
+        Assert.DoesNotContain("FRA 2001", Febrero)
         ' Matched by hand, then every match of the account is undone.
         Dim Archivo = Partidas(1)(14).Split("~"c)(2)
         Assert.Equal("OK", Pedir("LPARTIDASVIVAS", "GRABARPUNTEOMANUAL|3~50~" & Archivo))
@@ -281,5 +300,8 @@ Public Class CarteraTests
         Dim Siguiente = Task.Run(Function() Pedir("LPREVISIONLIQUIDEZ", "INFORMEPREVISIONLIQUIDEZ|31/03/26"))
         Assert.True(Siguiente.Wait(60000))
         Assert.Equal(CStr(1000 + 260 * (Meses + 3)), Filas(Siguiente.Result).Last()(8))
+        ' A quarterly record counts four times in the year's totals.
+        Assert.Equal("", Registro("01~Seguro~Seguro~100~Trimestral~01/01/25~31/12/25~Recibo~31~03~5720000001~0"))
+        Assert.Equal("6.550,00", XElement.Parse(Menu("PrevisionLiquidezInforme2", "1", "x", "1")).Descendants("Row").ElementAt(1).Attribute("C1").Value)
     End Sub
 End Class

@@ -162,8 +162,9 @@ Public Class ConciliacionTests
         Dim Lector As New AlriRia.ExcelReader(Path.Combine(Subidas, "lector"))
         Lector.OpenBook(Ruta)
         Assert.Equal("42" & vbCrLf, Lector.ReadSheet(1))
-        ' A formula reads as the value stored with it, a SUM stored without one is added up, and
-        ' rich text reads as all its runs.
+        ' A formula reads as the value stored with it, a SUM stored without one is added up, an IF
+        ' without one and with no third argument reads "" when false, rich text reads as all its
+        ' runs, and a column past Z keeps its place after blank cells.
         Dim Formulas As New XSSFWorkbook()
         Dim Medias = Formulas.CreateSheet("Medias").CreateRow(0)
         Medias.CreateCell(0).SetCellValue(2.0)
@@ -177,12 +178,14 @@ Public Class ConciliacionTests
         Medias.CreateCell(3).SetCellValue(Rico)
         XSSFFormulaEvaluator.EvaluateAllFormulaCells(Formulas)
         Medias.CreateCell(4).SetCellFormula("SUM($A$1:$B$1)")
+        Medias.CreateCell(5).SetCellFormula("IF(1>2,7)")
+        Medias.CreateCell(27).SetCellValue(9.0)
         Using F = File.Create(Path.Combine(Subidas, "medias.xlsx"))
             Formulas.Write(F)
         End Using
         Lector = New AlriRia.ExcelReader(Path.Combine(Subidas, "medias"))
         Lector.OpenBook(Path.Combine(Subidas, "medias.xlsx"))
-        Assert.Equal("2" & vbTab & "4" & vbTab & "3" & vbTab & "Saldo final" & vbTab & " 6" & vbCrLf, Lector.ReadSheet(1))
+        Assert.Equal("2" & vbTab & "4" & vbTab & "3" & vbTab & "Saldo final" & vbTab & " 6" & New String(CChar(vbTab), 23) & "9" & vbCrLf, Lector.ReadSheet(1))
     End Sub
 
     <Fact> Public Sub ImportaLosMovimientosComoAsientos()

@@ -280,6 +280,13 @@ Public Class EmpresasTests
         U.CrearEmpresa("Almacen")
         Asiento("Taller", "15/03/25", "121")
         Assert.Equal({"121", "0"}, {"Taller", "Almacen"}.Select(Function(N) U.Pedir("GETTOTAL", "CARGOSA" & Emp(N))))
+        ' Linked for entries too, an entry is posted to both companies, and deleting it takes it
+        ' out of each one's totals once.
+        Assert.Equal("OK", Configuracion("SAVEENLACES|0~Almacen~1~1~0", "Taller"))
+        Asiento("Taller", "16/03/25", "50")
+        Assert.Equal({"171", "50"}, {"Taller", "Almacen"}.Select(Function(N) U.Pedir("GETTOTAL", "CARGOSA" & Emp(N))))
+        U.Pedir("ANULARASIENTO", Emp("Taller") & "<ASIENTO>000002</ASIENTO><FECHA>16/03/25</FECHA>")
+        Assert.Equal({"121", "0"}, {"Taller", "Almacen"}.Select(Function(N) U.Pedir("GETTOTAL", "CARGOSA" & Emp(N))))
         Assert.Equal("", Configuracion("NADA|", "Taller"))
     End Sub
 

@@ -65,6 +65,10 @@ Public Class JobTests
             X.T.Index = 2
             Assert.Equal(2, X.T.SeekKey("eva"))
             Assert.Equal(3, X.T.SeekKey("Eva", NSFile.SeekEnum.adSeekLastEQ))
+            ' The position is left on that last match, and the walk goes on from it.
+            Assert.Equal(3, X.T.BookMark)
+            X.T.MoveNext()
+            Assert.Equal("Luis", X.T.Fields(2).Trim)
             Assert.Equal(4, X.T.SeekKey({"Lu", "is"}))
         End Using
     End Sub
